@@ -1,0 +1,44 @@
+Option Strict Off
+Option Explicit On
+
+<Global.System.Serializable(), Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> Partial Class ScreenFormReal
+#Region "Windows Form Designer generated code "
+	Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Required by the Windows Form Designer
+	Private components As System.ComponentModel.IContainer
+
+	Private mainMenu1 As System.Windows.Forms.MainMenu
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Me.SuspendLayout()
+        '
+        'ScreenFormReal
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.AutoScroll = True
+        Me.AutoScrollMargin = New System.Drawing.Size(2, 2)
+        Me.ClientSize = New System.Drawing.Size(240, 246)
+        Me.ControlBox = False
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
+        Me.MinimizeBox = False
+        Me.Name = "ScreenFormReal"
+        Me.Text = "ScreenFormReal"
+        Me.ResumeLayout(False)
+
+    End Sub
+
+#End Region
+End Class

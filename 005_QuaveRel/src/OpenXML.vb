@@ -1,0 +1,76 @@
+Imports System.Xml
+
+Public Class OpenXML
+
+    Public Sub ShowOpen()
+        OKToHide = False  'turn off ability to hide
+        Me.Show()
+    End Sub
+
+    Private Sub butEnd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butEnd.Click
+        ' Abort lets the caller tell End Program apart from Cancel.
+        Me.DialogResult = DialogResult.Abort
+    End Sub
+
+    Private Sub butCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butCancel.Click
+        Me.DialogResult = DialogResult.Cancel
+    End Sub
+
+    ''' <summary>
+    ''' A saved configuration is loaded only after the current screens are cleared, so they are gone
+    ''' even if loading fails.
+    ''' </summary>
+    Private Sub OpenButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenButton.Click
+        Dim sFile As String = ""
+        Dim theScreenForm As ScreenForm
+        Dim colScreenForms As Collection
+        Dim ex As Exception
+        Try
+            OpenFileDialog1.Filter = "QuaveRel Design files (*.xml)|*.xml"
+
+            ' A blank LastProject setting falls back to Default.xml as the proposed file name.
+            If Settings("LastProject", False, "False").Trim <> "" Then
+                sFile = Settings("LastProject", False, "False")
+            End If
+
+            If sFile.Trim = "" Then
+                sFile = "Default.xml"
+            End If
+
+
+            colScreenForms = New Collection
+            SyncLock (Util.screenLockObj)
+                For Each theScreenForm In Util.ScreenCollection
+                    colScreenForms.Add(theScreenForm)
+                Next
+            End SyncLock
+            ' The screen list is emptied before the file dialog opens, so cancelling does not keep
+            ' the current screens.
+            Util.ScreenCollection.Clear()
+
+
+            OpenFileDialog1.InitialDirectory = WindowsDefaultProjectFolderPath
+            OpenFileDialog1.FileName = sFile
+            ' The dialog's result is not checked, so whatever name is in FileName is loaded,
+            ' including on cancel.
+            OpenFileDialog1.ShowDialog()
+
+            sFile = OpenFileDialog1.FileName
+
+            LoadConfigFromFile(sFile, False)
+
+
+            ' Only reached when loading does not throw; on an error the message shows and this
+            ' form stays open.
+            Me.DialogResult = DialogResult.OK
+        Catch ex
+
+            MsgBox("Error loading project: " & ex.Message)
+        End Try
+
+    End Sub
+
+    Private Sub OpenXML_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        gOpen = Me
+    End Sub
+End Class

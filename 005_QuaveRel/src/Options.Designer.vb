@@ -1,0 +1,127 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class Options
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
+        Me.OK_Button = New System.Windows.Forms.Button()
+        Me.Cancel_Button = New System.Windows.Forms.Button()
+        Me.FBD = New System.Windows.Forms.FolderBrowserDialog()
+        Me.lblRootPath = New System.Windows.Forms.Label()
+        Me.butRootPath = New System.Windows.Forms.Button()
+        Me.gbRootPath = New System.Windows.Forms.GroupBox()
+        Me.TableLayoutPanel1.SuspendLayout()
+        Me.gbRootPath.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'TableLayoutPanel1
+        '
+        Me.TableLayoutPanel1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.TableLayoutPanel1.ColumnCount = 2
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Controls.Add(Me.OK_Button, 0, 0)
+        Me.TableLayoutPanel1.Controls.Add(Me.Cancel_Button, 1, 0)
+        Me.TableLayoutPanel1.Location = New System.Drawing.Point(277, 221)
+        Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
+        Me.TableLayoutPanel1.RowCount = 1
+        Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 29)
+        Me.TableLayoutPanel1.TabIndex = 0
+        '
+        'OK_Button
+        '
+        Me.OK_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.OK_Button.Location = New System.Drawing.Point(3, 3)
+        Me.OK_Button.Name = "OK_Button"
+        Me.OK_Button.Size = New System.Drawing.Size(67, 23)
+        Me.OK_Button.TabIndex = 0
+        Me.OK_Button.Text = "OK"
+        '
+        'Cancel_Button
+        '
+        Me.Cancel_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.Cancel_Button.Location = New System.Drawing.Point(76, 3)
+        Me.Cancel_Button.Name = "Cancel_Button"
+        Me.Cancel_Button.Size = New System.Drawing.Size(67, 23)
+        Me.Cancel_Button.TabIndex = 1
+        Me.Cancel_Button.Text = "Cancel"
+        '
+        'lblRootPath
+        '
+        Me.lblRootPath.Location = New System.Drawing.Point(15, 35)
+        Me.lblRootPath.Name = "lblRootPath"
+        Me.lblRootPath.Size = New System.Drawing.Size(373, 18)
+        Me.lblRootPath.TabIndex = 1
+        Me.lblRootPath.Text = "  "
+        '
+        'butRootPath
+        '
+        Me.butRootPath.Location = New System.Drawing.Point(18, 96)
+        Me.butRootPath.Name = "butRootPath"
+        Me.butRootPath.Size = New System.Drawing.Size(370, 24)
+        Me.butRootPath.TabIndex = 3
+        Me.butRootPath.Text = "Change Path"
+        Me.butRootPath.UseVisualStyleBackColor = True
+        '
+        'gbRootPath
+        '
+        Me.gbRootPath.Controls.Add(Me.lblRootPath)
+        Me.gbRootPath.Controls.Add(Me.butRootPath)
+        Me.gbRootPath.Location = New System.Drawing.Point(12, 12)
+        Me.gbRootPath.Name = "gbRootPath"
+        Me.gbRootPath.Size = New System.Drawing.Size(411, 139)
+        Me.gbRootPath.TabIndex = 4
+        Me.gbRootPath.TabStop = False
+        Me.gbRootPath.Text = "Root Path to Graphics and Sound Files"
+        '
+        'Options
+        '
+        Me.AcceptButton = Me.OK_Button
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.CancelButton = Me.Cancel_Button
+        Me.ClientSize = New System.Drawing.Size(435, 262)
+        Me.Controls.Add(Me.gbRootPath)
+        Me.Controls.Add(Me.TableLayoutPanel1)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "Options"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "Options"
+        Me.TableLayoutPanel1.ResumeLayout(False)
+        Me.gbRootPath.ResumeLayout(False)
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents OK_Button As System.Windows.Forms.Button
+    Friend WithEvents Cancel_Button As System.Windows.Forms.Button
+    Friend WithEvents FBD As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents lblRootPath As System.Windows.Forms.Label
+    Friend WithEvents butRootPath As System.Windows.Forms.Button
+    Friend WithEvents gbRootPath As System.Windows.Forms.GroupBox
+
+End Class
