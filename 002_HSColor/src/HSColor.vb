@@ -23,7 +23,7 @@ Public Class HSColor
                 Me.butTrans.BringToFront()
                 System.Windows.Forms.Application.DoEvents()
             End If
-            If _TransOK = False And _Color = Color.Transparent Then
+            If _TransOK = False And _Trans Then
                 Transparent = False
                 Color = Color.Navy
             End If

@@ -549,8 +549,8 @@ Partial Public Class HSButton
     Private Sub CheckSync(ByVal hsb As HSButton, ByRef ctrl As HSListBox)
         If hsb.Data.Actions_Active IsNot Nothing Then
             For Each act As TouchAction In hsb.Data.Actions_Change
-                If (act.Action = constants.hs_tb_set_maxval_with_val_from) _
-                    Or (act.Action = constants.hs_tb_set_maxrange_with_val_from) Then
+                If (act.Action = Actions.Control_AdjustLevelUp) _
+                    Or (act.Action = Actions.Control_AdjustLevelDown) Then
 
                     ' Only trackbar actions that point back at this list's ID are synced. The
                     ' stored Maximum in the data is updated even when the trackbar has no live

@@ -586,7 +586,7 @@ Partial Public Class HSButton
 504:                                Try
 505:                                    Dim selRow As Integer = hs.Data.wp_ListBox.SelectedIndex
 506:                                    If selRow <> -1 Then
-507:                                        Dim devRef As Integer = hs.Data.wp_ListBox.SelectValue.Item(selRow).Substring(1)
+507:                                        Dim devRef As Integer = hs.Data.wp_ListBox.SelectValue(selRow).Substring(1)
 508:                                        If devRef <> 0 Then
 509:                                            If Data.WidgetType = widget_types.HS_TrackBar Then
 510:                                                CAPIHandleStatus(devRef, "dimab", ControlTrackBar.Value)

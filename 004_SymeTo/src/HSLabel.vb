@@ -242,13 +242,13 @@ Partial Public Class HSLabel
                     fontstring.FormatFlags = StringFormatFlags.NoClip
                     txtsize = g.MeasureString(Text, fontarial)
                     Select Case TextAlign
-                        Case CEPPCLib.ppAlignMiddleCenter
+                        Case ContentAlignment.MiddleCenter
                             fontstring.Alignment = StringAlignment.Center
                             fontstring.LineAlignment = StringAlignment.Center
-                        Case CEPPCLib.ppAlignMiddleLeft
+                        Case ContentAlignment.MiddleLeft
                             fontstring.Alignment = StringAlignment.Near
                             fontstring.LineAlignment = StringAlignment.Center
-                        Case CEPPCLib.ppAlignMiddleRight
+                        Case ContentAlignment.MiddleRight
                             fontstring.Alignment = StringAlignment.Far
                             fontstring.LineAlignment = StringAlignment.Center
                             ' Right-aligned text wider than the label falls back to left
@@ -256,25 +256,25 @@ Partial Public Class HSLabel
                             If txtsize.Width > Width Then
                                 fontstring.Alignment = StringAlignment.Near
                             End If
-                        Case CEPPCLib.ppAlignTopCenter
+                        Case ContentAlignment.TopCenter
                             fontstring.Alignment = StringAlignment.Center
                             fontstring.LineAlignment = StringAlignment.Near
-                        Case CEPPCLib.ppAlignTopLeft
+                        Case ContentAlignment.TopLeft
                             fontstring.Alignment = StringAlignment.Near
                             fontstring.LineAlignment = StringAlignment.Near
-                        Case CEPPCLib.ppAlignTopRight
+                        Case ContentAlignment.TopRight
                             fontstring.Alignment = StringAlignment.Far
                             fontstring.LineAlignment = StringAlignment.Near
                             If txtsize.Width > Width Then
                                 fontstring.Alignment = StringAlignment.Near
                             End If
-                        Case CEPPCLib.ppAlignBottomCenter
+                        Case ContentAlignment.BottomCenter
                             fontstring.Alignment = StringAlignment.Center
                             fontstring.LineAlignment = StringAlignment.Far
-                        Case CEPPCLib.ppAlignBottomLeft
+                        Case ContentAlignment.BottomLeft
                             fontstring.Alignment = StringAlignment.Near
                             fontstring.LineAlignment = StringAlignment.Far
-                        Case CEPPCLib.ppAlignBottomRight
+                        Case ContentAlignment.BottomRight
                             fontstring.Alignment = StringAlignment.Far
                             fontstring.LineAlignment = StringAlignment.Far
                             If txtsize.Width > Width Then

@@ -45,20 +45,20 @@ Public Class NetConfig
         End If
 
         Try
-            ClientName = get_Settings("ClientName", False, "False").Trim
+            ClientName = Settings("ClientName", False, "False").Trim
             If ClientName Is Nothing Then ClientName = ""
             If ClientName.Trim = "" Then
                 ClientName = System.Net.Dns.GetHostName
             End If
             txtName.Text = ClientName
 
-            ChkHideMouse.Checked = get_Settings("HideMouse", True, CStr(False))
+            ChkHideMouse.Checked = Settings("HideMouse", True, CStr(False))
 
             If gStartup.IsRBR70Screen Then
                 ' A non-numeric setting or a value outside the slider range (0-60, 0-100) throws.
                 ' The catch then skips the remaining sliders.
-                TrackDimTimer.Value = get_Settings("DimTimer", False, "False")
-                TrackDimLevel.Value = get_Settings("DimLevel", False, "False")
+                TrackDimTimer.Value = Settings("DimTimer", False, "False")
+                TrackDimLevel.Value = Settings("DimLevel", False, "False")
                 TrackBar3.Value = RBR70.GetBrightness
             End If
         Catch ex As Exception
@@ -66,14 +66,14 @@ Public Class NetConfig
         End Try
 
         Try
-            ServerLocation = get_Settings("ServerLocation", False, "False").Trim
+            ServerLocation = Settings("ServerLocation", False, "False").Trim
             OLD_ServerLocation = ServerLocation
             txtLocation.Text = ServerLocation
         Catch ex As Exception
         End Try
 
         Try
-            ServerPort = Val(get_Settings("ServerPort", False, "False").Trim)
+            ServerPort = Val(Settings("ServerPort", False, "False").Trim)
             OLD_ServerPort = ServerPort
         Catch ex As Exception
 
@@ -84,7 +84,7 @@ Public Class NetConfig
         If ServerPort = 0 Then ServerPort = 10200
         txtPort.Text = ServerPort.ToString
         Try
-            ServerUser = get_Settings("ServerUser", False, "False").Trim
+            ServerUser = Settings("ServerUser", False, "False").Trim
             OLD_ServerUser = ServerUser
             ' OLD_ServerUser keeps the stored empty value, so saving the shown "default" counts as
             ' a change.
@@ -96,7 +96,7 @@ Public Class NetConfig
         End Try
 
         Try
-            ServerPass = get_Settings("ServerPass", False, "False").Trim
+            ServerPass = Settings("ServerPass", False, "False").Trim
             OLD_ServerPass = ServerPass
             ' As with the user name, an empty stored password against the shown "default" counts
             ' as a change on save.
@@ -108,7 +108,7 @@ Public Class NetConfig
         End Try
 
         Try
-            ChkAddTitleBar.Checked = get_Settings("Add Titlebar", False, "False")
+            ChkAddTitleBar.Checked = Settings("Add Titlebar", False, "False")
 
         Catch ex As Exception
 
@@ -130,13 +130,13 @@ Public Class NetConfig
             ' Used only if the host name is also empty.
             If ClientName = "" Then ClientName = "UnNamed"
 
-            set_Settings("ClientName", False, "False", ClientName)
-            set_Settings("HideMouse", False, "False", ChkHideMouse.Checked.ToString)
+            Settings("ClientName", False, "False") = ClientName
+            Settings("HideMouse", False, "False") = ChkHideMouse.Checked.ToString
 
             If gStartup.IsRBR70Screen Then
-                set_Settings("DimTimer", False, "False", TrackDimTimer.Value)
-                set_Settings("DimLevel", False, "False", TrackDimLevel.Value)
-                set_Settings("ScreenBrightness", False, "False", TrackBar3.Value)
+                Settings("DimTimer", False, "False") = TrackDimTimer.Value
+                Settings("DimLevel", False, "False") = TrackDimLevel.Value
+                Settings("ScreenBrightness", False, "False") = TrackBar3.Value
 
                 DimDuration = TrackDimTimer.Value
             End If
@@ -154,7 +154,7 @@ Public Class NetConfig
 
         Try
             ServerLocation = txtLocation.Text.Trim
-            set_Settings("ServerLocation", False, "False", ServerLocation)
+            Settings("ServerLocation", False, "False") = ServerLocation
             If ServerLocation <> OLD_ServerLocation Then
                 OLD_ServerLocation = ServerLocation
                 bReconnect = True
@@ -168,7 +168,7 @@ Public Class NetConfig
             ' 10200.
             ServerPort = Val(txtPort.Text.Trim)
             If ServerPort = 0 Then ServerPort = 10200
-            set_Settings("ServerPort", False, "False", ServerPort.ToString)
+            Settings("ServerPort", False, "False") = ServerPort.ToString
             If ServerPort <> OLD_ServerPort Then
                 OLD_ServerPort = ServerPort
                 bReconnect = True
@@ -179,7 +179,7 @@ Public Class NetConfig
 
         Try
             ServerUser = txtUserName.Text.Trim
-            set_Settings("ServerUser", False, "False", ServerUser.Trim)
+            Settings("ServerUser", False, "False") = ServerUser.Trim
             If ServerUser <> OLD_ServerUser Then
                 bReconnect = True
                 NetConfigChanged = True
@@ -190,7 +190,7 @@ Public Class NetConfig
 
         Try
             ServerPass = txtPassword.Text.Trim
-            set_Settings("ServerPass", False, "False", ServerPass)
+            Settings("ServerPass", False, "False") = ServerPass
             If OLD_ServerPass <> ServerPass Then
                 bReconnect = True
                 NetConfigChanged = True
@@ -200,7 +200,7 @@ Public Class NetConfig
 
         Try
 
-            set_Settings("Add Titlebar", False, "False", ChkAddTitleBar.Checked.ToString)
+            Settings("Add Titlebar", False, "False") = ChkAddTitleBar.Checked.ToString
 
         Catch ex As Exception
         End Try

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Partial Class ScreenFormReal
+Partial Public Class ScreenFormReal
 
 	Public ScreenData As ScreenData
 
@@ -220,11 +220,11 @@ Partial Class ScreenFormReal
             g.Clear(Me.BackColor)
 
             If Not Bkg Is Nothing Then
-                If BackgroundImageLayout = HomeSeerAPI.ImageLayout.Center Then
+                If BackgroundImageLayout = System.Windows.Forms.ImageLayout.Center Then
                     Dim X As Integer = ((Me.Width - Bkg.Width) / 2)
                     Dim Y As Integer = ((Me.Height - Bkg.Height) / 2)
                     g.DrawImage(Bkg, X, Y)
-                ElseIf BackgroundImageLayout = HomeSeerAPI.ImageLayout.Stretch Then
+                ElseIf BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch Then
                     g.DrawImage(Bkg, Me.ClientRectangle, New Rectangle(0, 0, Bkg.Width, Bkg.Height), GraphicsUnit.Pixel)
                 Else
                     g.DrawImage(Bkg, New Rectangle(0, 0, Me.Width, Me.Height), New Rectangle(0, 0, Me.Width, Me.Height), GraphicsUnit.Pixel)
@@ -265,7 +265,7 @@ Partial Class ScreenFormReal
                 End If
             Next c
         End If
-        If Me.BackgroundImageLayout = HomeSeerAPI.ImageLayout.Stretch Then
+        If Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch Then
             Return True
         End If
         Return False
@@ -290,11 +290,11 @@ Partial Class ScreenFormReal
 				If Not BackgroundImage Is Nothing Then
 					If (BackgroundImage.Width < Me.Width) Or (BackgroundImage.Height < Me.Height) Then g.Clear(Me.BackColor)
 
-					If BackgroundImageLayout = HomeSeerAPI.ImageLayout.Center Then
+					If BackgroundImageLayout = System.Windows.Forms.ImageLayout.Center Then
 						Dim X As Integer = ((Me.Width - BackgroundImage.Width) / 2)
 						Dim Y As Integer = ((Me.Height - BackgroundImage.Height) / 2)
 						g.DrawImage(BackgroundImage, X, Y)
-					ElseIf BackgroundImageLayout = HomeSeerAPI.ImageLayout.Stretch Then
+					ElseIf BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch Then
 						g.DrawImage(BackgroundImage, Me.ClientRectangle, New Rectangle(0, 0, BackgroundImage.Width, BackgroundImage.Height), GraphicsUnit.Pixel)
 					Else
 						g.DrawImage(BackgroundImage, e.ClipRectangle, e.ClipRectangle, System.Drawing.GraphicsUnit.Pixel)

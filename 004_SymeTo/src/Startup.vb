@@ -379,7 +379,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                 If gStartup.IsRBR70Screen = True AndAlso DimDuration > 0 AndAlso IsDimmed = False AndAlso DateDiff(DateInterval.Minute, DimTimer, Now) > DimDuration Then
                     'Checked every 30 seconds so resolution is 30 seconds.
                     OldLevel = RBR70.GetBrightness
-                    RBR70.SetBrightness(get_Settings("DimLevel", False, "False"))
+                    RBR70.SetBrightness(Settings("DimLevel", False, "False"))
                     IsDimmed = True
                 End If
             Catch ex As Exception
@@ -815,7 +815,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
         If IsRBR70Screen() = True Then
             Try
-                Dim bright As Integer = get_Settings("ScreenBrightness", False, "False")
+                Dim bright As Integer = Settings("ScreenBrightness", False, "False")
                 ' Stored values under 20 count as unset, and full brightness 100 is used. A
                 ' setting that is not numeric throws and leaves the brightness unchanged.
                 If bright < 20 Then bright = 100
@@ -966,7 +966,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                     Me.Refresh()
                     System.Threading.Thread.Sleep(1000)
                     ' The found address is saved, so later starts skip discovery.
-                    set_Settings("ServerLocation", False, "False", ServerLocation)
+                    Settings("ServerLocation", False, "False") = ServerLocation
                     Exit Do
                 End If
 
@@ -987,7 +987,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         Me.Refresh()
 
         ClearAll()
-        LoadConfigFromFile(get_Settings("LastProject", False, "False"), False)
+        LoadConfigFromFile(Settings("LastProject", False, "False"), False)
 
         ' A scale of 0 would shrink every font to nothing, so 1 is used instead.
         If AppData.FontScaling = 0 Then AppData.FontScaling = 1
@@ -1048,7 +1048,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                 Me.Visible = False
             End If
 
-            If get_Settings("HideMouse", True, "False") Then
+            If Settings("HideMouse", True, "False") Then
                 Cursor.Hide()
             End If
 
@@ -1059,7 +1059,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                 Try
                     ' A setting that is missing or not numeric sets DimDuration to 0, which turns
                     ' off idle dimming.
-                    DimDuration = get_Settings("DimTimer", False, "False")
+                    DimDuration = Settings("DimTimer", False, "False")
                 Catch
                     DimDuration = 0
                 End Try
@@ -1207,7 +1207,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         Dim pi As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
 
         RootPath = pi & "\skins"
-        set_Settings("RootGraphicsPath", False, "False", RootPath)
+        Settings("RootGraphicsPath", False, "False") = RootPath
 
         MsgBox("root path set to " & RootPath)
 

@@ -8,7 +8,7 @@ Imports System.Text
 
 
 Public Class UPNP
-    Public HomeSeerIP As String
+    Public BravoBexIP As String
 
     Dim udc As UdpClient
     Dim m_GroupAddress As IPAddress
@@ -68,7 +68,7 @@ Public Class UPNP
 
                 For line = 0 To UBound(lines)
                     If lines(line).IndexOf("SERVER") <> -1 Then
-                        If lines(line).IndexOf("HomeSeer") <> -1 Then
+                        If lines(line).IndexOf("BravoBex") <> -1 Then
                             Dim j As Integer
                             For j = 0 To UBound(lines)
                                 If lines(j).IndexOf("LOCATION") <> -1 Then
@@ -77,7 +77,7 @@ Public Class UPNP
                                         Dim last As Integer = lines(j).LastIndexOf(":")
                                         If last <> -1 Then
                                             start = start + 2
-                                            HomeSeerIP = lines(j).Substring(start, last - start)
+                                            BravoBexIP = lines(j).Substring(start, last - start)
                                             Exit Sub
                                         End If
                                     End If

@@ -265,7 +265,7 @@ Partial Module Util
         StartingUp = True
         ' fname is taken relative to the folder holding the executable. A missing file leaves the
         ' current screens unchanged.
-        Dim cpath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules(0).FullyQualifiedName)
+        Dim cpath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
         fname = cpath + "\" + fname
 
         If File.Exists(fname) Then
@@ -285,7 +285,7 @@ Partial Module Util
             If DeSerialize_Screens(fname) = True Then
                 ' The setting is written only after a successful deserialize, so LastProject
                 ' always names a file that loaded.
-                set_Settings(cLastProj, False, "False", fname)
+                Settings(cLastProj, False, "False") = fname
 
                 If ShowScreens Then
                     gStartup.BackFormMessage("Building screens...")
@@ -303,7 +303,7 @@ Partial Module Util
                         File.Copy(fname, fname + ".bad")
                         File.Copy(fname + ".last", fname)
                         If DeSerialize_Screens(fname) = True Then
-                            set_Settings(cLastProj, False, "False", fname)
+                            Settings(cLastProj, False, "False") = fname
                             If ShowScreens Then
                                 gStartup.Show_Screens()
                                 gStartup.NeedToReloadDataFromBravoBex = True
@@ -319,7 +319,7 @@ Partial Module Util
                 End If
 
                 ' Reached when no ".last" file exists or it did not deserialize.
-                Dim cpath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules(0).FullyQualifiedName)
+                Dim cpath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
                 gStartup.BackFormMessage("Could not load any configuration, trying default...")
 
                 Dim sContent As String = My.Resources._Default
@@ -343,7 +343,7 @@ Partial Module Util
 
                 If DeSerialize_Screens(fname) = True Then
                     ' On success LastProject then names default.xml.
-                    set_Settings(cLastProj, False, "False", fname)
+                    Settings(cLastProj, False, "False") = fname
                     If ShowScreens Then
                         gStartup.Show_Screens()
                         gStartup.NeedToReloadDataFromBravoBex = True
@@ -621,7 +621,7 @@ Partial Module Util
             Next sf
         End SyncLock
         ' Captured before the dialog so a change of project can be detected afterwards.
-        CurrentFile = Util.get_Settings(cLastProj, False, "False")
+        CurrentFile = Util.Settings(cLastProj, False, "False")
 
 
         If gOpen Is Nothing Then gOpen = New OpenXML
@@ -648,7 +648,7 @@ Partial Module Util
 
         ' Data is fetched again only when the project changed and a connection exists. And does
         ' not short-circuit, so the setting is read even when offline.
-        If CurrentFile <> get_Settings(cLastProj, False, "False") And NetUtil.Connected = True Then Get_AllData_FromBravoBex()
+        If CurrentFile <> Settings(cLastProj, False, "False") And NetUtil.Connected = True Then Get_AllData_FromBravoBex()
     End Sub
 
     Public Sub MHandler_ChangeRootPath(ByVal sender As Object, ByVal e As EventArgs)

@@ -28,7 +28,7 @@ Partial Module Util
 
         DR = NC.ShowDialog
 
-        If DR = Windows.Forms.DialogResult.OK Then
+        If DR = System.Windows.Forms.DialogResult.OK Then
             'Connect To Bravobex
             Dim retmsg As String = ""
 
@@ -587,7 +587,7 @@ CheckGroup:
 
         ' Menu items are disabled for other buttons so the menu cannot act on them; they are
         ' enabled again only on a corner tap.
-        If m.Button <> Windows.Forms.MouseButtons.Left And m.Button <> Windows.Forms.MouseButtons.Right Then
+        If m.Button <> System.Windows.Forms.MouseButtons.Left And m.Button <> System.Windows.Forms.MouseButtons.Right Then
             'Turn Off Menu Items
             For Each mi As MenuItem In f.ContextMenu.MenuItems
                 mi.Enabled = False

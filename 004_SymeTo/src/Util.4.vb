@@ -429,7 +429,7 @@ Partial Module Util
     Public Sub InitVars()
         ' GetDirectoryName returns the folder with no trailing "\".
         gEXEPath = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
-        RootPath = get_Settings("RootGraphicsPath", "False")
+        RootPath = Settings("RootGraphicsPath", "False")
         ' Keeps the string joins in GF from failing on Nothing.
         If RootPath Is Nothing Then RootPath = ""
     End Sub

@@ -298,26 +298,26 @@ Public Class HSTrackBar
                             ' draw ticks horizontally
                             If (TickStyle = Windows.Forms.TickStyle.TopLeft) Or (TickStyle = Windows.Forms.TickStyle.Both) Then
                                 ' draw TopLeft ticks 
-                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height * 0.25, CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), 0)
+                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.25), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), 0)
                             End If
                             ' Horizontal tick x is (mark - Minimum) / range * (Width - 1);
                             ' with Width 201 and 0 to 100, mark 50 sits at x 100. Top ticks
                             ' span the upper quarter, bottom ticks the lower quarter.
                             If (TickStyle = TickStyle.BottomRight) Or (TickStyle = TickStyle.Both) Then
                                 ' draw BottomRight ticks
-                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height * 0.75, CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height)
+                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.75), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height)
                             End If
 
                         Else
                             ' draw ticks vertically
                             If (TickStyle = Windows.Forms.TickStyle.TopLeft) Or (TickStyle = Windows.Forms.TickStyle.Both) Then
                                 ' draw TopLeft ticks
-                                g.DrawLine(New Pen(Me.ForeColor), Me.Width * 0.25, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), 0, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
+                                g.DrawLine(New Pen(Me.ForeColor), CInt(Me.Width * 0.25), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), 0, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
                             End If
                             ' Vertical ticks measure from Maximum, so Maximum is at the top.
                             If (TickStyle = TickStyle.BottomRight) Or (TickStyle = TickStyle.Both) Then
                                 ' draw BottomRight ticks
-                                g.DrawLine(New Pen(Me.ForeColor), Me.Width * 0.75, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), Me.Width, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
+                                g.DrawLine(New Pen(Me.ForeColor), CInt(Me.Width * 0.75), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), Me.Width, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
                             End If
 
                         End If
@@ -440,9 +440,9 @@ Public Class HSTrackBar
                 If m_Orientation = Orientation.Horizontal Then
                     ' A zero range makes the position infinite; the conversion throws and the
                     ' Catch skips the bar.
-                    g.FillRectangle(New SolidBrush(ForeColor), ((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(theSmallChange / 2), Me.Height / 4, theSmallChange, Me.Height / 2)
+                    g.FillRectangle(New SolidBrush(ForeColor), CInt(((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(theSmallChange / 2)), CInt(Me.Height / 4), theSmallChange, CInt(Me.Height / 2))
                 Else
-                    g.FillRectangle(New SolidBrush(ForeColor), Me.Width / 4, ((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(theSmallChange / 2), Me.Width / 2, theSmallChange)
+                    g.FillRectangle(New SolidBrush(ForeColor), CInt(Me.Width / 4), CInt(((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(theSmallChange / 2)), CInt(Me.Width / 2), theSmallChange)
                 End If
             Catch ex As Exception
             End Try

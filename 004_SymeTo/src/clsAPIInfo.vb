@@ -75,7 +75,7 @@ Public Class WidgetProp_TextBox : Inherits WidgetProps
     Public FontSize As Single = 10
     Public FontStyle As System.Drawing.FontStyle = Drawing.FontStyle.Regular
     Public FontColor As Integer = System.Drawing.Color.Black.ToArgb
-    Public TextAlign As Integer = QuaveRelAlignment.Middle_Left
+    Public TextAlign As Integer = ContentAlignment.MiddleLeft
     Public BackColor As Integer = System.Drawing.Color.Empty.ToArgb
     Public LengthMax As Integer = 255
     Public MultiLine As Boolean = False

@@ -132,12 +132,14 @@ Public Module util2
     End Enum
 
     Public Enum repeat_modes
+        notset = -1
         repeat_off = 0
         repeat_one = 1
         repeat_all = 2
     End Enum
 
     Public Enum shuffle_modes
+        notset = 0
         shuffled = 1
         ordered = 2
         sorted = 3

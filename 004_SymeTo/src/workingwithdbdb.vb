@@ -14,9 +14,9 @@ Public Class SerializeContainer
         <Xml.Serialization.XmlInclude(GetType(ScreenData))> _
         <Xml.Serialization.XmlInclude(GetType(QuaveRelData))> _
    Public Function GetIt() As SerializeSDBD
-        If objtype = SymeTo.MySerialObjectType.ScreenData Then Return CType(obj, ScreenData)
-        If objtype = SymeTo.MySerialObjectType.HSWidgetData Then Return CType(obj, HSWidgetData)
-        If objtype = SymeTo.MySerialObjectType.AppData Then Return CType(obj, QuaveRelData)
+        If objtype = MySerialObjectType.ScreenData Then Return CType(obj, ScreenData)
+        If objtype = MySerialObjectType.HSWidgetData Then Return CType(obj, HSWidgetData)
+        If objtype = MySerialObjectType.AppData Then Return CType(obj, QuaveRelData)
         Return Nothing
     End Function
 End Class

@@ -40,6 +40,7 @@ Partial Public Class HSButton
     End Enum
 
     Private Enum music_display_mode_values As Integer
+        MUSIC_NOTHING_SET = -1
         display_categories = 0
         display_genres = 1
         display_artists = 2

@@ -60,13 +60,13 @@ Partial Public Class HSButton
                         Util.SetImage(.BackImageFileSelected, myLabel.BackgroundImage)
 
                         Select Case Data.HS_Status_Type_Sel
-                            Case enumStatus_Type.eTxt
+                            Case StatusType.Status_Text
                                 myLabel.Text = GetStatus_Text(.Text, Selected)
-                            Case enumStatus_Type.eImage
+                            Case StatusType.Status_Image
                                 myImage = Nothing
                                 myImage = GetStatus_Image(myLabel.BackgroundImage, Selected, False)
                                 myLabel.BackgroundImage = myImage
-                            Case enumStatus_Type.eValue
+                            Case StatusType.Value
                                 myLabel.Text = GetStatus_ValueString(.Text, Selected)
                             Case Else
 
@@ -79,16 +79,16 @@ Partial Public Class HSButton
                         SetColor(.BackColor, myLabel.BackColor, Color.Gray)
                         Util.SetImage(.BackImageFile, myLabel.BackgroundImage)
                         Select Case Data.HS_Status_Type_DeSel
-                            Case enumStatus_Type.eTxt
+                            Case StatusType.Status_Text
                                 myLabel.Text = GetStatus_Text(.Text, Selected)
-                            Case enumStatus_Type.eImage
+                            Case StatusType.Status_Image
                                 myImage = Nothing
                                 ' MyName gets a single space when it is Nothing before the status
                                 ' image is looked up. This happens only in the released branch.
                                 If Data.MyName Is Nothing Then Data.MyName = " "
                                 myImage = GetStatus_Image(myLabel.BackgroundImage, Selected, False)
                                 myLabel.BackgroundImage = myImage
-                            Case enumStatus_Type.eValue
+                            Case StatusType.Value
                                 myLabel.Text = GetStatus_ValueString(.Text, Selected)
                         End Select
                     End If
@@ -138,7 +138,7 @@ Partial Public Class HSButton
 
                         SetColor(.BackColorSelected, myPictureBox.BackColor, Color.Gray)
                         Select Case Data.HS_Status_Type_Sel
-                            Case enumStatus_Type.eImage
+                            Case StatusType.Status_Image
                                 ' Failures while building the status image are swallowed, so the
                                 ' size and timer updates below still run.
                                 Try
@@ -193,7 +193,7 @@ Partial Public Class HSButton
                     Else
                         SetColor(.BackColor, myPictureBox.BackColor, Color.Gray)
                         Select Case Data.HS_Status_Type_DeSel
-                            Case enumStatus_Type.eImage
+                            Case StatusType.Status_Image
                                 Try
                                     If Data.HS_Status_Ref_DeSel > 0 Then
                                         Dim myImageFile As String = GetStatus_Image(myPictureBox.Image, Selected, True)

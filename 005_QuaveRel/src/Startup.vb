@@ -76,8 +76,8 @@ Public Class Startup
         Try
             ' The settings are converted to Integer here. A value that will not convert throws,
             ' and the method then leaves every form where it is.
-            newtop = get_Settings("LockTop", False, Boolean.FalseString)
-            newleft = get_Settings("LockLeft", False, Boolean.FalseString)
+            newtop = Settings("LockTop", False, Boolean.FalseString)
+            newleft = Settings("LockLeft", False, Boolean.FalseString)
         Catch ex As Exception
             Exit Sub
         End Try
@@ -102,7 +102,7 @@ Public Class Startup
     Private Sub tmrConnect_Elapse(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrConnect.Tick
         Dim r As String = ""
 
-        If get_Settings("LockPosition", Boolean.TrueString, Boolean.FalseString) Then
+        If Settings("LockPosition", Boolean.TrueString, Boolean.FalseString) Then
             LockScreenLocation()
         End If
 
@@ -594,7 +594,7 @@ Public Class Startup
                 ' even when -h then ends the program.
                 If ep <> -1 Then
                     SubProject = Command().Substring(ep + 3)
-                    set_Settings("LastProject", Boolean.FalseString, Boolean.FalseString, SubProject)
+                    Settings("LastProject", Boolean.FalseString, Boolean.FalseString) = SubProject
                 End If
                 ep = Command().IndexOf("-h")
                 If ep <> -1 Then
@@ -667,7 +667,7 @@ Public Class Startup
             End If
 
             ClearAll()
-            LoadConfigFromFile(get_Settings("LastProject", False, Boolean.FalseString), False)
+            LoadConfigFromFile(Settings("LastProject", False, Boolean.FalseString), False)
 
             ' A FontScaling of 0 is treated as unset and becomes 1.0.
             If AppData.FontScaling = 0 Then AppData.FontScaling = 1.0
@@ -694,7 +694,7 @@ Public Class Startup
                         LblStatus.Text = "BravoBex found at IP " & ServerLocation
                         Me.Refresh()
                         'save the ip address to the config file
-                        set_Settings("ServerLocation", Boolean.FalseString, Boolean.FalseString, ServerLocation)
+                        Settings("ServerLocation", Boolean.FalseString, Boolean.FalseString) = ServerLocation
                         Exit Do
                     End If
                 Loop While DateDiff(DateInterval.Second, s, Now) < 30
@@ -757,16 +757,16 @@ Public Class Startup
                 ' The splash is hidden only when Show_Screens found a main screen.
                 If OKToHide Then Me.Hide()
 
-                If get_Settings("HideMouse", False, Boolean.FalseString) Then Cursor.Hide()
+                If Settings("HideMouse", False, Boolean.FalseString) Then Cursor.Hide()
             Catch ex As Exception
             End Try
 
             'low priority things after this
 
             'check to see if we should show a warning the first time we run
-            If get_Settings("ExitWarn", True, Boolean.FalseString) = False Then
+            If Settings("ExitWarn", True, Boolean.FalseString) = False Then
                 MsgBox("To exit the client, click and hold the mouse for 2 seconds in the upper right hand corner of the screen.", MsgBoxStyle.Information)
-                set_Settings("ExitWarn", Boolean.FalseString, Boolean.FalseString, True)
+                Settings("ExitWarn", Boolean.FalseString, Boolean.FalseString) = True
             End If
 
             If Connected = False Then
@@ -873,7 +873,7 @@ Public Class Startup
             ' The setting is written only when the trimmed path actually changes.
             If RootPath.Trim <> n Then
                 RootPath = n
-                set_Settings("RootGraphicsPath", Boolean.FalseString, Boolean.FalseString, n)
+                Settings("RootGraphicsPath", Boolean.FalseString, Boolean.FalseString) = n
             End If
         End If
 
@@ -918,7 +918,7 @@ Public Class Startup
                     aScreenR.Show()
                     MainFound = True
                 Else
-                    If get_Settings("Add Titlebar", Boolean.TrueString, Boolean.FalseString) Or AddTitleBarOverride Then
+                    If Settings("Add Titlebar", Boolean.TrueString, Boolean.FalseString) Or AddTitleBarOverride Then
                         Get_ScreenFormReal(aScreen)
 
                     End If
