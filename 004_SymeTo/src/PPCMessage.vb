@@ -38,7 +38,11 @@ Public Class PPCMessage
         Dim path As String = System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName
         ' Takes one small icon (index 0) from this executable, requests no large icon, and keeps
         ' the handle for the object's lifetime.
-        ExtractIconEx(path, 0, 0, hIcon, 1)
+        Try
+            ExtractIconEx(path, 0, 0, hIcon, 1)
+        Catch ex As Exception
+            ' Not on a device: the bubble has no icon.
+        End Try
         _hIcon = hIcon
     End Sub
     Public Property ShowBubble() As Boolean

@@ -758,7 +758,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         Dim splash As String = pi & "\CustomSplash.bmp"
         ' A CustomSplash.bmp in the program folder overrides the built-in splash image.
         If File.Exists(splash) Then
-            Me.PictureBox1.Image = New Bitmap(splash)
+            Me.PictureBox1.Image = MyImageFromFile(splash)
         Else
             Me.PictureBox1.Image = GetEmbeddedImage("SymeTo.quaverel-ceclient-splash.jpg")
         End If
@@ -895,13 +895,20 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
 
         End Try
-        Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\GWE", "Animate", 0)
-        Call SetSystemMemoryDivision(1000)
+        Try
+            Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\GWE", "Animate", 0)
+            Call SetSystemMemoryDivision(1000)
+        Catch ex As Exception
+            ' Not on a device: no window animation setting or memory division to set.
+        End Try
         'InputConfig value of "0" defers handling of touchscreen events to the OS.
         'InputConfig value of "1" defers handling of touchscreen events to the app that registers and processes RIMs (raw input messages).
         'InputConfig value of "2" determines which method receives touchscreen events on a "per-message" basis in the OS Window Manager (default).
         'http://msdn2.microsoft.com/en-us/library/ms937595.aspx
-        Registry.SetValue("HKEY_LOCAL_MACHINE\ControlPanel", "InputConfig", 2)
+        Try
+            Registry.SetValue("HKEY_LOCAL_MACHINE\ControlPanel", "InputConfig", 2)
+        Catch ex As Exception
+        End Try
 
         If Not RootPathOK() Then
             ChangeRootPath_Real()
@@ -1069,8 +1076,12 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
             End If
             'Dimming only starts after the first screen has been shown.
 
-            RegisterForPowerNotifications()
-            ShowWindow(BackForm.Handle, 6)
+            Try
+                RegisterForPowerNotifications()
+                ShowWindow(BackForm.Handle, 6)
+            Catch ex As Exception
+                ' Not on a device: no power notifications, and the back form stays as it is.
+            End Try
             ' Timers and power notifications start only after the screens exist, because the timer
             ' handlers work on them.
             tmrDeviceChange.Interval = 250

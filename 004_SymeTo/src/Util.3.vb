@@ -198,7 +198,7 @@ Partial Module Util
             ' The marker file is created together with the folder when it is absent.
             If Not File.Exists(RootPath & "\SkinsFolder.txt") Then
                 Directory.CreateDirectory(RootPath)
-                File.CreateText(RootPath & "\Skinsfolder.txt")
+                File.CreateText(RootPath & "\SkinsFolder.txt").Close()
             End If
 
         Catch ex As Exception

@@ -648,7 +648,7 @@ Next_ButtonID:
                 ' name.
                 If imagecache.Contains(ImageFile) Then myImage = imagecache.Item(ImageFile)
                 If myImage Is Nothing Then
-                    myImage = New Bitmap(sPath)
+                    myImage = MyImageFromFile(sPath)
                     ' Collection.Add takes the item first and the key second. If Add throws, the
                     ' Catch still hands out the bitmap just built.
                     imagecache.Add(myImage, ImageFile)

@@ -30,8 +30,10 @@ Partial Module Util
                 fld.SetValue(mi, s.Trim.ToLower = "true")
             ElseIf fld.FieldType Is GetType(Date) Then
                 If s.Trim <> "" Then fld.SetValue(mi, Date.ParseExact(s.Trim, "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
-            ElseIf fld.FieldType Is GetType(Integer) Or fld.FieldType.IsEnum Then
-                fld.SetValue(mi, [Enum].ToObject(If(fld.FieldType.IsEnum, fld.FieldType, GetType(Integer)), CInt(Val(s))))
+            ElseIf fld.FieldType.IsEnum Then
+                fld.SetValue(mi, [Enum].ToObject(fld.FieldType, CInt(Val(s))))
+            ElseIf fld.FieldType Is GetType(Integer) Then
+                fld.SetValue(mi, CInt(Val(s)))
             End If
         Next
         Return mi

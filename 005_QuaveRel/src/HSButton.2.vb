@@ -4,52 +4,7 @@ Option Explicit On
 Partial Public Class HSButton
     Inherits Object
 
-    <NonSerialized()> Private ControlLabel As HSLabel
-    <NonSerialized()> Private ControlTrackBar As HSTrackBar
-    <NonSerialized()> Private ControlProgressBar As HSProgressBar
-    <NonSerialized()> Private ControlFrame As GroupBox
-    <NonSerialized()> Private ControlTextBox As HSTextBox
-    <NonSerialized()> Private ControlDropList As System.Windows.Forms.ComboBox
-    <NonSerialized()> Private ControlListBox As HSListBox
-    <NonSerialized()> Friend ControlGroup As HSPanel
 
-    ''' <summary>
-    ''' Set while a list selection is processed, so nested change events return at once.
-    ''' </summary>
-    Private bInListBoxChange As Boolean
-    ''' <summary>
-    ''' While set, list selections are ignored entirely.
-    ''' </summary>
-    Private bLockOutListBoxChange As Boolean
-    Private bInTextBoxChange As Boolean
-    ''' <summary>
-    ''' While set, text box changes are ignored entirely.
-    ''' </summary>
-    Private bLockOutTextBoxChange As Boolean
-    ''' <summary>
-    ''' The music level the list came from, recorded on each forward step.
-    ''' </summary>
-    Private BackTo As music_display_mode_values
-    ''' <summary>
-    ''' Holds a chosen name or an "All ..." sentinel; the matching Filter and TopIndex fields keep
-    ''' that level's filter and scroll position.
-    ''' </summary>
-    Private ListGenre As String
-    Private ListGenreFilter As String
-    Private ListGenreTopIndex As Integer
-    Private ListArtist As String
-    Private ListArtistFilter As String
-    Private ListArtistTopIndex As Integer
-    Private ListAlbum As String
-    Private ListAlbumFilter As String
-    Private ListAlbumTopIndex As Integer
-    Private ListPlaylist As String
-    Public device_display_mode As device_display_mode_values
-    Public ListLocation2 As String
-    Public ListLocation1 As String
-    Private ListDeviceRef As String
-    Private ListDeviceIndex As Integer
-    Private ListEventGroup As String
 
 #Region "Window Animations"
     ''' <summary>
@@ -474,10 +429,6 @@ Partial Public Class HSButton
 #End Region
 
     ''' <summary>
-    ''' While set, track bar changes send nothing and run no action.
-    ''' </summary>
-    Private bLockOutTrackBarChange As Boolean
-    ''' <summary>
     ''' Handles value changes for every widget type. All exceptions are swallowed; the text box path
     ''' logs them first.
     ''' </summary>
@@ -732,10 +683,6 @@ Partial Public Class HSButton
 
     End Sub
 
-    ''' <summary>
-    ''' The current music browsing level; a list selection advances it one step.
-    ''' </summary>
-    Private music_display_mode As music_display_mode_values
 
 
     ''' <summary>
@@ -922,17 +869,5 @@ Partial Public Class HSButton
         End Select
     End Sub
 
-    ''' <summary>
-    ''' The scroll position of the location1 list when a location1 item was chosen.
-    ''' </summary>
-    Private ListLocation1Index As Integer
 
-    ''' <summary>
-    ''' Events browsing goes from groups to the events in the chosen group.
-    ''' </summary>
-    Private events_display_mode As events_display_mode_values
-    ''' <summary>
-    ''' When set, label widgets scroll this browser's page in AdjustLevel.
-    ''' </summary>
-    Private BrowserObj As WebBrowser
 End Class

@@ -8,18 +8,8 @@ Imports System.Windows.Forms
 Imports System.Drawing
 
 Partial Public Class HSButton
-	Public Data As HSWidgetData
-    <NonSerialized()> Private ControlButton As HSLabel
-    <NonSerialized()> Private ControlPictureBox As HSImage
-    Private IsSelected As Boolean
 
-	Public MyParent As Object
-	Public SelectedImage As System.Drawing.Image
-	Public UnSelectedImage As System.Drawing.Image
-	Public SelectedImageURL As String
-	Public UnSelectedImageURL As String
 
-    Private WithEvents ImageUpdateTimer As System.Windows.Forms.Timer
 
 	''' <summary>
 	''' Applies the pressed (Selected = True) or released look from Data.wp_Button to the label. It
@@ -201,7 +191,7 @@ Partial Public Class HSButton
                                             ' GIF status images are loaded straight from file
                                             ' rather than prebuilt. Image.FromFile keeps the file
                                             ' open while the image is alive.
-                                            myPictureBox.Image = Image.FromFile(Util.GF(myImageFile))
+                                            myPictureBox.Image = Image.FromStream(IO.File.OpenRead(Util.GF(myImageFile)))
                                         Else
                                             NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, myPictureBox.Image)
                                         End If

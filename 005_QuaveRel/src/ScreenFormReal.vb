@@ -22,7 +22,7 @@ Public Class ScreenFormReal
         If dr = Windows.Forms.DialogResult.OK Then
             Dim errStr As String = ""
             Try
-                If c.NetConfigChanged() Then
+                If c.NetConfigChanged Then
                     'there were changes to the boss or HS options... reconnect to be safe
                     If NetUtil.Connected Then
                         'End session

@@ -181,7 +181,11 @@ Public Class Startup
                 End If
 
                 CheckReturnToMainScreen()
-                util2.BatteryPercent = System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent
+                Try
+                    util2.BatteryPercent = System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent
+                Catch ex As NotImplementedException
+                    ' Mono has no power status; the battery level stays as it was.
+                End Try
 
             Catch ex As Exception
                 ' The timer is still disabled here, so no tick runs until the user dismisses this
@@ -474,7 +478,7 @@ Public Class Startup
         ' A CustomSplash.bmp beside the executable replaces the embedded splash image.
         startuppath = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory) & "\CustomSplash.bmp"
         If My.Computer.FileSystem.FileExists(startuppath) Then
-            Me.BackgroundImage = New Bitmap(startuppath)
+            Me.BackgroundImage = MyImageFromFile(startuppath)
         Else
             Me.BackgroundImage = GetEmbeddedImage("QuaveRel.quaverel-client-WINsplash-.jpg")
         End If

@@ -39,7 +39,9 @@ Namespace OpenNETCF.Drawing.Imaging
     ''' <summary>Loads image files into IImage objects drawn with System.Drawing.</summary>
     Public Class ImagingFactoryClass : Implements ImagingFactory
         Public Sub CreateImageFromFile(ByVal filename As String, ByRef image As IImage) Implements ImagingFactory.CreateImageFromFile
-            image = New BitmapImage(New System.Drawing.Bitmap(filename))
+            Using s As New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                image = New BitmapImage(New System.Drawing.Bitmap(s))
+            End Using
         End Sub
 
         Private Class BitmapImage : Implements IImage
@@ -81,7 +83,9 @@ Namespace OpenNETCF.ToolHelp
         Public ReadOnly Property ExeFile() As String
             Get
                 Try
-                    For Each arg As String In System.IO.File.ReadAllText("/proc/" & proc.Id & "/cmdline").Split(ChrW(0))
+                    Dim args() As String = System.IO.File.ReadAllText("/proc/" & proc.Id & "/cmdline").Split(ChrW(0))
+                    If Not System.IO.Path.GetFileName(args(0)).StartsWith("mono") Then Return System.IO.Path.GetFileName(args(0))
+                    For Each arg As String In args
                         If arg.EndsWith(".exe", System.StringComparison.OrdinalIgnoreCase) Then Return System.IO.Path.GetFileName(arg)
                     Next
                 Catch ex As System.Exception
