@@ -168,6 +168,9 @@ Partial Module Util
                 Try
                     Filepath = CType(AudioPlayQueue.Dequeue(), String)
                     If Filepath.EndsWith(".mp3") Then
+                        ' The desktop client's Startup plays MP3 files (PlayAudio); the device
+                        ' client has no player for them.
+                        CObj(gStartup).PlayAudio(Filepath)
                     Else
                         Try
                             ' One player is created on first use and reused for later sounds.
