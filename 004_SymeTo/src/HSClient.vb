@@ -409,7 +409,7 @@ Public Class HSClient
                                 LineNo = CInt(Val(parts(6).Trim))
 
                                 Try
-                                    RaiseEvent CallerIDInfo(CIDNumber, CIDName, dir_FIRST, dir_LAST, dir_COMPANY, LineNo)
+                                    RaiseEvent CallerIDInfo(CIDNumber, CIDName, dir_LAST, dir_FIRST, dir_COMPANY, LineNo)
                                 Catch ex As Exception
 
                                 End Try

@@ -17,9 +17,9 @@ Public Class OpenXML
 
         Try
             OpenFileDialog1.Filter = "QuaveRel Design files (*.xml)|*.xml"
-            ' Preselect the last project, or Default.xml when the setting is blank.
+            ' Preselect the last project, or default.xml when the setting is blank.
             If Settings("LastProject", False, "False").Trim <> "" Then path = Settings("LastProject", False, "False")
-            If path.Trim = "" Then path = "Default.xml"
+            If path.Trim = "" Then path = "default.xml"
 
             'Blow away the screenCollection object
             'since it sometimes gets screwed up

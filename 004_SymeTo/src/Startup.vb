@@ -464,6 +464,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
             End If
             m.CloseTime = secs
             m.Message = sMsg
+            m.Show()
         Catch ex As Exception
 
         End Try
@@ -1217,7 +1218,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         Dim open1 As New OpenFileDialog
         Dim pi As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
 
-        RootPath = pi & "\skins"
+        RootPath = pi & "\Skins"
         Settings("RootGraphicsPath", False, "False") = RootPath
 
         MsgBox("root path set to " & RootPath)

@@ -59,7 +59,7 @@ Partial Module Util
 
         localFile = filename
         If localFile Is Nothing Then localFile = ""
-        If localFile.Trim = "" Then localFile = gEXEPath & "\Default.xml"
+        If localFile.Trim = "" Then localFile = gEXEPath & "\default.xml"
         ' A missing file returns before ScreenCollection is cleared, so the screens already loaded
         ' stay in place.
         If System.IO.File.Exists(localFile) = False Then Return False

@@ -28,13 +28,13 @@ Public Class OpenXML
         Try
             OpenFileDialog1.Filter = "QuaveRel Design files (*.xml)|*.xml"
 
-            ' A blank LastProject setting falls back to Default.xml as the proposed file name.
+            ' A blank LastProject setting falls back to default.xml as the proposed file name.
             If Settings("LastProject", False, "False").Trim <> "" Then
                 sFile = Settings("LastProject", False, "False")
             End If
 
             If sFile.Trim = "" Then
-                sFile = "Default.xml"
+                sFile = "default.xml"
             End If
 
 
