@@ -64,11 +64,6 @@ Partial Public Class HSLabel
         Catch ex As Exception
 
         End Try
-        Try
-            MyBase.Dispose()
-        Catch exc As Exception
-
-        End Try
     End Sub
 
     Public Property ControlType() As HSLabelType

@@ -67,7 +67,7 @@ Public Module NetUtil
                 Dim p As Control = TryCast(parent, Control)
                 If p IsNot Nothing Then
                     g.Clear(If(p.BackColor.A = 0, Color.Gray, p.BackColor))
-                    If p.BackgroundImage IsNot Nothing Then g.DrawImage(p.BackgroundImage, New Rectangle(0, 0, width, height), New Rectangle(left, top, width, height), GraphicsUnit.Pixel)
+                    If parent.BackgroundImage IsNot Nothing Then g.DrawImage(CType(parent.BackgroundImage, Image), New Rectangle(0, 0, width, height), New Rectangle(left, top, width, height), GraphicsUnit.Pixel)
                 End If
             Else
                 g.Clear(Color.FromArgb(backColor))

@@ -231,8 +231,8 @@ Partial Module Util
         End If
         Dim file As String = CStr(result)
         If file Is Nothing OrElse file.Trim = "" Then Return Nothing
-        If ReturnFilename Then Return file
         If Not file.ToLower.StartsWith("http") And Not IO.File.Exists(GF(file)) Then RetrieveImageFromFile(Nothing, file)
+        If ReturnFilename Then Return file
         Return LoadImage(GF(file))
     End Function
 
