@@ -1,0 +1,79 @@
+''' <summary>
+''' The stand-in BravoBex server (stubs/BravoBex) as a process of its own on a free port: its
+''' console takes the server's pushes, its output tells what it was asked.
+''' </summary>
+Public Class StandIn
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Private ReadOnly P As Process
+    Private ReadOnly Lines As New List(Of String)
+
+    Shared Sub New()
+        ' The clients keep their settings in the registry, which Mono keeps under HOME.
+        Environment.SetEnvironmentVariable("HOME", Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "panel-tests-" & Guid.NewGuid.ToString("N"))).FullName)
+    End Sub
+
+    Public Sub New()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BravoBex.exe") & """ " & Port) With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        P = Process.Start(psi)
+        AddHandler P.OutputDataReceived, Sub(s, e)
+                                             SyncLock Lines
+                                                 If e.Data IsNot Nothing Then Lines.Add(e.Data)
+                                             End SyncLock
+                                         End Sub
+        P.BeginOutputReadLine()
+        WaitFor("stand-in on")
+    End Sub
+
+    ''' <summary>
+    ''' Types a line on the server's console (BROADCAST, CLOSE, ...).
+    ''' </summary>
+    Public Sub Send(ByVal line As String)
+        P.StandardInput.WriteLine(line)
+    End Sub
+
+    ''' <summary>
+    ''' Waits, pumping the client, until the server's output has a line holding text; returns it.
+    ''' </summary>
+    Public Function WaitFor(ByVal text As String) As String
+        Dim found As String = Nothing
+        Pump.Until(Function()
+                       SyncLock Lines
+                           found = Lines.FirstOrDefault(Function(x) x.Contains(text))
+                       End SyncLock
+                       Return found IsNot Nothing
+                   End Function)
+        Return found
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not P.HasExited Then P.Kill()
+    End Sub
+End Class
+
+Public Module Pump
+    ''' <summary>
+    ''' What the clients' timers would do between two checks (their device-change ticks).
+    ''' </summary>
+    Public Tick As Action = Sub()
+                            End Sub
+
+    ''' <summary>
+    ''' Handles window messages and client ticks until cond holds; fails after 20 seconds.
+    ''' </summary>
+    Public Sub Until(ByVal cond As Func(Of Boolean))
+        Dim t0 = Now
+        Do Until cond()
+            If (Now - t0).TotalSeconds > 20 Then Throw New TimeoutException("condition not met")
+            Application.DoEvents()
+            Tick()
+            Thread.Sleep(20)
+        Loop
+    End Sub
+End Module
