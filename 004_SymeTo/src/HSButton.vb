@@ -200,7 +200,7 @@ Partial Public Class HSButton
                         Return ""
                     Else
                         If ControlDropList.SelectedIndex > -1 Then
-                            Return Data.wp_ListBox.SelectValue(ControlListBox.SelectedIndex)
+                            Return Data.wp_DropList.SelectValue(ControlDropList.SelectedIndex)
                         Else
                             Return Data.wp_DropList.Text
                         End If

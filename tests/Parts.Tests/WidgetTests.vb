@@ -1,0 +1,181 @@
+Imports QuaveRel
+
+''' <summary>
+''' The client's widgets (issue 6) in the desktop client against the stand-in: panel.xml's screens
+''' shown, then tapped, slid and chosen from.
+''' </summary>
+<Collection("clients")>
+Public Class WidgetTests
+    Private ReadOnly Server As StandIn
+
+    Public Sub New(ByVal s As StandIn)
+        Server = s
+        Connect(Server)
+        ShowPanel()
+    End Sub
+
+    Private Shared Function C(ByVal name As String, Optional ByVal screenName As String = "Main") As Control
+        Return Widget(name, screenName).RealControl
+    End Function
+
+    Private Shared Function Dev(ByVal ref As Integer) As DeviceInfo
+        Return CType(Util.HSDevices("K" & ref), DeviceInfo)
+    End Function
+
+    ''' <summary>
+    ''' A finger's press at (x, y), a slide to there, and its release.
+    ''' </summary>
+    Private Shared Sub Touch(ByVal c As Control, ByVal x As Integer, ByVal y As Integer)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+        For Each m As String In {"OnMouseDown", "OnMouseMove", "OnMouseUp"}
+            GetType(Control).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {e})
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Checks the widget's control is where its data puts it, on its screen or group panel, and
+    ''' shown; then the same for a group's members.
+    ''' </summary>
+    Private Shared Sub AssertPlaced(ByVal b As HSButton, ByVal parent As Control)
+        ' A single-line text box and a drop list take their font's height.
+        Dim wp As WidgetProps = CType(b.Data.wp, WidgetProps), c As Control = b.RealControl
+        Assert.Equal(New Rectangle(wp.Left, wp.Top, wp.Width, If(TypeOf c Is TextBox Or TypeOf c Is ComboBox, c.Height, wp.Height)), c.Bounds)
+        Assert.Same(parent, b.RealControl.Parent)
+        Assert.True(b.RealControl.Visible, b.Data.MyName)
+        If b.Data.WidgetType = widget_types.WidgetGroup Then
+            For Each m As HSButton In b.Data.wp_Group.WidgetCollection
+                AssertPlaced(m, b.RealControl)
+            Next
+        End If
+    End Sub
+
+    <Fact>
+    Public Sub LoadedScreen_ShowsEveryWidgetType_AtItsPlace_WithItsLookAndStatus()
+        Dim main As ScreenFormReal = Screen("Main")
+        Dim types As New HashSet(Of widget_types)
+        For Each b As HSButton In main.HSControls
+            AssertPlaced(b, main)
+            types.Add(b.Data.WidgetType)
+        Next
+        Assert.Equal(10, types.Count)
+        Assert.Equal(Color.SteelBlue.ToArgb, main.BackColor.ToArgb)
+        ' Text and colours.
+        Assert.Equal("Light On", C("LightOn").Text)
+        Assert.Equal(Color.Gray.ToArgb, C("LightOn").BackColor.ToArgb)
+        Assert.Equal(Color.Silver.ToArgb, C("LightStatus").BackColor.ToArgb)
+        Assert.Equal(Color.LightSteelBlue.ToArgb, C("FanFrame").BackColor.ToArgb)
+        Assert.Equal(Color.Khaki.ToArgb, C("FanGroup").BackColor.ToArgb)
+        ' Status from devices, as text, image and value.
+        Assert.Equal(Dev(12).Status.Status, C("LightStatus").Text)
+        Assert.NotNull(CType(C("LightImage"), HSImage).Image)
+        Assert.Equal(Dev(13).Value, CType(C("DimLevel"), HSProgressBar).Value)
+        Assert.Equal(Dev(13).Value, CType(C("Dimmer"), HSTrackBar).Value)
+        Assert.Equal(Dev(14).Status.Status, C("FanFrame").Text)
+        Assert.Equal(Dev(14).Status.Status, C("FanStatus").Text)
+        Dim fan As ComboBox = CType(C("FanSpeed"), ComboBox)
+        Assert.Equal({"Off", "Low", "Medium", "High"}, fan.Items.Cast(Of String))
+        Assert.Equal(Dev(14).Status.Status, fan.SelectedItem)
+        Assert.Equal({"All Locations", "First Floor", "Second Floor"}, CType(C("Devices"), HSListBox).items)
+        ' ... from the thermostat, the music player and RSS.
+        Assert.Equal("70", C("Temp").Text)
+        Assert.Equal(Util.GetMusicInfo("Music", 1).b03_Track_Stream_Title, C("Track").Text)
+        Assert.Equal("Sunny, 21 C", C("Weather").Text)
+    End Sub
+
+    <Fact>
+    Public Sub SlideChoiceAndGroupMemberTap_SetTheirDevices_AndTheWidgetsFollow()
+        Touch(C("Dimmer"), 90, 10)
+        Server.WaitFor("DEVICECONTROL 13|1|dimab|30|")
+        Pump.Until(Function() CType(C("DimLevel"), HSProgressBar).Value = 30)
+        CType(C("FanSpeed"), ComboBox).SelectedIndex = 2
+        Server.WaitFor("DEVICECONTROL 14|2||66|")
+        Pump.Until(Function() C("FanStatus").Text = "Medium")
+        Tap("FanHigh")
+        Server.WaitFor("DEVICECONTROL 14|2||100|")
+        Pump.Until(Function() C("FanStatus").Text = "High" AndAlso C("FanFrame").Text = "High" AndAlso CStr(CType(C("FanSpeed"), ComboBox).SelectedItem) = "High")
+    End Sub
+
+    <Fact>
+    Public Sub EventButton_TriggersItsEvent()
+        Tap("Event")
+        Server.WaitFor("TRIGGEREVENT 1|All Lights Off")
+    End Sub
+
+    <Fact>
+    Public Sub ScreenButtons_ChangeScreenAndBack_AndALockedScreenTakesOnlyItsPasscode()
+        Tap("GoSecond")
+        Assert.True(Screen("Second").Visible)
+        Assert.False(Screen("Main").Visible)
+        Tap("GoMain", "Second")
+        Assert.True(Screen("Main").Visible)
+        Assert.False(Screen("Second").Visible)
+        ' The passcode screen opens as a dialog; the keys type into its text box, OK closes it.
+        For Each keys As String() In {({"Key1", "OK"}), ({"Key1", "Key2", "OK"})}
+            Dim t As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler t.Tick, Sub()
+                                   If Not Screen("Passcode").Visible Then Exit Sub
+                                   t.Stop()
+                                   For Each k As String In keys
+                                       Tap(k, "Passcode")
+                                   Next
+                               End Sub
+            t.Start()
+            Tap("GoLocked")
+            Assert.False(Screen("Passcode").Visible)
+            Assert.Equal(keys.Length = 3, Screen("Locked").Visible)
+            Assert.Equal(keys.Length = 2, Screen("Main").Visible)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub HideAndDisableButtons_ActOnOtherWidgets()
+        Tap("Hide")
+        Assert.False(C("FanGroup").Visible)
+        Assert.False(C("FanStatus").Visible)
+        Assert.False(C("FanSpeed").Enabled)
+        Tap("Unhide")
+        Assert.True(C("FanGroup").Visible)
+        Assert.True(C("FanStatus").Visible)
+        Assert.True(C("FanSpeed").Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TextButtons_AppendAndClear_AndAScriptIsHandedTheTextAndTheChoice()
+        Tap("Append")
+        Tap("Append")
+        Assert.Equal("hihi", C("Note").Text)
+        Tap("Clear")
+        Assert.Equal("", C("Note").Text)
+        Tap("Append")
+        Dim fan As ComboBox = CType(C("FanSpeed"), ComboBox)
+        Tap("Script")
+        ' The stand-in logs the separators (Chr(4) between parameters, Chr(7) before a choice's value) as "~".
+        Server.WaitFor("RUNSCRIPT house_status.vb|Echo|hi~" & CStr(fan.SelectedItem) & "~" & Dev(14).Value & " ->")
+    End Sub
+
+    <Fact>
+    Public Sub MusicLibrary_BrowsesToATrackAndPlaysIt_AndNextMovesOn()
+        Tap("GoSecond")
+        Dim lib_ As HSListBox = CType(C("Library", "Second"), HSListBox)
+        Assert.Equal({"All Artists", "The Lanterns", "Ada Voss"}, lib_.items)
+        For Each row As String In {"The Lanterns", "First Glow", "River Road"}
+            Touch(lib_, 5, lib_.items.IndexOf(row) * (lib_.Font.Height + 8) + 5)
+        Next
+        Server.WaitFor("PLAYMUSIC Music|1|The Lanterns|First Glow||||||River Road")
+        Tap("Next", "Second")
+        Server.WaitFor("MUSICCOMMAND Music|1|7|")
+        ' The main screen shows the player's new track once it is back.
+        Tap("GoMain", "Second")
+        Pump.Until(Function() C("Track").Text = "Morning Light")
+    End Sub
+
+    <Fact>
+    Public Sub ThermostatButton_LowersTheCoolSetPoint_AndItsLabelFollows()
+        Tap("GoSecond")
+        Dim cool As Double = CType(CType(Util.HSThermostats("HVAC_0"), Thermostat).Sensors("K0"), ThermSensor).Current_CoolSet
+        Assert.Equal(cool.ToString, C("CoolSet", "Second").Text)
+        Tap("CoolDown", "Second")
+        Server.WaitFor("THERMOSTATCOMMAND HVAC|0|0|-1|" & (cool - 1))
+        Pump.Until(Function() C("CoolSet", "Second").Text = (cool - 1).ToString)
+    End Sub
+End Class
