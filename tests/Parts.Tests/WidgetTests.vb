@@ -11,6 +11,10 @@ Public Class WidgetTests
     Public Sub New(ByVal s As StandIn)
         Server = s
         Connect(Server)
+        ' The frame's picture, a skin file in the root folder.
+        Using b As New Bitmap(4, 4)
+            b.Save(Path.Combine(Util.RootPath, "wall.png"), Imaging.ImageFormat.Png)
+        End Using
         ShowPanel()
     End Sub
 
@@ -40,8 +44,8 @@ Public Class WidgetTests
         ' A single-line text box and a drop list take their font's height.
         Dim wp As WidgetProps = CType(b.Data.wp, WidgetProps), c As Control = b.RealControl
         Assert.Equal(New Rectangle(wp.Left, wp.Top, wp.Width, If(TypeOf c Is TextBox Or TypeOf c Is ComboBox, c.Height, wp.Height)), c.Bounds)
-        Assert.Same(parent, b.RealControl.Parent)
-        Assert.True(b.RealControl.Visible, b.Data.MyName)
+        Assert.Same(parent, c.Parent)
+        Assert.True(c.Visible, b.Data.MyName)
         If b.Data.WidgetType = widget_types.WidgetGroup Then
             For Each m As HSButton In b.Data.wp_Group.WidgetCollection
                 AssertPlaced(m, b.RealControl)
@@ -64,6 +68,7 @@ Public Class WidgetTests
         Assert.Equal(Color.Gray.ToArgb, C("LightOn").BackColor.ToArgb)
         Assert.Equal(Color.Silver.ToArgb, C("LightStatus").BackColor.ToArgb)
         Assert.Equal(Color.LightSteelBlue.ToArgb, C("FanFrame").BackColor.ToArgb)
+        Assert.NotNull(C("FanFrame").BackgroundImage)
         Assert.Equal(Color.Khaki.ToArgb, C("FanGroup").BackColor.ToArgb)
         ' Status from devices, as text, image and value.
         Assert.Equal(Dev(12).Status.Status, C("LightStatus").Text)
