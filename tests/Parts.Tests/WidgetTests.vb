@@ -72,7 +72,8 @@ Public Class WidgetTests
         Assert.Equal(Color.Khaki.ToArgb, C("FanGroup").BackColor.ToArgb)
         ' Status from devices, as text, image and value.
         Assert.Equal(Dev(12).Status.Status, C("LightStatus").Text)
-        Assert.NotNull(CType(C("LightImage"), HSImage).Image)
+        Dim pic As Bitmap = CType(NetUtil.LoadImage(Util.GF(Dev(12).Status.ImageFile)), Bitmap)
+        Assert.Equal(pic.GetPixel(4, 4), CType(CType(C("LightImage"), HSImage).Image, Bitmap).GetPixel(32, 32))
         Assert.Equal(Dev(13).Value, CType(C("DimLevel"), HSProgressBar).Value)
         Assert.Equal(Dev(13).Value, CType(C("Dimmer"), HSTrackBar).Value)
         Assert.Equal(Dev(14).Status.Status, C("FanFrame").Text)
@@ -80,6 +81,7 @@ Public Class WidgetTests
         Dim fan As ComboBox = CType(C("FanSpeed"), ComboBox)
         Assert.Equal({"Off", "Low", "Medium", "High"}, fan.Items.Cast(Of String))
         Assert.Equal(Dev(14).Status.Status, fan.SelectedItem)
+        Assert.Equal(Dev(15).Status.Status, C("DoorText").Text)
         Assert.Equal({"All Locations", "First Floor", "Second Floor"}, CType(C("Devices"), HSListBox).items)
         ' ... from the thermostat, the music player and RSS.
         Assert.Equal("70", C("Temp").Text)
