@@ -43,6 +43,7 @@ Public Class OpenXML
             OpenFileDialog1.ShowDialog()
 
             path = OpenFileDialog1.FileName
+            gStartup.CloseAllScreens()
             LoadConfigFromFile(path, False)
             ' OK is set only when LoadConfigFromFile returns without throwing. On error the form
             ' stays up with no result.

@@ -160,7 +160,7 @@ Partial Public Class ScreenFormReal
 
     Public Sub ScreenFormRealCMPopup()
 
-        Dim My_default As System.Drawing.Point = MousePosition
+        Dim My_default As System.Drawing.Point = PointToClient(MousePosition)
         Dim Tripped As Boolean = False
 
         If AppData Is Nothing Then Exit Sub

@@ -1372,6 +1372,8 @@ Screen.PrimaryScreen.Bounds.Height - Screen.PrimaryScreen.WorkingArea.Height
                 SWP.SWP_SHOWWINDOW)
 
             End If
+        Catch ex As DllNotFoundException
+            ' Not on a device: no taskbar to show.
         Catch
             MessageBox.Show("Could not show Start Bar.")
         End Try

@@ -15,10 +15,14 @@ Public Class StandIn
     End Sub
 
     Public Sub New()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Me.New(FreePort())
+    End Sub
+
+    ''' <summary>
+    ''' A stand-in on a port chosen beforehand (it announces itself on the LAN when it starts).
+    ''' </summary>
+    Friend Sub New(ByVal onPort As Integer)
+        Port = onPort
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BravoBex.exe") & """ " & Port) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         P = Process.Start(psi)
@@ -50,6 +54,22 @@ Public Class StandIn
                        Return found IsNot Nothing
                    End Function)
         Return found
+    End Function
+
+    ''' <summary>
+    ''' How many lines of the server's output so far hold text.
+    ''' </summary>
+    Public Function Count(ByVal text As String) As Integer
+        SyncLock Lines
+            Return Lines.Where(Function(x) x.Contains(text)).Count
+        End SyncLock
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
