@@ -124,19 +124,20 @@ Public Class SymeToTests
 
     <Fact>
     Public Sub NetConfig_ShowsTheSettings_SavesWhatIsTyped_AndReconnects()
+        Dim name = "panel-" & Guid.NewGuid.ToString("N").Substring(0, 8), shownPort As String = Nothing
         Util.Settings("ServerPort") = CStr(Server.Port)
+        Util.Settings("ServerLocation") = ""
         NetUtil.End_Client_Connection()
-        Dim shownPort As String = Nothing
         WhenShown(Of NetConfig)(Sub(f)
                                     shownPort = f.txtPort.Text
-                                    f.txtName.Text = "hall-panel"
+                                    f.txtName.Text = name
                                     f.txtLocation.Text = "127.0.0.1"
                                     f.butSave.PerformClick()
                                 End Sub)
         Util.MHandler_ClientConfig_Real()
         Assert.Equal(CStr(Server.Port), shownPort)
-        Assert.Equal({"hall-panel", "127.0.0.1"}, {Util.Settings("ClientName"), Util.Settings("ServerLocation")})
-        Server.WaitFor(":hall-panel:")
+        Assert.Equal({name, "127.0.0.1"}, {Util.Settings("ClientName"), Util.Settings("ServerLocation")})
+        Server.WaitFor(":" & name & ":")
         Assert.True(NetUtil.Connected)
     End Sub
 
