@@ -9,11 +9,6 @@ Public Class StandIn
     Private ReadOnly P As Process
     Private ReadOnly Lines As New List(Of String)
 
-    Shared Sub New()
-        ' The clients keep their settings in the registry, which Mono keeps under HOME.
-        Environment.SetEnvironmentVariable("HOME", Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "panel-tests-" & Guid.NewGuid.ToString("N"))).FullName)
-    End Sub
-
     Public Sub New()
         Me.New(FreePort())
     End Sub
