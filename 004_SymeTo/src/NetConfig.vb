@@ -6,10 +6,6 @@ Public Class NetConfig
     ''' Set when location, port, user or password differ on save. It is never cleared in this class.
     ''' </summary>
     Public NetConfigChanged As Boolean = False
-    Private Sub Startup_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Finalize()
-    End Sub
-
     Private Sub NetConfig_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
         Try
 
