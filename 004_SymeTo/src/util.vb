@@ -501,6 +501,9 @@ Partial Module Util
         End Try
 
         sf.Text = sf.ScreenData.ScreenTitle
+        ' The Add Titlebar setting or -t gives every screen a title bar; -n keeps them off the task bar.
+        If Settings("Add Titlebar", Boolean.TrueString, Boolean.FalseString) Or AddTitleBarOverride Then sf.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
+        If NoShowInTaskbarOverride Then sf.ShowInTaskbar = False
         SetScreenBacking(SC, sf)
 
         ' The background is built from the control list before the controls are added and drawn on
