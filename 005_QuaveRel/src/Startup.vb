@@ -538,7 +538,8 @@ Public Class Startup
         If UBound(aProcessList) > 0 Then
             For I = 0 To UBound(aProcessList)
                 Try
-                    If aProcessList(I).ProcessName.Trim.ToUpper = "QUAVEREL" Then
+                    ' Under Mono another copy is named after mono itself; its modules name QuaveRel.exe.
+                    If aProcessList(I).ProcessName.Trim.ToUpper = "QUAVEREL" OrElse aProcessList(I).Modules.Cast(Of ProcessModule).Any(Function(m) m.ModuleName.ToUpper = "QUAVEREL.EXE") Then
                         HSProcessCnt += 1
                         If HSProcessCnt = 2 Then    ' more then one instance of this program detected
                             Return True
