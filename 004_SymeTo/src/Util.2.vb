@@ -300,8 +300,8 @@ Partial Module Util
                     ' Any exception while restoring ends the method here. The built-in default is
                     ' only tried when the restored file fails to deserialize.
                     Try
-                        File.Copy(fname, fname + ".bad")
-                        File.Copy(fname + ".last", fname)
+                        File.Copy(fname, fname + ".bad", True)
+                        File.Copy(fname + ".last", fname, True)
                         If DeSerialize_Screens(fname) = True Then
                             Settings(cLastProj, False, "False") = fname
                             If ShowScreens Then

@@ -277,6 +277,9 @@ Partial Module Util
             MsgBox("Deserialize general exception(end) " & localFile & "" & ExceptionStr & " := " & ExceptionDataStr)
             gStartup.BackFormMessage("Desrialize Error: Deserialize general exception(end) " & ExceptionStr & " := " & ExceptionDataStr)
             Return False
+        Finally
+            ' A failed load must not keep the file open: the .last fallback copies over it.
+            screenReader.Close()
         End Try
 
         Try
