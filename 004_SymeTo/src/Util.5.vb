@@ -90,6 +90,9 @@ Partial Module Util
                 ctl.ControlType = CType(CInt(c(1)), CAPIControlType)
                 ctl.ControlValue = c(2)
                 ctl.ControlData = c(3)
+                ' The callers send and show a status control's ControlValue as the status and its
+                ' ControlData as the value (ControlDevice, the device list): its label and value.
+                If ctl.ControlType = CAPIControlType.Status Then ctl.ControlValue = c(0) : ctl.ControlData = c(2)
                 dv.Control.Add(ctl)
             Next
             HSDevices("K" & dv.ref.ToString) = dv
