@@ -251,7 +251,7 @@ Partial Module Util
 
     ''' <summary>
     ''' An RSS item's value, row by row, kept until RSSDATACHANGE changes it; "no row" past the
-    ''' last row.
+    ''' last row. The text for every status type: the RSS list asks for Value and splits it.
     ''' </summary>
     Public Function Get_RSSData_StatusItem_to_Object(ByVal url As String, ByVal table As String, ByVal item As String, ByVal row As Integer, ByVal st As StatusType, ByVal user As String, ByVal pass As String) As Object
         Dim key As String = RSSKey(url, table, item) & row.ToString
@@ -262,7 +262,6 @@ Partial Module Util
             If value.StartsWith("ERROR") Then Return Nothing
             RSSData(key) = value
         End If
-        If st = StatusType.Value Then Return Val(value)
         Return value
     End Function
 
