@@ -208,15 +208,16 @@ Partial Public Class HSButton
 
     ''' <summary>
     ''' A row the user tapped: stored as the list's choice, handled by Process_ListBox (through
-    ''' MeValueChange), then the change actions run; a browsing list (negative ref) then shows the
-    ''' level it moved to.
+    ''' MeValueChange), then the change actions run; a browsing list (music selector, devices,
+    ''' events) then shows the level it moved to. Other lists keep the choice for the actions that
+    ''' read it (play or add the selection), as a redraw selects the row of the status.
     ''' </summary>
     Private Sub ListBoxChange(ByVal sender As Object, ByVal e As EventArgs)
         LastPress = Now
         Data.wp_ListBox.SelectedIndex = ControlListBox.SelectedIndex
         MeValueChange(sender, e)
         HandleAction(True, True)
-        If Data.HS_Status_Ref_DeSel < 0 Then Selected = False
+        If Data.HS_Status_Ref_DeSel = Music_Control.Control_PL_Selector Or Data.HS_Status_Ref_DeSel <= DeviceControlAssoc Then Selected = False
     End Sub
 
     ''' <summary>
