@@ -56,7 +56,8 @@ Public Class OpenXML
             OpenFileDialog1.ShowDialog()
 
             sFile = OpenFileDialog1.FileName
-
+            ' The old project's forms go as well, else Show_Screens would show them again by title.
+            gStartup.CloseAllScreens()
             LoadConfigFromFile(sFile, False)
 
 

@@ -48,7 +48,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub EventAndScriptButtons_RunOnTheServer()
-        Dim script As HSWidgetData = B("Script", 58, 0)
+        Dim script As HSWidgetData = B("EchoScript", 58, 0)
         script.Actions_Active(0).ActString = "house_status.vb"
         script.Actions_Active(0).ActScriptProc = "Echo"
         ShowWith(script)
@@ -59,7 +59,7 @@ Public Class ConnectionTests
         Server.WaitFor("TRIGGEREVENT 1|All Lights Off -> OK")
         Pump.Until(Function() Text("LightStatus") = "Off")
         Widget("Note").RealControl.Text = "hi"
-        Tap("Script")
+        Tap("EchoScript")
         Server.WaitFor("RUNSCRIPT house_status.vb|Echo|hi -> You said: hi")
     End Sub
 

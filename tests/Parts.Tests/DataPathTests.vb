@@ -15,7 +15,7 @@ Public Class DataPathTests
     <Fact>
     Public Sub MusicWidgets_ShowStateTrackAndVolume_AndTheirActionsReachThePlayer()
         ShowWith(W("State", -205), W("Volume", -220), W("Vol", -220, widget_types.HS_TrackBar),
-                 B("VolUp", 142, 9), B("Next", 138, 7), B("Shuffle", 116, 13), B("Repeat", 124, 14))
+                 B("VolUp", 142, 9), B("Next", 138, 7), B("Shuffle", 118, 13), B("Repeat", 126, 14))
         Util.MusicCommand("Music", 1, 2, "")
         Pump.Until(Function() Text("State") = "stopped")
         Assert.Equal(Util.GetMusicInfo("Music", 1).b03_Track_Stream_Title, Text("Track"))
@@ -29,9 +29,9 @@ Public Class DataPathTests
         Tap("Next")
         Pump.Until(Function() Text("Track") <> before)
         Tap("Shuffle")
-        Server.WaitFor("MUSICCOMMAND Music|1|13|1 -> OK")
+        Server.WaitFor("MUSICCOMMAND Music|1|13|2 -> OK")
         Tap("Repeat")
-        Server.WaitFor("MUSICCOMMAND Music|1|14|2 -> OK")
+        Server.WaitFor("MUSICCOMMAND Music|1|14|0 -> OK")
     End Sub
 
     <Fact>
@@ -90,7 +90,7 @@ Public Class DataPathTests
         Dim list As HSWidgetData = W("Feed", -500, widget_types.HS_ListBox)
         list.RSSURLDeSel = "http://127.0.0.1/weather.rss" : list.RSSTableDeSel = "channel" : list.RSSItemDeSel = "title"
         ShowWith(list)
-        For Each v As String In {"Sunny, 21 C", "Rain, 12 C"}
+        For Each v As String In {"Rain, 12 C", "Sunny, 21 C"}
             Server.Send("RSSDATACHANGE http://127.0.0.1/weather.rss|channel|title|" & v)
             Pump.Until(Function() Text("Weather") = v And Items("Feed").SequenceEqual({v}))
         Next
@@ -109,8 +109,6 @@ Public MustInherit Class ClientTestBase
     Protected Sub New(ByVal s As StandIn)
         Server = s
         Connect(s)
-        Util.gStartup.Handle.ToInt32()
-        Util.gStartup.tmrConnect.Enabled = False
     End Sub
 
     ''' <summary>

@@ -12,8 +12,11 @@ Public Module QuaveRelClient
     ''' </summary>
     Public Sub Connect(ByVal server As StandIn)
         Pump.Tick = AddressOf Util.Device_Change_Proc
+        server.Skip()
         If Util.CheckServer() AndAlso Util.ServerPort = server.Port Then Exit Sub
-        If Util.gStartup Is Nothing Then Util.gStartup = New Startup()
+        ' The start form's window carries the server's pushes over to the test's thread, as in the program.
+        If Util.gStartup Is Nothing Then Dim h = New Startup().Handle
+        Util.gStartup.tmrConnect.Enabled = False
         Util.InitVars()
         Util.RootPath = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "skins-" & Guid.NewGuid.ToString("N"))).FullName
         Util.ServerLocation = "127.0.0.1"

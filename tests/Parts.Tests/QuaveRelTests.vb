@@ -17,6 +17,7 @@ Public Class QuaveRelTests
 
     Public Sub New(ByVal s As StandIn, ByVal x As XDisplay)
         Server = s
+        Server.Skip()
         Me.X = x
     End Sub
 
@@ -81,15 +82,17 @@ Public Class QuaveRelTests
     End Function
 
     Private Function WaitWin(ByVal name As String, Optional ByVal inside As String = "", Optional ByVal mapped As Boolean = True) As Rectangle
-        Dim r As Rectangle? = Nothing
+        Dim r, last As Rectangle?
+        ' A new window is 1x1 at 0,0 until it is placed: wait until it stays where it is.
         Wait(Function()
+                 last = r
                  r = Win(name, inside, mapped)
-                 Return r.HasValue
+                 Return r.HasValue AndAlso r.Value.Width > 1 AndAlso r.Equals(last)
              End Function)
         Return r.Value
     End Function
 
-    Private Sub Click(ByVal r As Rectangle, Optional ByVal dx As Integer = -1, Optional ByVal dy As Integer = 5, Optional ByVal how As String = "click 1")
+    Private Sub Click(ByVal r As Rectangle, Optional ByVal dx As Integer = -1, Optional ByVal dy As Integer = 5, Optional ByVal how As String = "sleep 0.3 click 1")
         Run("xdotool", $"mousemove {r.X + If(dx < 0, r.Width \ 2, dx)} {r.Y + dy} {how}")
     End Sub
 
@@ -112,7 +115,7 @@ Public Class QuaveRelTests
         Start("-t -n -a 127.0.0.1 -p " & proj)
         WaitWin("QuaveRel Starting...", mapped:=False)
         Server.WaitFor(":" & Name & ":")
-        WaitWin("Paper Boats", "Main")
+        WaitWin("70", "Main")
         Wait(Function() Not Win("QuaveRel Starting...").HasValue)
         Dim hints = Run("xprop", "-name Main _MOTIF_WM_HINTS _NET_WM_STATE")
         Assert.Matches("_MOTIF_WM_HINTS\S* = \w+, \w+, 0x[1-9a-f]", hints)
@@ -186,6 +189,18 @@ Public Class QuaveRelTests
         Run("xdotool", "key Return")
         WaitWin("Light On", "Main")
         Wait(Function() Setting("LastProject") = proj)
+        ' Open from the screen's menu: the other project's Main takes the place of the old one.
+        Dim other = Path.Combine(Home, "other.xml")
+        File.WriteAllText(other, File.ReadAllText(proj).Replace(">Light On<", ">Lamp On<"))
+        Dim main = WaitWin("Main")
+        Click(main, main.Width - 5)
+        Click(WaitWin("Menu PopUp"), 40, 12 + 19)
+        Click(WaitWin("Open Screen Configuration...", "OpenXML"))
+        Click(WaitWin("p.xml", "Open"))
+        Run("xdotool", "key ctrl+a type " & other)
+        Run("xdotool", "key Return")
+        WaitWin("Lamp On", "Main")
+        Assert.False(Win("Light On", "Main").HasValue)
     End Sub
 
     <Fact>
@@ -220,7 +235,7 @@ Public Class QuaveRelTests
         Seed("LastProject=" & CopyPanel())
         p = Start()
         WaitWin("Light On", "Main")
-        Click(WaitWin("Main"), WaitWin("Main").Width - 5, 5, "mousedown 1 sleep 2 mouseup 1")
+        Click(WaitWin("Main"), WaitWin("Main").Width - 5, 5, "sleep 0.3 mousedown 1 sleep 2 mouseup 1")
         Click(WaitWin("Menu PopUp"), 40, 12)
         Ended(p)
         ' A button whose action is Application_Exit (81).

@@ -8,6 +8,7 @@ Public Class StandIn
     Public ReadOnly Port As Integer
     Private ReadOnly P As Process
     Private ReadOnly Lines As New List(Of String)
+    Private Seen As Integer
 
     Public Sub New()
         Me.New(FreePort())
@@ -38,18 +39,29 @@ Public Class StandIn
     End Sub
 
     ''' <summary>
-    ''' Waits, pumping the client, until the server's output has a line holding text; returns it.
+    ''' Waits, pumping the client, until a line of the server's output after those already waited
+    ''' for (or skipped) holds text; returns it.
     ''' </summary>
     Public Function WaitFor(ByVal text As String) As String
         Dim found As String = Nothing
         Pump.Until(Function()
                        SyncLock Lines
-                           found = Lines.FirstOrDefault(Function(x) x.Contains(text))
+                           Dim i = Lines.FindIndex(Seen, Function(x) x.Contains(text))
+                           If i >= 0 Then found = Lines(i) : Seen = i + 1
                        End SyncLock
                        Return found IsNot Nothing
                    End Function)
         Return found
     End Function
+
+    ''' <summary>
+    ''' Leaves the output so far to earlier tests.
+    ''' </summary>
+    Public Sub Skip()
+        SyncLock Lines
+            Seen = Lines.Count
+        End SyncLock
+    End Sub
 
     ''' <summary>
     ''' How many lines of the server's output so far hold text.

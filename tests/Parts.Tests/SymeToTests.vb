@@ -6,10 +6,19 @@ Imports SymeTo
 ''' </summary>
 <Collection("clients")>
 Public Class SymeToTests
+    Implements IClassFixture(Of SymeToTests.OwnStandIn)
     Private ReadOnly Server As StandIn
 
-    Public Sub New(ByVal s As StandIn)
+    ''' <summary>
+    ''' A stand-in of this client's own: the pushes its tests make reach no other client.
+    ''' </summary>
+    Public Class OwnStandIn
+        Inherits StandIn
+    End Class
+
+    Public Sub New(ByVal s As OwnStandIn)
         Server = s
+        Server.Skip()
         Pump.Tick = AddressOf Util.Device_Change_Proc
         If Util.CheckServer() AndAlso Util.ServerPort = s.Port Then Exit Sub
         ' The start form's window carries the server's pushes over to this thread, as in the program.
