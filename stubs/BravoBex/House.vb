@@ -126,8 +126,8 @@ Class House
     ' Console: "ref value [status]" sets the device by hand; returns the push.
     Function DeviceByHand(rest As String) As String
         Dim w = rest.Split(New Char() {" "c}, 3, StringSplitOptions.RemoveEmptyEntries)
-        If w.Length < 2 OrElse FindDevice(w(0)) Is Nothing Then Throw New ArgumentException("usage: DEVICECHANGE ref value [status], ref of a device")
-        Dim d = FindDevice(w(0))
+        Dim d = If(w.Length < 2, Nothing, FindDevice(w(0)))
+        If d Is Nothing Then Throw New ArgumentException("usage: DEVICECHANGE ref value [status], ref of a device")
         d.Value = Val(w(1))
         If w.Length > 2 Then d.Status = w(2)
         Return DeviceChange(d)

@@ -13,7 +13,6 @@ Public Class QuaveRelTests
     Private ReadOnly Started As New List(Of Process)
     Private ReadOnly Name As String = "qr" & Guid.NewGuid.ToString("N").Substring(0, 8)
     Private ReadOnly Home As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Name)).FullName
-    Private ReadOnly Values As String = Path.Combine(Home, ".mono/registry/CurrentUser/software/bravobex technologies llc/quaverel/values.xml")
 
     Public Sub New(ByVal s As StandIn, ByVal x As XDisplay)
         Server = s
@@ -30,13 +29,11 @@ Public Class QuaveRelTests
         For Each c In changes
             s(c.Split("="c)(0)) = c.Substring(c.IndexOf("="c) + 1)
         Next
-        Directory.CreateDirectory(Path.GetDirectoryName(Values))
-        File.WriteAllText(Values, "<values>" & String.Concat(s.Where(Function(e) e.Value <> "").Select(Function(e) $"<value name=""{e.Key}"" type=""string"">{e.Value}</value>")) & "</values>")
+        ClientRegistry.Write(Home, s.Where(Function(e) e.Value <> ""))
     End Sub
 
     Private Function Setting(ByVal key As String) As String
-        Dim m = Text.RegularExpressions.Regex.Match(If(File.Exists(Values), File.ReadAllText(Values), ""), "name=""" & key & """\s+type=""string"">([^<]*)<")
-        Return If(m.Success, m.Groups(1).Value, Nothing)
+        Return ClientRegistry.Read(Home, key)
     End Function
 
     Private Function CopyPanel() As String

@@ -71,11 +71,9 @@ Public Class SymeToTests
 
     ' Starts SymeTo.exe as a user would, HOME at a new folder whose registry holds the settings.
     Private Shared Function Run(ByVal home As String, ByVal port As Integer, ByVal location As String) As Process
-        Dim key = Path.Combine(home, ".mono/registry/CurrentUser/software/bravobex technologies llc/quaverel")
         Dim v As New Dictionary(Of String, String) From {{"ClientName", "panel"}, {"ServerLocation", location}, {"ServerPort", CStr(port)},
             {"ServerUser", "default"}, {"ServerPass", "default"}, {"LastProject", Own(">Light On<", ">SymeTo On<")}}
-        Directory.CreateDirectory(key)
-        File.WriteAllText(Path.Combine(key, "values.xml"), "<values>" & String.Concat(v.Select(Function(kv) $"<value name=""{kv.Key}"" type=""string"">{kv.Value}</value>")) & "</values>")
+        ClientRegistry.Write(home, v)
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SymeTo.exe") & """") With {.UseShellExecute = False}
         psi.EnvironmentVariables("HOME") = home
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -86,12 +84,6 @@ Public Class SymeToTests
     Private Shared Sub Shows(ByVal name As String)
         Pump.Until(Function() Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}).StandardOutput.ReadToEnd.Contains("""" & name & """"))
     End Sub
-
-    Private Shared Function Saved(ByVal home As String, ByVal name As String) As String
-        Dim d As New Xml.XmlDocument
-        d.Load(Path.Combine(home, ".mono/registry/CurrentUser/software/bravobex technologies llc/quaverel/values.xml"))
-        Return d.SelectSingleNode("/values/value[@name='" & name & "']")?.InnerText
-    End Function
 
     <Fact>
     Public Sub Start_FindsTheServerOnTheLan_ConnectsLoadsAndShowsTheProject()
@@ -105,8 +97,8 @@ Public Class SymeToTests
                     s.WaitFor("GETRSSDATA")
                     Shows("SymeTo On")
                 End Using
-                Pump.Until(Function() Saved(home, "ServerLocation") = "127.0.0.1")
-                Assert.Equal(skins, Saved(home, "RootGraphicsPath"))
+                Pump.Until(Function() ClientRegistry.Read(home, "ServerLocation") = "127.0.0.1")
+                Assert.Equal(skins, ClientRegistry.Read(home, "RootGraphicsPath"))
                 Assert.True(File.Exists(skins & "\SkinsFolder.txt"))
             Finally
                 If Not p.HasExited Then p.Kill()
