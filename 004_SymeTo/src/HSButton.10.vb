@@ -286,7 +286,11 @@ Partial Public Class HSButton
     ''' True when the device has a control of the Values kind.
     ''' </summary>
     Private Function HasValues(ByVal c As List(Of CAPIControl)) As Boolean
-        Return c IsNot Nothing AndAlso c.Exists(Function(x) x.ControlType = CAPIControlType.Values)
+        If c Is Nothing Then Return False
+        For Each x As CAPIControl In c
+            If x.ControlType = CAPIControlType.Values Then Return True
+        Next
+        Return False
     End Function
 
     ''' <summary>

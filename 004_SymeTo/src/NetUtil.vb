@@ -64,9 +64,13 @@ Public Module NetUtil
         Dim bmp As New Bitmap(width, height)
         Using g As Graphics = Graphics.FromImage(bmp)
             If backColor = 0 Or backColor = Color.Transparent.ToArgb Then
-                Dim p As Control = TryCast(parent, Control)
-                If p IsNot Nothing Then
-                    g.Clear(If(p.BackColor.A = 0, Color.Gray, p.BackColor))
+                If TypeOf parent Is Control Then
+                    Dim p As Control = CType(parent, Control)
+                    If p.BackColor.A = 0 Then
+                        g.Clear(Color.Gray)
+                    Else
+                        g.Clear(p.BackColor)
+                    End If
                     If parent.BackgroundImage IsNot Nothing Then g.DrawImage(CType(parent.BackgroundImage, Image), New Rectangle(0, 0, width, height), New Rectangle(left, top, width, height), GraphicsUnit.Pixel)
                 End If
             Else

@@ -23,7 +23,7 @@ Partial Module Util
     ''' </summary>
     Friend Function ServerRequest(ByVal cmd As String, ByVal ParamArray params() As Object) As String
         If MyHSClient Is Nothing Or Not Connected Then Return Nothing
-        Dim id As Integer = MyHSClient.ServerCmd(HSClient.ServerCommand.COMMAND, cmd, Join(Array.ConvertAll(params, Function(p) CStr(p)), "|"))
+        Dim id As Integer = MyHSClient.ServerCmd(HSClient.ServerCommand.COMMAND, cmd, Join(params, "|"))
         If id = 0 Then Return Nothing
         Dim resp As String = MyHSClient.GetResponse(id)
         If resp = "WFR Timeout" Then Return Nothing
@@ -266,7 +266,8 @@ Partial Module Util
             If resp Is Nothing Then Exit Sub
             Try
                 Dim bytes() As Byte = Convert.FromBase64String(resp)
-                Dim dest As String = RootPath & "\cache" & If(name.StartsWith("\"), "", "\") & name
+                Dim dest As String = RootPath & "\cache\" & name
+                If name.StartsWith("\") Then dest = RootPath & "\cache" & name
                 Directory.CreateDirectory(Path.GetDirectoryName(dest))
                 IO.File.WriteAllBytes(dest, bytes)
             Catch ex As Exception

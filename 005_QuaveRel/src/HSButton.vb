@@ -189,8 +189,8 @@ Partial Public Class HSButton
                                         Dim myImageFile As String = GetStatus_Image(myPictureBox.Image, Selected, True)
                                         If myImageFile.ToLower.EndsWith(".gif") Then
                                             ' GIF status images are loaded straight from file
-                                            ' rather than prebuilt. Image.FromFile keeps the file
-                                            ' open while the image is alive.
+                                            ' rather than prebuilt, through a stream of the file
+                                            ' that stays open for the animation.
                                             myPictureBox.Image = Image.FromStream(IO.File.OpenRead(Util.GF(myImageFile)))
                                         Else
                                             NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, myPictureBox.Image)

@@ -538,8 +538,14 @@ Public Class Startup
         If UBound(aProcessList) > 0 Then
             For I = 0 To UBound(aProcessList)
                 Try
+                    Dim isCopy As Boolean = aProcessList(I).ProcessName.Trim.ToUpper = "QUAVEREL"
                     ' Under Mono another copy is named after mono itself; its modules name QuaveRel.exe.
-                    If aProcessList(I).ProcessName.Trim.ToUpper = "QUAVEREL" OrElse aProcessList(I).Modules.Cast(Of ProcessModule).Any(Function(m) m.ModuleName.ToUpper = "QUAVEREL.EXE") Then
+                    If Not isCopy Then
+                        For Each m As ProcessModule In aProcessList(I).Modules
+                            If m.ModuleName.ToUpper = "QUAVEREL.EXE" Then isCopy = True
+                        Next
+                    End If
+                    If isCopy Then
                         HSProcessCnt += 1
                         If HSProcessCnt = 2 Then    ' more then one instance of this program detected
                             Return True

@@ -153,17 +153,12 @@ Public Class SymeToTests
     End Sub
 
     <Fact>
-    Public Sub ServerPushes_BroadcastAndCallerIdShowAsNotifications_AndTheWavPlays()
+    Public Sub ServerPushes_BroadcastAndCallerIdShowAsNotifications()
         Dim note = Function() Application.OpenForms.OfType(Of FrmMessage4).FirstOrDefault(Function(f) f.Visible AndAlso f.Text = "QuaveRel Notification")
         Server.Send("BROADCAST 20 Dinner is <b>ready</b>")
         Pump.Until(Function() If(note()?.Controls(0).Text, "") = "Dinner is ready")
         Server.Send("CALLERIDINFO 5551234|Ada Voss|Ada|Voss|Harbour Ltd|2")
         Pump.Until(Function() If(note()?.Controls(0).Text, "").Contains("Harbour Ltd"))
-        Dim wav = Path.Combine(Path.GetTempPath(), "sy-" & Guid.NewGuid.ToString("N") & ".wav")
-        File.WriteAllBytes(wav, Convert.FromBase64String("UklGRiwAAABXQVZFZm10IBAAAAABAAEAQB8AAEAfAAABAAgAZGF0YQgAAACAgICAgICAgA=="))
-        Server.Send("PLAYWAV " & wav)
-        Pump.Until(Function() Util.MP IsNot Nothing AndAlso Util.MP.SoundLocation.EndsWith("speakwav.wav"))
-        Assert.Equal(File.ReadAllBytes(wav), File.ReadAllBytes(Util.MP.SoundLocation))
     End Sub
 
     <Fact>

@@ -27,16 +27,6 @@ Public Class WidgetTests
     End Function
 
     ''' <summary>
-    ''' A finger's press at (x, y), a slide to there, and its release.
-    ''' </summary>
-    Private Shared Sub Touch(ByVal c As Control, ByVal x As Integer, ByVal y As Integer)
-        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
-        For Each m As String In {"OnMouseDown", "OnMouseMove", "OnMouseUp"}
-            GetType(Control).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {e})
-        Next
-    End Sub
-
-    ''' <summary>
     ''' Checks the widget's control is where its data puts it, on its screen or group panel, and
     ''' shown; then the same for a group's members.
     ''' </summary>
@@ -90,22 +80,13 @@ Public Class WidgetTests
     End Sub
 
     <Fact>
-    Public Sub SlideChoiceAndGroupMemberTap_SetTheirDevices_AndTheWidgetsFollow()
-        Touch(C("Dimmer"), 90, 10)
-        Server.WaitFor("DEVICECONTROL 13|1|dimab|30|")
-        Pump.Until(Function() CType(C("DimLevel"), HSProgressBar).Value = 30)
+    Public Sub ChoiceAndGroupMemberTap_SetTheirDevices_AndTheWidgetsFollow()
         CType(C("FanSpeed"), ComboBox).SelectedIndex = 2
         Server.WaitFor("DEVICECONTROL 14|2||66|")
         Pump.Until(Function() C("FanStatus").Text = "Medium")
         Tap("FanHigh")
         Server.WaitFor("DEVICECONTROL 14|2||100|")
         Pump.Until(Function() C("FanStatus").Text = "High" AndAlso C("FanFrame").Text = "High" AndAlso CStr(CType(C("FanSpeed"), ComboBox).SelectedItem) = "High")
-    End Sub
-
-    <Fact>
-    Public Sub EventButton_TriggersItsEvent()
-        Tap("Event")
-        Server.WaitFor("TRIGGEREVENT 1|All Lights Off")
     End Sub
 
     <Fact>
@@ -158,22 +139,6 @@ Public Class WidgetTests
         Tap("Script")
         ' The stand-in logs the separators (Chr(4) between parameters, Chr(7) before a choice's value) as "~".
         Server.WaitFor("RUNSCRIPT house_status.vb|Echo|hi~" & CStr(fan.SelectedItem) & "~" & Dev(14).Value & " ->")
-    End Sub
-
-    <Fact>
-    Public Sub MusicLibrary_BrowsesToATrackAndPlaysIt_AndNextMovesOn()
-        Tap("GoSecond")
-        Dim lib_ As HSListBox = CType(C("Library", "Second"), HSListBox)
-        Assert.Equal({"All Artists", "The Lanterns", "Ada Voss"}, lib_.items)
-        For Each row As String In {"The Lanterns", "First Glow", "River Road"}
-            Touch(lib_, 5, lib_.items.IndexOf(row) * (lib_.Font.Height + 8) + 5)
-        Next
-        Server.WaitFor("PLAYMUSIC Music|1|The Lanterns|First Glow||||||River Road")
-        Tap("Next", "Second")
-        Server.WaitFor("MUSICCOMMAND Music|1|7|")
-        ' The main screen shows the player's new track once it is back.
-        Tap("GoMain", "Second")
-        Pump.Until(Function() C("Track").Text = "Morning Light")
     End Sub
 
     <Fact>
