@@ -405,8 +405,9 @@ Public Class ScreenFormReal
 
 
     Private Sub ScreenForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
-        ' Only closes started by the user are handled here. Other close reasons proceed normally.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' Only closes started by the user are handled here. Other close reasons, and a screen shown
+        ' as a dialog closing through its DialogResult, proceed normally.
+        If e.CloseReason = CloseReason.UserClosing And Not Me.Modal Then
             If Util.ShuttingDown Then Exit Sub
             ' Closing the main page exits the whole client.
             If Me.ScreenData.IsMain Then

@@ -112,7 +112,14 @@ Public Class WidgetTests
             Assert.False(Screen("Passcode").Visible)
             Assert.Equal(keys.Length = 3, Screen("Locked").Visible)
             Assert.Equal(keys.Length = 2, Screen("Main").Visible)
+            ' The closed prompt leaves the screens open to taps.
+            Assert.True(Screen("Main").Enabled)
         Next
+        Tap("LockedBack", "Locked")
+        Assert.True(Screen("Main").Visible)
+        Assert.True(C("LightOff").Enabled)
+        Tap("LightOff")
+        Server.WaitFor("DEVICECONTROL 12|1|Off|0|")
     End Sub
 
     <Fact>
