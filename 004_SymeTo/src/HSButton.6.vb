@@ -187,6 +187,9 @@ Partial Public Class HSButton
                                             Else
                                                 status = tstring
                                             End If
+                                            ' The row the user picked stays chosen while the list
+                                            ' shows the same items.
+                                            If c.SelectedIndex >= 0 AndAlso items.Count = c.items.Count AndAlso items(c.SelectedIndex).ToString = c.items(c.SelectedIndex) Then status = c.items(c.SelectedIndex)
 
                                             'It is possible for the listbox to realize that it needs to act as a control button.
                                             hsb = Util.Get_HSButton_By_ID(Me.Data.HS_Status_DeSel_ID, Nothing)

@@ -35,15 +35,18 @@ Public Class DataPathTests
     End Sub
 
     <Fact>
-    Public Sub MusicList_BrowsesArtistsAlbumsPlaylistsGenresAndTracks_AndAChoicePlays()
-        Dim list As HSWidgetData = W("Browse", -409, widget_types.HS_ListBox), mode As HSWidgetData = B("Mode", 111, 0)
+    Public Sub MusicList_BrowsesArtistsAlbumsPlaylistsGenresAndTracks_AndAChoicePlays_AndIsAdded()
+        Dim list As HSWidgetData = W("Browse", -409, widget_types.HS_ListBox), mode As HSWidgetData = B("Mode", 111, 0), add As HSWidgetData = B("Add", 141, 0)
         mode.Actions_Active(0).ActControlID = list.ID
-        ShowWith(list, mode)
+        add.Actions_Active(0).ActControlID = list.ID
+        ShowWith(list, mode, add)
         Assert.Equal({"All Artists", "The Lanterns", "Ada Voss"}, Items("Browse"))
         Assert.Equal({"All Albums", "First Glow", "City Hours"}, Choose("Browse", "The Lanterns"))
         Assert.Equal({"All Tracks", "Night Bus"}, Choose("Browse", "City Hours"))
         Choose("Browse", "Night Bus")
         Pump.Until(Function() Text("Track") = "Night Bus")
+        Tap("Add")
+        Server.WaitFor("ADDTRACK Music|1|The Lanterns|City Hours|Night Bus")
         For Each m As String In {"categories", "playlists"}
             mode.Actions_Active(0).ActString = m
             Tap("Mode")
