@@ -93,7 +93,8 @@ Public Class HSClient
     Private Sub ClientRead(ByVal ar As IAsyncResult)
         Dim ret As Integer
         Try
-            If MyTCPClient Is Nothing Then
+            ' A read of a connection that has since been replaced leaves the new one alone.
+            If MyTCPClient Is Nothing Or ar.AsyncState IsNot MyTCPClient Then
                 Exit Sub
             End If
             Try
@@ -125,7 +126,7 @@ Public Class HSClient
                 ProcessCommand(arr)
                 termPos = InStr(rbuffer, TERMINATOR)
             Loop
-            MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, Nothing)
+            MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, MyTCPClient)
         Catch ex As Exception
         End Try
     End Sub
@@ -491,7 +492,7 @@ Public Class HSClient
             Do While DateDiff(DateInterval.Second, dt, Now) < 1
                 Thread.Sleep(1)
             Loop
-            MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, Nothing)
+            MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, MyTCPClient)
             Dim connID As Integer = ServerCmd(ServerCommand.CONNECT, "CONNECT", Dns.GetHostName & ":" & instance_name & ":" & CInt(NetUtil.Client_Type) & ":" & Assembly.GetExecutingAssembly.GetName.Version.ToString & ":" & CInt(NetUtil.Client_Platform))
             Dim resp As String = MyHSClient.GetResponse(connID, 5)
             If resp = "WFR Timeout" Then
