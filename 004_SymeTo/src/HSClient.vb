@@ -126,7 +126,8 @@ Public Class HSClient
                 ProcessCommand(arr)
                 termPos = InStr(rbuffer, TERMINATOR)
             Loop
-            MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, MyTCPClient)
+            ' The next read stays on this read's own connection, even if it was replaced meanwhile.
+            CType(ar.AsyncState, TcpClient).GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, ar.AsyncState)
         Catch ex As Exception
         End Try
     End Sub

@@ -123,7 +123,6 @@ Public Class ConnectionTests
         ShowPanel()
         Server.Send("CLOSE")
         Pump.Until(Function() Not NetUtil.Connected)
-        Thread.Sleep(200) ' the old connection's reader is done long before the real 30 s tick
         GetType(Startup).GetMethod("tmrConnect_Elapse", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Util.gStartup, {Nothing, EventArgs.Empty})
         Util.gStartup.tmrConnect.Enabled = False
         Assert.True(Util.CheckServer())
