@@ -188,7 +188,7 @@ Partial Public Class HSButton
                                                 status = tstring
                                             End If
                                             ' The row the user picked stays chosen while the list
-                                            ' shows the same items.
+                                            ' keeps its length and that row's text.
                                             If c.SelectedIndex >= 0 AndAlso items.Count = c.items.Count AndAlso items(c.SelectedIndex).ToString = c.items(c.SelectedIndex) Then status = c.items(c.SelectedIndex)
 
                                             'It is possible for the listbox to realize that it needs to act as a control button.
