@@ -38,6 +38,9 @@ Public Class Form1
             Try
                 IO.File.Copy(file, file.Replace(".xml", ".bak.xml"))
             Catch ex As Exception
+                ' Not backed up: the original stays and is not counted in the message.
+                count = count - 1
+                Exit Sub
             End Try
             Try
                 IO.File.Delete(file)

@@ -31,6 +31,12 @@ Public Class BackupConfigTests
                      Directory.GetFiles(dir).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f, StringComparer.Ordinal))
         Assert.Equal("iphone.xml", File.ReadAllText(Path.Combine(dir, "iphone.bak.xml")))
         Assert.False(Run(home))
+        ' A backup that can't be made (a folder holding a file of that name stands where it goes) keeps
+        ' the original and tells nothing.
+        File.Delete(Path.Combine(dir, "iphone.bak.xml"))
+        File.WriteAllText(Directory.CreateDirectory(Path.Combine(dir, "iphone.bak.xml")).FullName & "/iphone.xml", "x")
+        Assert.False(Run(home, "iphone.xml"))
+        Assert.True(File.Exists(Path.Combine(dir, "iphone.xml")))
         Directory.Delete(home, True)
     End Sub
 End Class
