@@ -58,16 +58,18 @@ Public Class HSColor
             butColor.ForeColor = TextColor(NewColor)
             System.Windows.Forms.Application.DoEvents()
             ' ColorChanged fires only when the value differs from _Color. While transparent,
-            ' _Color is left alone so the last opaque color can be restored later.
+            ' _Color keeps the last opaque color so it can be restored later; an opaque color set
+            ' meanwhile takes its place below and is told when transparency ends.
             If _Color <> NewColor Then
                 If _Trans = False Then
                     _Color = NewColor
                     RaiseEvent ColorChanged(_Color)
-                Else
+                ElseIf NewColor = Color.Transparent Then
                     RaiseEvent ColorChanged(Color.Transparent)
                 End If
             End If
             If _Trans = True And NewColor <> Color.Transparent Then
+                _Color = NewColor
                 Transparent = False
             ElseIf _Trans = False And NewColor = Color.Transparent Then
                 Transparent = True
@@ -94,6 +96,7 @@ Public Class HSColor
         Set(ByVal value As Boolean)
             ' _Trans is set before Color is assigned. The nested Color setter then sees the new
             ' state and does not call back into Transparent.
+            Dim WasTrans As Boolean = _Trans
             _Trans = value
             If value = True Then
                 If _TransOK Then
@@ -107,6 +110,9 @@ Public Class HSColor
                 ' Navy is the fallback when no opaque color has been stored.
                 If _Color = Color.Transparent Then _Color = Color.Navy
                 Color = _Color
+                ' The restored color equals _Color, so the setter raised nothing: leaving
+                ' transparency is told here.
+                If WasTrans Then RaiseEvent ColorChanged(_Color)
             End If
         End Set
     End Property
@@ -192,7 +198,7 @@ Public Class HSColor
     Private Function getOppositeInteger(ByVal value As Byte) As Byte
         Try
             ' Each channel moves by 128. For example, 200 becomes 72 and 50 becomes 178.
-            If value > 128 Then
+            If value >= 128 Then
                 value = value - 128
             Else
                 value = value + 128
@@ -298,6 +304,10 @@ Public Class HSColor
         Next
         ColorDIN.CustomColors = CustomColors
         If ColorDIN.ShowDialog = Windows.Forms.DialogResult.OK Then
+            For c As Integer = 1 To 15
+                _CustomColorsI(c - 1) = ColorDIN.CustomColors(c)
+            Next
+            ColorsI2C()
             Color = ColorDIN.Color
         End If
     End Sub

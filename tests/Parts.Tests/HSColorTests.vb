@@ -24,13 +24,19 @@ Public Class HSColorTests
 
     <Fact>
     Public Sub CornerButton_TogglesTransparent()
-        Dim h As New HSColor.HSColor With {.Color = Color.Red}
+        Dim h As New HSColor.HSColor With {.Color = Color.Red}, seen As Color
+        AddHandler h.ColorChanged, Sub(c) seen = c
         h.butTrans.PerformClick()
         Assert.Equal(Color.Transparent, h.Color)
         Assert.False(h.butColor.Enabled)
         h.butTrans.PerformClick()
         Assert.Equal(Color.Red, h.Color)
+        Assert.Equal(Color.Red, seen)
         Assert.True(h.butColor.Enabled)
+        h.Transparent = True
+        h.Color = Color.Blue
+        Assert.Equal(Color.Blue, h.Color)
+        Assert.Equal(Color.Blue, seen)
     End Sub
 
     <Fact>
