@@ -487,6 +487,8 @@ DoLoc1:
 
 
                         tracks = Get_Current_Playlist_Tracks(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, ListPlaylist)
+                        ' tracks no longer holds the filtered list, so the next filtered pass fetches again
+                        LastGenre = "_"
                     Else
                         ' tracks for artist and/or album and/or genre
                         Dim art As String
@@ -498,8 +500,8 @@ DoLoc1:
                         If ListAlbum = "All Albums" Then alb = "" Else alb = ListAlbum
 
                         ' tracks is kept between calls and is re-fetched only when the artist,
-                        ' album or genre filter differs from the previous call. Last* are updated
-                        ' on every pass through this branch.
+                        ' album or genre filter differs from the previous call, or a playlist was
+                        ' shown since. Last* are updated on every pass through this branch.
                         If art = LastArtist And alb = LastAlbum And gen = LastGenre Then
                             ' the status values haven't changed - don't do anything!
                         Else

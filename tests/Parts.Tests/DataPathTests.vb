@@ -57,6 +57,13 @@ Public Class DataPathTests
         Pump.Until(Function() Text("Track") = "River Road")
         mode.Actions_Active(0).ActString = "categories"
         Tap("Mode")
+        Dim all As String() = Choose("Browse", "Tracks")
+        Tap("Mode")
+        Choose("Browse", "Playlists")
+        Assert.Equal({"All Tracks", "Night Bus", "Blue Static", "Low Orbit"}, Choose("Browse", "Workout"))
+        Tap("Mode")
+        Assert.Equal(all, Choose("Browse", "Tracks"))
+        Tap("Mode")
         Assert.Equal({"All Genres", "Folk", "Rock", "Electronic", "Jazz"}, Choose("Browse", "Genres"))
     End Sub
 
