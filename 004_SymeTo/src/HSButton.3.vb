@@ -20,7 +20,7 @@ Partial Class HSButton
 5:                      ControlButton.SuspendLayout()
 6:                      If Selected = True Then
                             Dim Fontx As New Font(.FontNameSelected, .FontSizeSelected, .FontStyleSelected)
-                            ControlButton.Font = Fontx
+                            ReplaceFont(ControlButton, Fontx)
                             ' The base text is set first, so status types 1 and 3 build on it and
                             ' other types show it unchanged.
                             ControlButton.Text = .Text
@@ -42,7 +42,7 @@ Partial Class HSButton
                         Else
                             'DeSelected
                             Dim Fontx As New Font(.FontName, .FontSize, .FontStyle)
-                            ControlButton.Font = Fontx
+                            ReplaceFont(ControlButton, Fontx)
                             ControlButton.Text = .Text
                             SetColor(.FontColor, ControlButton.ForeColor, Color.Black)
                             SetColor(.BackColor, ControlButton.BackColor, Color.Gray)
@@ -165,7 +165,7 @@ Partial Class HSButton
                                     Try
                                         If Data.HS_Status_Ref_DeSel > 0 Then
                                             Dim iux As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)
-                                            NetUtil.PreBuildImage(Util.GF(iux), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, ControlPictureBox.Image)
+                                            NetUtil.PreBuildImage(Util.GF(iux), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, ControlPictureBox.Image)
                                         Else
                                             Dim ix As Image = GetStatus_Image(ControlPictureBox.Image, Selected, False)
                                             If ix Is Nothing Then

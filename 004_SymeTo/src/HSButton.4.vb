@@ -303,7 +303,7 @@ Partial Public Class HSButton
                                                 Util.RetrieveImageFromFile(curLabel.BackgroundImage, img_name)
                                             End If
                                             If IO.File.Exists(GF(img_name)) = True Then
-                                                PreBuildImage(GF(img_name), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, curLabel.BackgroundImage)
+                                                PreBuildImage(GF(img_name), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, curLabel.BackgroundImage)
                                             End If
                                         End If
                                         ' The image path always exits here, skipping the border
@@ -318,7 +318,7 @@ Partial Public Class HSButton
                                         ' if the file exists.
                                         If TypeOf img_Ref Is String Then
                                             If IO.File.Exists(GF(CStr(img_Ref))) Then
-                                                PreBuildImage(GF(CStr(img_Ref)), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, curLabel.BackgroundImage)
+                                                PreBuildImage(GF(CStr(img_Ref)), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, curLabel.BackgroundImage)
                                             End If
                                         ElseIf img_Ref Is Nothing = False Then
                                             curLabel.BackgroundImage = CType(img_Ref, Image)

@@ -111,15 +111,15 @@ Partial Public Class HSButton
                                             .Value = CInt(wp.Maximum / 2)
                                             If .Value = 0 Then .Value = 1
                                         Else
-                                            ' The comparison uses the unclamped device value,
-                                            ' which is then clamped into the slider range. With
-                                            ' range 0-100, a device value of 150 shows as 100, and
-                                            ' HandleAction runs only when the raw value differs
-                                            ' from the value shown.
+                                            ' The device value is clamped into the slider range
+                                            ' before the comparison. With range 0-100, a device
+                                            ' value of 150 shows as 100, and HandleAction runs
+                                            ' only when the clamped value differs from the value
+                                            ' shown.
                                             CurValue = CInt(CurDeviceInfo.Value)
+                                            If CurValue < wp.Minimum Then CurValue = wp.Minimum
+                                            If CurValue > wp.Maximum Then CurValue = wp.Maximum
                                             If CurValue <> .Value Then
-                                                If CurValue < wp.Minimum Then CurValue = wp.Minimum
-                                                If CurValue > wp.Maximum Then CurValue = wp.Maximum
                                                 .Value = CurValue
                                                 HandleAction(True, True)
                                             End If
@@ -183,7 +183,7 @@ Partial Public Class HSButton
                                 .Text = GetStatus_ValueString(wp.Text, Selected)
                         End Select
                         Dim cFont As Font = New Font(wp.FontNameSelected, wp.FontSizeSelected, wp.FontStyleSelected)
-                        .Font = cFont
+                        ReplaceFont(ControlFrame, cFont)
                         SetColor(wp.FontColorSelected, .ForeColor, System.Drawing.Color.Black)
                         SetColor(wp.BackColorSelected, .BackColor, System.Drawing.Color.Gray)
                     Else
@@ -195,7 +195,7 @@ Partial Public Class HSButton
                                 .Text = GetStatus_ValueString(wp.Text, Selected)
                         End Select
                         Dim cFont As Font = New Font(wp.FontName, wp.FontSize, wp.FontStyle)
-                        .Font = cFont
+                        ReplaceFont(ControlFrame, cFont)
                         SetColor(wp.FontColor, .ForeColor, System.Drawing.Color.Black)
                         SetColor(wp.BackColor, .BackColor, System.Drawing.Color.Gray)
                     End If
@@ -257,10 +257,10 @@ Partial Public Class HSButton
                         .Text = wp.Text
                         If Selected = True Then
                             Dim cFont As Font = New Font(wp.FontNameSelected, wp.FontSizeSelected, wp.FontStyleSelected)
-                            .Font = cFont
+                            ReplaceFont(ControlDropList, cFont)
                         Else
                             Dim cFont As Font = New Font(wp.FontName, wp.FontSize, wp.FontStyle)
-                            .Font = cFont
+                            ReplaceFont(ControlDropList, cFont)
                         End If
 
                         If Selected = True Then
@@ -414,5 +414,15 @@ Partial Public Class HSButton
             MsgBox("Exception selecting Drop List (" & Selected.ToString & "/" & Erl.ToString & "): " & ex.Message)
         End Try
 
+    End Sub
+    ''' <summary>
+    ''' Puts f on c and disposes the font it replaces, unless that was the parent's (ambient) one.
+    ''' </summary>
+    Private Sub ReplaceFont(ByVal c As Control, ByVal f As Font)
+        Dim old As Font = c.Font
+        c.Font = f
+        ' A control keeps its font when the new one is equal to it; then the new one goes.
+        If c.Font IsNot f Then old = f
+        If c.Parent IsNot Nothing AndAlso old IsNot c.Parent.Font Then old.Dispose()
     End Sub
 End Class

@@ -550,7 +550,7 @@ Partial Public Class HSButton
     End Sub
 
     Private Sub CheckSync(ByVal hsb As HSButton, ByRef ctrl As HSListBox)
-        If hsb.Data.Actions_Active IsNot Nothing Then
+        If hsb.Data.Actions_Change IsNot Nothing Then
             For Each act As TouchAction In hsb.Data.Actions_Change
                 If (act.Action = Actions.Control_AdjustLevelUp) _
                     Or (act.Action = Actions.Control_AdjustLevelDown) Then

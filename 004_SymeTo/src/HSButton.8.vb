@@ -514,7 +514,7 @@ Partial Public Class HSButton
 435:                            End If
 436:                        Case Actions.Play_WAV 'no loop issues
 437:                            If ta.ActString Is Nothing Then ta.ActString = ""
-438:                            If ta.ActString.Trim = "" Then Exit For
+438:                            If ta.ActString.Trim = "" Then Continue For
 439:                            If Not File.Exists(GF(ta.ActString.Trim)) Then Continue For
 440:                            Try
 441:                                MP = New SoundPlayer(GF(ta.ActString.Trim))

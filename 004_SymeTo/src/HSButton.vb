@@ -279,6 +279,7 @@ Partial Public Class HSButton
 
                 End Try
                 ControlLabel.Enabled = False
+                ControlLabel.Dispose()
                 ControlLabel = Nothing
             End If
             If ControlPictureBox IsNot Nothing Then
@@ -694,6 +695,7 @@ Partial Public Class HSButton
 
             ElseIf -500 = X Then
                 IT = Util.Get_ItemStatus_to_Object(X, "", 0, 0, StatusType.Status_Text, util2.ReplacementVars(RSS), Table, Item, RSSRow, User, Pass)
+                If IT Is Nothing Then Return DefValue
                 Return CDbl(IT)
 
             Else

@@ -44,6 +44,7 @@ Public Class HSClient
     Private RetDataColl As New Collection
     Private Const BUF_SIZE As Integer = 16000
     Private rbuffer As String = ""
+    Private rdecoder As Decoder = Encoding.UTF8.GetDecoder
     Private ShuttingDownComm As Boolean
     Private RetData As _RetData
     Public BroadcastAREvent As New AutoResetEvent(False)
@@ -110,7 +111,9 @@ Public Class HSClient
                 DisconnectFromServer()
                 Exit Sub
             End If
-            rbuffer &= Encoding.UTF8.GetString(buffer, 0, ret)
+            ' The decoder keeps the bytes of a character split across two reads for the next one.
+            Dim chars(ret) As Char
+            rbuffer &= New String(chars, 0, rdecoder.GetChars(buffer, 0, ret, chars, 0))
             Dim termPos As Integer = InStr(rbuffer, TERMINATOR)
             Dim arr As String
             Do While termPos > 0
@@ -518,8 +521,8 @@ Public Class HSClient
             MyTCPClient.GetStream.Close()
             MyTCPClient.Client.Shutdown(SocketShutdown.Both)
             MyTCPClient.Client.Close()
-            MyTCPClient.Close()
         End If
+        MyTCPClient.Close()
         MyTCPClient = Nothing
         NetUtil.dteDisconnect = Nothing
     End Sub

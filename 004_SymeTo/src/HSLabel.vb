@@ -314,13 +314,15 @@ Partial Public Class HSLabel
                         txtscroll &= "..." & Text
                         txtsizemarquee = g.MeasureString(Text & "...", fontarial)
                     End If
+                    Dim txtbrush As New SolidBrush(ForeColor)
                     If scrolling Then
                         ' While scrolling, TextAlign is ignored. Text starts at ScrollOffset and
                         ' is centred vertically from its measured height.
-                        g.DrawString(txtscroll, fontarial, New SolidBrush(ForeColor), ScrollOffset, (Me.Height / 2) - (txtsize.Height / 2))
+                        g.DrawString(txtscroll, fontarial, txtbrush, ScrollOffset, (Me.Height / 2) - (txtsize.Height / 2))
                     Else
-                        g.DrawString(txtscroll, fontarial, New SolidBrush(ForeColor), ClientRectangle, fontstring)
+                        g.DrawString(txtscroll, fontarial, txtbrush, ClientRectangle, fontstring)
                     End If
+                    txtbrush.Dispose() : fontarial.Dispose() : fontstring.Dispose()
                     Try
                     Catch ex As Exception
 
@@ -336,7 +338,9 @@ Partial Public Class HSLabel
             If LabelType = HSLabelType.Type_Button Then
                 Try
                     ' The -1 keeps the right and bottom edges of the 1 px frame inside the bitmap.
-                    g.DrawRectangle(New Pen(ForeColor), 0, 0, ClientSize.Width - 1, ClientSize.Height - 1)
+                    Using p As New Pen(ForeColor)
+                        g.DrawRectangle(p, 0, 0, ClientSize.Width - 1, ClientSize.Height - 1)
+                    End Using
                 Catch ex As Exception
 
                 End Try
@@ -346,7 +350,9 @@ Partial Public Class HSLabel
         End Try
         Select Case BorderStyle
             Case Windows.Forms.BorderStyle.FixedSingle
-                g.DrawRectangle(New Pen(ForeColor), 0, 0, ClientSize.Width - 1, ClientSize.Height - 1)
+                Using p As New Pen(ForeColor)
+                    g.DrawRectangle(p, 0, 0, ClientSize.Width - 1, ClientSize.Height - 1)
+                End Using
             Case BorderStyle.Fixed3D
         End Select
         e.Graphics.DrawImage(offbmp, 0, 0)

@@ -131,7 +131,7 @@ Public Class HSPanel
             Case Windows.Forms.BorderStyle.None
 
             Case Windows.Forms.BorderStyle.FixedSingle
-                g.DrawRectangle(New Pen(Color.Black), 0, 0, Me.ClientSize.Width - 1, Me.ClientSize.Height - 1)
+                g.DrawRectangle(Pens.Black, 0, 0, Me.ClientSize.Width - 1, Me.ClientSize.Height - 1)
             Case Windows.Forms.BorderStyle.Fixed3D
         End Select
 
@@ -147,6 +147,7 @@ Public Class HSPanel
         GoingAway = True
         Try
             backgroundImg = Nothing
+            If offBitmap IsNot Nothing Then offBitmap.Dispose()
         Catch ex As Exception
 
         End Try

@@ -51,10 +51,10 @@ Public Class NetConfig
             ChkHideMouse.Checked = Settings("HideMouse", True, CStr(False))
 
             If gStartup.IsRBR70Screen Then
-                ' A non-numeric setting or a value outside the slider range (0-60, 0-100) throws.
-                ' The catch then skips the remaining sliders.
-                TrackDimTimer.Value = Settings("DimTimer", False, "False")
-                TrackDimLevel.Value = Settings("DimLevel", False, "False")
+                ' A missing or non-numeric setting reads as 0. A value outside the slider range
+                ' (0-60, 0-100) throws, and the catch then skips the remaining sliders.
+                TrackDimTimer.Value = Val(Settings("DimTimer", False, "False"))
+                TrackDimLevel.Value = Val(Settings("DimLevel", False, "False"))
                 TrackBar3.Value = RBR70.GetBrightness
             End If
         Catch ex As Exception

@@ -228,16 +228,16 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
 
 #Region "Dim"
-    Public Delegate Sub RestoreDimLevel_Delegate()
+    Public Delegate Function RestoreDimLevel_Delegate() As Boolean
     Public Delegate Sub ReloadConfigDelegate(ByVal configname As String)
     Public Function RestoreDimLevel() As Boolean
         Try
 
             If Me.InvokeRequired Then
                 Dim d As New RestoreDimLevel_Delegate(AddressOf RestoreDimLevelReal)
-                Me.Invoke(d)
+                Return Me.Invoke(d)
             Else
-                RestoreDimLevelReal()
+                Return RestoreDimLevelReal()
             End If
 
         Catch ex As Exception

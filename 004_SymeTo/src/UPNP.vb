@@ -44,6 +44,7 @@ Public Class UPNP
         Try
             UPNPTimer.Enabled = False
             Listener.Close()
+            udc.Close()
         Catch ex As Exception
 
         End Try
@@ -75,6 +76,8 @@ Public Class UPNP
                                     Dim start As Integer = lines(j).IndexOf("//")
                                     If start <> -1 Then
                                         Dim last As Integer = lines(j).LastIndexOf(":")
+                                        ' Without a port the host ends at the path (or the line's end).
+                                        If last < start Then last = (lines(j) & "/").IndexOf("/", start + 2)
                                         If last <> -1 Then
                                             start = start + 2
                                             BravoBexIP = lines(j).Substring(start, last - start)

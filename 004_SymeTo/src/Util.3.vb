@@ -396,6 +396,7 @@ Partial Module Util
             Try
                 RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\BravoBex Technologies LLC\QuaveRel", True)
                 Dim s As String = RegKey.GetValue(SetKey)
+                RegKey.Close()
                 If s Is Nothing Then s = ""
                 If s.Trim = "" And RestoreAsBoolean = True Then s = DefaultBoolean
                 Return s
@@ -432,11 +433,12 @@ Partial Module Util
                 ' The setter creates the key on first write; any failure is swallowed and the
                 ' value is not stored.
                 If RegKey Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(sKey)
+                    Registry.CurrentUser.CreateSubKey(sKey).Close()
                     RegKey = Registry.CurrentUser.OpenSubKey(sKey, True)
                 End If
 
                 RegKey.SetValue(SetKey, value)
+                RegKey.Close()
             Catch ex As Exception
                 Return
             End Try

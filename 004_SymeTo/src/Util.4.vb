@@ -620,11 +620,11 @@ Next_ButtonID:
         Try
             'System.Drawing.Image.FromFile locks the file
             ' FromStream doesn't lock the file !!!!!!!!!!!!!!!!
-            Dim byts As FileStream
-            byts = New FileStream(sFile, FileMode.Open, FileAccess.Read)
-            ' The stream is closed once the bitmap is built; any failure returns Nothing.
-            nobj = New Bitmap(byts)
-            byts.Close()
+            ' The stream is closed once the bitmap is built, or its build failed; any failure
+            ' returns Nothing.
+            Using byts As New FileStream(sFile, FileMode.Open, FileAccess.Read)
+                nobj = New Bitmap(byts)
+            End Using
             Return nobj
         Catch ex As Exception
             Return Nothing

@@ -290,6 +290,7 @@ Public Class HSTrackBar
                 ' we are not drawing ticks for smallchanges and pagechanges
                 ' so the frequency must be less than the range
                 Dim mark As Single
+                Dim tickpen As New Pen(Me.ForeColor)
                 ' Marks run one step past Maximum. Example: 0 to 100 at 25 gives 0, 25, ...
                 ' 125, and the 125 line falls outside the bitmap.
                 For mark = m_Minimum To m_Maximum + m_TickFrequency Step m_TickFrequency
@@ -298,32 +299,33 @@ Public Class HSTrackBar
                             ' draw ticks horizontally
                             If (TickStyle = Windows.Forms.TickStyle.TopLeft) Or (TickStyle = Windows.Forms.TickStyle.Both) Then
                                 ' draw TopLeft ticks 
-                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.25), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), 0)
+                                g.DrawLine(tickpen, CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.25), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), 0)
                             End If
                             ' Horizontal tick x is (mark - Minimum) / range * (Width - 1);
                             ' with Width 201 and 0 to 100, mark 50 sits at x 100. Top ticks
                             ' span the upper quarter, bottom ticks the lower quarter.
                             If (TickStyle = TickStyle.BottomRight) Or (TickStyle = TickStyle.Both) Then
                                 ' draw BottomRight ticks
-                                g.DrawLine(New Pen(Me.ForeColor), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.75), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height)
+                                g.DrawLine(tickpen, CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), CInt(Me.Height * 0.75), CInt((mark - m_Minimum) / (m_Maximum - m_Minimum) * (Me.Width - 1)), Me.Height)
                             End If
 
                         Else
                             ' draw ticks vertically
                             If (TickStyle = Windows.Forms.TickStyle.TopLeft) Or (TickStyle = Windows.Forms.TickStyle.Both) Then
                                 ' draw TopLeft ticks
-                                g.DrawLine(New Pen(Me.ForeColor), CInt(Me.Width * 0.25), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), 0, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
+                                g.DrawLine(tickpen, CInt(Me.Width * 0.25), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), 0, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
                             End If
                             ' Vertical ticks measure from Maximum, so Maximum is at the top.
                             If (TickStyle = TickStyle.BottomRight) Or (TickStyle = TickStyle.Both) Then
                                 ' draw BottomRight ticks
-                                g.DrawLine(New Pen(Me.ForeColor), CInt(Me.Width * 0.75), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), Me.Width, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
+                                g.DrawLine(tickpen, CInt(Me.Width * 0.75), CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)), Me.Width, CInt((m_Maximum - mark) / (m_Maximum - m_Minimum) * (Me.Height - 1)))
                             End If
 
                         End If
                     Catch ex As Exception
                     End Try
                 Next
+                tickpen.Dispose()
             End If
         End If
 
@@ -437,13 +439,15 @@ Public Class HSTrackBar
                 ' SmallChanges and TickFrequency; SmallChange 1 and TickFrequency 10 give 3
                 ' pixels, centred on the value.
                 Dim theSmallChange As Integer = Math.Min(m_SmallChange * 3, m_TickFrequency)
+                Dim barbrush As New SolidBrush(ForeColor)
                 If m_Orientation = Orientation.Horizontal Then
                     ' A zero range makes the position infinite; the conversion throws and the
                     ' Catch skips the bar.
-                    g.FillRectangle(New SolidBrush(ForeColor), CInt(((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(theSmallChange / 2)), CInt(Me.Height / 4), theSmallChange, CInt(Me.Height / 2))
+                    g.FillRectangle(barbrush, CInt(((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(theSmallChange / 2)), CInt(Me.Height / 4), theSmallChange, CInt(Me.Height / 2))
                 Else
-                    g.FillRectangle(New SolidBrush(ForeColor), CInt(Me.Width / 4), CInt(((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(theSmallChange / 2)), CInt(Me.Width / 2), theSmallChange)
+                    g.FillRectangle(barbrush, CInt(Me.Width / 4), CInt(((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(theSmallChange / 2)), CInt(Me.Width / 2), theSmallChange)
                 End If
+                barbrush.Dispose()
             Catch ex As Exception
             End Try
         End If
@@ -656,7 +660,9 @@ Public Class HSTrackBar
 
                 ' Repaints synchronously instead of invalidating, so the new position shows at
                 ' once.
-                Me.OnPaint(New PaintEventArgs(Me.CreateGraphics, New Rectangle))
+                Using cg As Graphics = Me.CreateGraphics
+                    Me.OnPaint(New PaintEventArgs(cg, New Rectangle))
+                End Using
             End If
         Catch ex As Exception
         End Try
@@ -700,7 +706,9 @@ Public Class HSTrackBar
             If NewValue <> m_Value Then
                 m_Value = NewValue
 
-                Me.OnPaint(New PaintEventArgs(Me.CreateGraphics, New Rectangle))
+                Using cg As Graphics = Me.CreateGraphics
+                    Me.OnPaint(New PaintEventArgs(cg, New Rectangle))
+                End Using
             End If
         Catch ex As Exception
         End Try

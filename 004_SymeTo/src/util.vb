@@ -132,7 +132,7 @@ Partial Module Util
     ''' Standard Windows message identifiers.
     ''' </summary>
     Public Const WM_NCLBUTTONDOWN As Long = &HA1
-    Public Const WM_NCLBUTTONUP As Long = &HA0
+    Public Const WM_NCLBUTTONUP As Long = &HA2
     Public Const WM_MOUSEMOVE As Long = &H200
     Public Const WM_LBUTTONDOWN As Long = &H201
     Public Const WM_LBUTTONUP As Long = &H202
