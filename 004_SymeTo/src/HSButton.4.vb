@@ -512,16 +512,9 @@ Partial Public Class HSButton
                                         ' GetStatus_Value. It is capped at Maximum, but not at
                                         ' Minimum.
                                         Try
-                                            Dim devProcessedValue As Double = GetStatus_Value(0, Selected, 0)
-                                            If devProcessedValue > prog.Maximum Then
-                                                devProcessedValue = prog.Maximum
-                                            End If
-
-                                            prog.Value = CInt(devProcessedValue)
                                             ' When the deselected ref is -225, the bar's maximum
                                             ' is read from GetStatus_Value with -230 and written
-                                            ' back to Data. Value was set before this, so it was
-                                            ' capped against the old maximum.
+                                            ' back to Data, before Value is capped against it.
                                             If Data.HS_Status_Ref_DeSel = -225 Then
                                                 Dim tmpi As Integer = GetStatus_Value(0, False, -230)
                                                 If prog.Maximum <> tmpi Then
@@ -529,6 +522,12 @@ Partial Public Class HSButton
                                                     .Maximum = tmpi
                                                 End If
                                             End If
+                                            Dim devProcessedValue As Double = GetStatus_Value(0, Selected, 0)
+                                            If devProcessedValue > prog.Maximum Then
+                                                devProcessedValue = prog.Maximum
+                                            End If
+
+                                            prog.Value = CInt(devProcessedValue)
 
                                         Catch ex As Exception
                                         End Try
