@@ -59,7 +59,7 @@ Partial Public Class HSButton
                 Next
                 ' The array is trimmed only if some value was found. With none, it keeps Count + 1
                 ' empty pairs.
-                If cnt > 0 Then ReDim Preserve DefValue(cnt)
+                If cnt > 0 Then ReDim Preserve DefValue(cnt - 1)
 
                 Return DefValue
             Else
@@ -275,6 +275,7 @@ DoLoc1:
                     ' HSDevices is keyed as "K" & ref, as in the lookup above, so ListDeviceRef
                     ' must already carry that prefix.
                     Dim hsd As DeviceInfo = CType(HSDevices.Item(ListDeviceRef), DeviceInfo)
+                    If hsd Is Nothing Then Return DefValue
 
                     Dim cpairs(0) As Pair
                     If hsd.Control.Count > 0 Then
@@ -326,6 +327,7 @@ DoLoc1:
         ElseIf val_ref = -400 Then
             'artist
             Dim s() As String = Get_Current_Artists(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "")
+            If s Is Nothing Then Return DefValue
 
             ReDim DefValue(UBound(s))
             Dim idx As Integer
@@ -339,6 +341,7 @@ DoLoc1:
         ElseIf val_ref = -402 Then
             'album
             Dim s() As String = Get_Current_Albums(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "")
+            If s Is Nothing Then Return DefValue
             ReDim DefValue(UBound(s))
             Dim idx As Integer
             For idx = 0 To UBound(s)
@@ -350,6 +353,7 @@ DoLoc1:
         ElseIf val_ref = -406 Then
             'playlist
             Dim s() As String = Get_Current_PlayLists(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2)
+            If s Is Nothing Then Return DefValue
             ReDim DefValue(UBound(s))
             Dim idx As Integer
             For idx = 0 To UBound(s)
@@ -614,7 +618,10 @@ DoLoc1:
         End If
 
 
-        If ___ref = 0 Then Return DefImage
+        If ___ref = 0 Then
+            If ReturnFilename Then Return ""
+            Return DefImage
+        End If
 
 
         ' The key and feed settings are chosen together with the ref, so all of them describe the

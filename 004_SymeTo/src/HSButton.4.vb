@@ -116,7 +116,7 @@ Partial Public Class HSButton
                                 Dim txt_Text As String = .Text
                                 txt_Text = util2.ReplacementVars(txt_Text)
                                 If curLabel.Text = txt_Text And UpdateOnyIfStatusChanged = True Then Exit Sub
-                                curLabel.Text = Me.Data.wp_Label.Text
+                                curLabel.Text = txt_Text
                         End Select
                     Else
                         curLabel.Font = font_label_normal

@@ -336,10 +336,10 @@ Partial Public Class HSButton
                                     wp.SelectValue(0) = "0"
                                     If ValuePairs Is Nothing = False Then 'The array has not been built and needs to be
                                         'Each pair carries a specific value via Value and display text via the name 
-                                        ReDim wp.SelectText(UBound(ValuePairs) - 1) 'We are missing the 0 index.  Resize is done automatically 
-                                        ReDim wp.SelectValue(UBound(ValuePairs) - 1) 'We are missing the 0 index.  Resize is done automatically 
+                                        ReDim wp.SelectText(UBound(ValuePairs))
+                                        ReDim wp.SelectValue(UBound(ValuePairs))
                                         'First populate the listbox 
-                                        For c = 0 To UBound(ValuePairs) - 1
+                                        For c = 0 To UBound(ValuePairs)
                                             wp.SelectText(c) = ValuePairs(c).Name
                                             wp.SelectValue(c) = ValuePairs(c).Value
                                             .Items.Add(wp.SelectText(c))
@@ -383,7 +383,7 @@ Partial Public Class HSButton
                                     For c = 0 To UBound(wp.SelectText)
                                         .Items.Add(wp.SelectText(c))
                                     Next
-                                    .SelectedIndex = wp.SelectedIndex
+                                    If wp.SelectedIndex < .Items.Count Then .SelectedIndex = wp.SelectedIndex
                                 Case Else
                                     'Do nothing because the feedback status are all set to "0"
                                     If Not wp.SelectText Is Nothing Then

@@ -1037,6 +1037,7 @@ Partial Public Class HSButton
 879:            Next
 880:            ActionBusy = False
 881:        Catch ex As Exception
+            ActionBusy = False
 882:            MsgBox("HandleAction Exception: " & ex.Message & " at " & Erl().ToString)
 883:        End Try
     End Sub

@@ -1521,6 +1521,7 @@ Handle_None:
             Util.ActionBusy = False
 
         Catch ex As Exception
+            Util.ActionBusy = False
             MsgBox("HandleAction Exception: " & ex.Message & " at " & Erl.ToString)
         End Try
 

@@ -81,6 +81,37 @@ Public Class DataPathTests
     End Sub
 
     <Fact>
+    Public Sub ListsDropListsAndLabels_ShowWhatTheirDataHolds()
+        Dim speeds As HSWidgetData = W("Speeds", 14, widget_types.HS_ListBox), pick As HSWidgetData = W("Pick", 0, widget_types.HS_DropList, 560), zip As HSWidgetData = W("Zip", 0, , 560)
+        pick.HS_Status_Type_DeSel = 1
+        pick.wp_DropList.SelectText = {"Off", "On"}
+        pick.wp_DropList.SelectedIndex = 2
+        zip.HS_Status_Type_Sel = 0
+        zip.wp_Label.Text = "Zip [$ZIPCODE]"
+        ' A stored choice past the drop list's texts selects none, with no error box.
+        Assert.Equal(0, Boxes(Sub() ShowWith(speeds, pick, zip)))
+        Assert.Equal({"Off", "On"}, CType(Widget("Pick").RealControl, ComboBox).Items.Cast(Of String))
+        Assert.Equal(-1, CType(Widget("Pick").RealControl, ComboBox).SelectedIndex)
+        ' A device's values, each once.
+        Assert.Equal({"Off", "Low", "Medium", "High"}, Items("Speeds"))
+        ' A pressed label of no status type shows its text with the variables filled in.
+        Widget("Zip").Selected = True
+        Assert.Equal("Zip 03110", Text("Zip"))
+        ' The controls of a device gone from the server's list make way for the empty list's row.
+        Choose("Devices", "Second Floor")
+        Choose("Devices", "Bedroom")
+        Assert.Equal({"Off", "Low", "Medium", "High"}, Choose("Devices", "Ceiling Fan"))
+        Dim fan As Object = Util.HSDevices("K14")
+        Util.HSDevices.Remove("K14")
+        Try
+            Widget("Devices").Selected = False
+            Assert.Equal({"Nothing"}, Items("Devices"))
+        Finally
+            Util.HSDevices("K14") = fan
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ThermostatWidgets_ShowTheSensor_AndTheirActionsSendThermostatCommand()
         ShowWith(W("Cool", -120, , , "HVAC", 0), W("Mode", -140, , , "HVAC", 0), W("Fan", -160, , , "HVAC", 0), W("Hold", -170, , , "HVAC", 0),
                  B("ModeCool", 149, 2, "HVAC", 0), B("FanOn", 150, 1, "HVAC", 0), B("HoldOn", 155, 1, "HVAC", 0))

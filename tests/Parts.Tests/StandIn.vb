@@ -103,4 +103,23 @@ Public Module Pump
             Thread.Sleep(20)
         Loop
     End Sub
+
+    ''' <summary>
+    ''' Runs act, closing each message box it opens; returns how many it closed.
+    ''' </summary>
+    Public Function Boxes(ByVal act As Action) As Integer
+        Dim n As Integer, tm As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler tm.Tick, Sub()
+                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                                    If f.Visible AndAlso f.GetType.Name = "MessageBoxForm" Then f.Close() : n += 1
+                                Next
+                            End Sub
+        tm.Start()
+        Try
+            act()
+        Finally
+            tm.Dispose()
+        End Try
+        Return n
+    End Function
 End Module

@@ -150,6 +150,12 @@ Public Class SymeToTests
         Pump.Until(Function() W("LightStatus").RealControl.Text = "On")
         Tap(W("LightOff").RealControl)
         Pump.Until(Function() W("LightStatus").RealControl.Text = "Off")
+        ' An action that fails (a row index that is no number) is reported, and the buttons still work.
+        W("LightOn").Data.Actions_Active.Add(New TouchAction With {.Action = util2.Actions.Control_Set_RSS_Index, .ActControlID = W("LightStatus").Data.ID, .ActString = "x"})
+        Assert.Equal(1, Boxes(Sub() Tap(W("LightOn").RealControl)))
+        Pump.Until(Function() W("LightStatus").RealControl.Text = "On")
+        Tap(W("LightOff").RealControl)
+        Pump.Until(Function() W("LightStatus").RealControl.Text = "Off")
     End Sub
 
     <Fact>

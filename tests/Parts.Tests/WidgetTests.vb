@@ -124,7 +124,9 @@ Public Class WidgetTests
 
     <Fact>
     Public Sub HideAndDisableButtons_ActOnOtherWidgets()
-        Tap("Hide")
+        ' An action that fails (a row index that is no number) is reported, and the buttons still work.
+        Widget("Hide").Data.Actions_Active.Add(New TouchAction With {.Action = util2.Actions.Control_Set_RSS_Index, .ActControlID = Widget("LightStatus").Data.ID, .ActString = "x"})
+        Assert.Equal(1, Boxes(Sub() Tap("Hide")))
         Assert.False(C("FanGroup").Visible)
         Assert.False(C("FanStatus").Visible)
         Assert.False(C("FanSpeed").Enabled)
