@@ -43,7 +43,7 @@ Partial Public Class HSButton
         End If
 
         ' Only one action list runs at a time. A press that arrives while another list is running
-        ' is dropped, not queued. The flag is cleared at Handle_None.
+        ' is dropped, not queued. The flag is cleared at Handle_None, or in the Catch.
         If Util.ActionBusy Then
             Exit Sub
         End If
@@ -74,8 +74,8 @@ Partial Public Class HSButton
 
         Try
 
-            ' Every exit from here on goes through Handle_None, so the flag is cleared after the
-            ' list finishes or is skipped.
+            ' Every exit from here on goes through Handle_None or the Catch, so the flag is cleared
+            ' after the list finishes, is skipped or fails.
             Util.ActionBusy = True
 
             ' determine which screen action to take all the actions for, either Active actions, or
