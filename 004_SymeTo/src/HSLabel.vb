@@ -199,6 +199,7 @@ Partial Public Class HSLabel
                         End If
                     End If
                 Else
+                    g.Clear(Parent.BackColor)
                 End If
             Else
                 If bckImg Is Nothing Then
@@ -381,7 +382,9 @@ Partial Public Class HSLabel
             End If
             ' The tick paints immediately through CreateGraphics and also invalidates, so the
             ' frame appears even before the queued repaint runs.
-            Me.OnPaint(New System.Windows.Forms.PaintEventArgs(CreateGraphics, New Rectangle))
+            Using tickGraphics As Graphics = CreateGraphics()
+                Me.OnPaint(New System.Windows.Forms.PaintEventArgs(tickGraphics, New Rectangle))
+            End Using
             Invalidate()
             ' The interval is reapplied each tick, so changes to AutoMarqueeSpeed take effect
             ' while scrolling.

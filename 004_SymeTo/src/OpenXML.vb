@@ -34,13 +34,19 @@ Public Class OpenXML
                 Next
 
             End SyncLock
-            ' The clear runs before the dialog opens, so the screen list is empty from here on,
-            ' even if the load below throws.
+            ' The clear runs before the dialog opens, so the screen list stays empty if the load
+            ' below throws.
             Util.ScreenCollection.Clear()
             ' The dialog starts in the folder of the running executable.
             OpenFileDialog1.InitialDirectory = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
             OpenFileDialog1.FileName = path
-            OpenFileDialog1.ShowDialog()
+            ' Cancel loads nothing: the remembered screens go back and this form stays up.
+            If OpenFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then
+                For Each lst As ScreenForm In tmpColl
+                    Util.ScreenCollection.Add(lst)
+                Next
+                Exit Sub
+            End If
 
             path = OpenFileDialog1.FileName
             gStartup.CloseAllScreens()

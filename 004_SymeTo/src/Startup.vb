@@ -1399,13 +1399,13 @@ Screen.PrimaryScreen.Bounds.Height - Screen.PrimaryScreen.WorkingArea.Height
             Dim subdir As String
             Dim k As String
             Dim i As Integer
+            fileList = System.IO.Directory.GetFiles(dir)
+            For Each fileEntry In fileList
+                System.IO.File.Delete(fileEntry)
+            Next
             For i = 0 To targetDirectories.Length - 1 ' delete all files
                 subdirectories = System.IO.Directory.GetFiles(targetDirectories(i))
 
-                fileList = System.IO.Directory.GetFiles(dir)
-                For Each fileEntry In fileList
-                    System.IO.File.Delete(fileEntry)
-                Next
                 If recursive = True Then
                     For Each subdir In subdirectories
                         System.IO.File.Delete(subdir)

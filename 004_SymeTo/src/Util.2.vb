@@ -47,6 +47,8 @@ Partial Module Util
                     End If
                 Next sf
             End SyncLock
+            ' No screen of that title: nothing to display.
+            If sfFound Is Nothing Then Return Nothing
             hcFound = New Collection
             Dim keyvalueDv As DictionaryEntry
             Dim dvbuild As DeviceInfo
@@ -178,8 +180,8 @@ Partial Module Util
                                                     iHC.Data.HS_Status_DeSel_KeyString = AssociatedDevice_Plugin
                                                     iHC.Data.HS_Status_DeSel_KeyNum1 = ThermNumber
                                                 End If
-                                                If hc.Data.HS_Status_Ref_DeSel > 0 Then
-                                                    hc.Data.HS_Status_Ref_DeSel = dv.ref
+                                                If iHC.Data.HS_Status_Ref_DeSel > 0 Then
+                                                    iHC.Data.HS_Status_Ref_DeSel = dv.ref
                                                 End If
                                                 If Not iHC.Data.Actions_Active Is Nothing Then
                                                     ' Every action gets the plugin and thermostat

@@ -461,7 +461,6 @@ Partial Module Util
         Dim s_prev As Boolean = hsb.Selected
 
         If hsb.Selected Then
-            If Request = hsb.Data.HS_Status_Ref_Sel Then
                 If Request = -408 Then
                     ' A request of -408 with an unchanged playlist timestamp (difference of
                     ' exactly zero seconds) leaves the selection alone and only goes on to check
@@ -493,7 +492,7 @@ Partial Module Util
                         End If
 
                     ElseIf hsb.Data.WidgetType = widget_types.HS_Image Then
-                        If hsb.Data.wp_Image.ImageFileSelectedURL.IndexOf("[$RSS" <> -1) Then
+                        If hsb.Data.wp_Image.ImageFileSelectedURL.IndexOf("[$RSS") <> -1 Then
                             hsb.Selected = s_prev
                         Else
                             'NOP
@@ -505,7 +504,6 @@ Partial Module Util
                     hsb.UpdateOnyIfStatusChanged = True
                     hsb.Selected = s_prev
                 End If
-            End If
         Else
             ' Request -240 against a deselect reference of -409 or -408 forces this button
             ' selected instead of leaving it deselected.

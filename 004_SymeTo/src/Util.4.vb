@@ -453,9 +453,7 @@ Next_ButtonID:
 
         SyncLock screenLockObj
             For Each sf In ScreenCollection
-                ' A screen ID below 1 also restarts the scan, so every screen in ScreenCollection
-                ' must already carry an ID of 1 or more before this is called.
-                If sf.ScreenData.ID < 1 Or sf.ScreenData.ID = ButtonID Then GoTo Next_ButtonID
+                If sf.ScreenData.ID = ButtonID Then GoTo Next_ButtonID
                 If sf.HSControls IsNot Nothing AndAlso sf.HSControls.Count > 0 Then
                     For Each bd In sf.HSControls
                         If bd IsNot Nothing AndAlso bd.Data IsNot Nothing Then

@@ -564,9 +564,8 @@ Public Class HSTrackBar
         End Get
         Set(ByVal Value As Integer)
             m_Maximum = Value
-            ' Value is not clamped here; when the current value is at or below Minimum,
-            ' Minimum drops to one below it.
-            If m_Value <= m_Minimum Then m_Minimum = m_Value - 1
+            ' A value above the new Maximum is brought down to it; Minimum is left alone.
+            If m_Value > m_Maximum Then m_Value = m_Maximum
         End Set
     End Property
 

@@ -321,11 +321,12 @@ Public Module util2
                 End If
 
                 'Remove the replacement action from the string
-                txt = txt.Replace("[" & actString & "]", strAction)
+                txt = txt.Substring(0, ActionString_start) & Replace(txt, "[" & actString & "]", strAction, ActionString_start + 1, 1)
 
-                ' The full token has now become its bare name, and each case swaps that name for
-                ' the value. An unknown name just loses its brackets and is not picked up again,
-                ' since it no longer contains "[$".
+                ' This token alone has now become its bare name where its "[" was, and each case
+                ' swaps the name there for the value, so an earlier token of the same name is left
+                ' for a later pass. An unknown name just loses its brackets and is not picked up
+                ' again, since it no longer contains "[$".
                 Select Case strAction
 
                     Case ACTION 'Get the value of another control
@@ -357,7 +358,7 @@ Public Module util2
                             Try
                                 Dim xs As HSTrackBar
                                 xs = CType(HSButton.RealControl, HSTrackBar)
-                                txt = Replace(txt, ACTION, xs.Value.ToString, 1, 1)
+                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION, xs.Value.ToString, ActionString_start + 1, 1)
                                 ' Expands any tokens still left once the trackbar value is in
                                 ' place.
                                 txt = ReplacementVars(txt)
@@ -373,7 +374,7 @@ Public Module util2
 
                         Dim x() As String = Split(strActParms, "->")
                         ' Four "->"-separated parts are required. A non-numeric index or a failed
-                        ' lookup gives an empty value, and every $RSS in the text is replaced.
+                        ' lookup gives an empty value.
                         If UBound(x) <> 3 Then Return txt
                         Dim DevName As String = x(0)
                         Dim StatName As String = x(1)
@@ -385,7 +386,7 @@ Public Module util2
                         Catch ex As Exception
                             ActionValue = ""
                         End Try
-                        txt = Replace(txt, ACTION_RSS, ActionValue)
+                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_RSS, ActionValue, ActionString_start + 1, 1)
                         Continue For
 
                         'Do a RegEx replace
@@ -395,7 +396,7 @@ Public Module util2
                         ' returns the text with $REGEXREPLACE still in it.
                         Dim x() As String = Split(strActParms, "->")
                         Value = Regex.Replace(x(0), x(1), x(2))
-                        txt = Replace(txt, ACTION_REGEXREPLACE, Value, 1, 1)
+                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXREPLACE, Value, ActionString_start + 1, 1)
                         Continue For
 
                         'Do a Regex Match
@@ -416,10 +417,10 @@ Public Module util2
                                 Expression = Expression.Remove(Expression.Length - 1, 1)
 
                                 Value = Regex.Match(x(0), Expression).Value
-                                txt = Replace(txt, ACTION_REGEXMATCH, Value, 1, 1)
+                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXMATCH, Value, ActionString_start + 1, 1)
 
                             Catch ex As Exception
-                                txt = Replace(txt, ACTION_REGEXMATCH, "", 1, 1)
+                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXMATCH, "", ActionString_start + 1, 1)
                             End Try
                         End If
 
@@ -430,28 +431,28 @@ Public Module util2
                     ' without them the culture's general date-time text is used.
                     Case ACTION_DATetIME
                         If strActParms <> "" Then
-                            txt = Replace(txt, ACTION_DATetIME, Format(HostTime, strActParms), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATetIME, Format(HostTime, strActParms), ActionString_start + 1, 1)
                         Else
-                            txt = Replace(txt, ACTION_DATetIME, CStr(HostTime), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATetIME, CStr(HostTime), ActionString_start + 1, 1)
                         End If
                         Continue For
 
                     Case ACTION_TIME
                         If strActParms <> "" Then
-                            txt = Replace(txt, ACTION_TIME, Format(HostTime, strActParms), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_TIME, Format(HostTime, strActParms), ActionString_start + 1, 1)
                         Else
                             ' Defaults to 12-hour time with an AM/PM designator, e.g. 03:05 PM.
-                            txt = Replace(txt, ACTION_TIME, Format(HostTime, "hh:mm tt"), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_TIME, Format(HostTime, "hh:mm tt"), ActionString_start + 1, 1)
                         End If
                         Continue For
 
                     Case ACTION_DATE
                         If strActParms <> "" Then
-                            txt = Replace(txt, ACTION_DATE, Format(HostTime, strActParms), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATE, Format(HostTime, strActParms), ActionString_start + 1, 1)
                         Else
                             ' Defaults to the full month name, an unpadded day and a four-digit
                             ' year.
-                            txt = Replace(txt, ACTION_DATE, Format(HostTime, "MMMM d yyyy"), 1, 1)
+                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATE, Format(HostTime, "MMMM d yyyy"), ActionString_start + 1, 1)
                         End If
                         Continue For
 
@@ -463,15 +464,14 @@ Public Module util2
                         Dim ActionValue As String = ""
 
                         ActionValue = Util.RunHSScript(strActParms, "Main", "")
-                        txt = Replace(txt, ACTION_SCRIPT, ActionValue, 1, 1)
+                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_SCRIPT, ActionValue, ActionString_start + 1, 1)
                         Continue For
 
 
                     Case ACTION_FREEMEM
                         Dim mem As Integer
                         mem = OpenNETCF.WindowsCE.MemoryManagement.AvailablePhysicalMemory
-                        ' Replaces every $FREEMEM in the text, not just this token's.
-                        txt = txt.Replace("$FREEMEM", mem.ToString)
+                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_FREEMEM, mem.ToString, ActionString_start + 1, 1)
                 End Select
 
             Catch ex As Exception

@@ -130,10 +130,15 @@ Public Class DataPathTests
     Public Sub RssLabelAndList_ShowTheItem_AndFollowRssDataChange()
         Dim list As HSWidgetData = W("Feed", -500, widget_types.HS_ListBox)
         list.RSSURLDeSel = "http://127.0.0.1/weather.rss" : list.RSSTableDeSel = "channel" : list.RSSItemDeSel = "title"
-        ShowWith(list)
+        ' A selected label showing two rows of the item in its text.
+        Dim rows As HSWidgetData = W("Rows", 0, , 560)
+        rows.HS_Status_Type_Sel = 1
+        rows.wp_Label.Text = "[$RSS=http://127.0.0.1/weather.rss->channel->title->0] / [$RSS=http://127.0.0.1/weather.rss->channel->title->1]"
+        ShowWith(list, rows)
+        Widget("Rows").Selected = True
         For Each v As String In {"Rain, 12 C", "Sunny, 21 C"}
             Server.Send("RSSDATACHANGE http://127.0.0.1/weather.rss|channel|title|" & v)
-            Pump.Until(Function() Text("Weather") = v And Items("Feed").SequenceEqual({v}))
+            Pump.Until(Function() Text("Weather") = v And Items("Feed").SequenceEqual({v}) And Text("Rows") = v & " / Cloudy, 18 C")
         Next
     End Sub
 End Class

@@ -168,15 +168,40 @@ Public Class SymeToTests
     End Sub
 
     <Fact>
-    Public Sub OpenProject_ShowsTheChosenFileInPlaceOfTheOldScreens()
+    Public Sub OpenProject_ShowsTheChosenFileInPlaceOfTheOldScreens_AndCancelKeepsThem()
         Show(QuaveRelClient.Project)
         Util.Settings("LastProject") = Own(">Light On<", ">Lamp On<")
+        Dim shown = Function() Util.ScreenCollectionReal.Cast(Of ScreenFormReal).Where(Function(f) f.Visible).SelectMany(Function(f) f.Controls.Cast(Of Control)).Select(Function(c) c.Text).ToList
+        ' Cancel in the file dialog, then on the form: the old screens come back.
+        WhenShown(Of OpenXML)(Sub(f)
+                                  f.OpenButton.PerformClick()
+                                  f.butCancel.PerformClick()
+                              End Sub)
+        WhenShown(Of Form)(Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Cancel").PerformClick(), "Open")
+        Util.MHandler_ShowOpen_Real()
+        Assert.Contains("Light On", shown())
         WhenShown(Of OpenXML)(Sub(f) f.OpenButton.PerformClick())
         WhenShown(Of Form)(Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick(), "Open")
         Util.MHandler_ShowOpen_Real()
-        Dim shown = Util.ScreenCollectionReal.Cast(Of ScreenFormReal).Where(Function(f) f.Visible).SelectMany(Function(f) f.Controls.Cast(Of Control)).Select(Function(c) c.Text).ToList
-        Assert.Contains("Lamp On", shown)
-        Assert.DoesNotContain("Light On", shown)
+        Assert.Contains("Lamp On", shown())
+        Assert.DoesNotContain("Light On", shown())
+    End Sub
+
+    <Fact>
+    Public Sub Reload_EmptiesTheCache_NumbersBesideAnEarlyScreen_AndADeviceScreenRebindsItsGroupMembers()
+        Dim cache = Directory.CreateDirectory(Path.Combine(Util.RootPath, "cache")).FullName
+        File.WriteAllText(Path.Combine(cache, "on.png"), "")
+        Assert.True(Util.gStartup.RecursiveDelete(cache, True))
+        Assert.Empty(Directory.GetFiles(cache))
+        Show(QuaveRelClient.Project)
+        ' A screen numbered in the first second after midnight.
+        Dim main = Util.ScreenCollection.Cast(Of ScreenForm).First(Function(s) s.ScreenData.IsMain)
+        main.ScreenData.ID = 0.5
+        Assert.True(Tasks.Task.Run(Function() Util.Get_New_ButtonID()).Wait(5000))
+        Assert.Null(Util.BuildSpecialScreen("", "No Such Screen"))
+        main.ScreenData.Device_Types = "Light"
+        Assert.Same(main, Util.BuildSpecialScreen("K12", ""))
+        Assert.Equal(12, CType(W("FanGroup").Data.wp_Group.WidgetCollection(0), HSButton).Data.HS_Status_Ref_DeSel)
     End Sub
 
     <Fact>

@@ -151,6 +151,20 @@ Public Class WidgetTests
     End Sub
 
     <Fact>
+    Public Sub TextTokens_EachTakeTheirOwnPlace_AndTheSliderKeepsItsRange()
+        Dim dimmer As HSTrackBar = CType(C("Dimmer"), HSTrackBar)
+        Assert.Equal(C("LightStatus").Text & " " & dimmer.Value, util2.ReplacementVars("[$ELEMENT=Main->LightStatus] [$ELEMENT=Main->Dimmer]"))
+        Assert.Equal(Format(util2.HostTime, "hh:mm tt") & " " & Format(util2.HostTime, "HH:mm") & " " & Format(util2.HostTime, "MMMM d yyyy"),
+                     util2.ReplacementVars("[$TIME] [$TIME=HH:mm] [$DATE]"))
+        dimmer.Value = 0
+        dimmer.Maximum = 40
+        Assert.Equal(0, dimmer.Minimum)
+        dimmer.Value = 30
+        dimmer.Maximum = 20
+        Assert.Equal(20, dimmer.Value)
+    End Sub
+
+    <Fact>
     Public Sub ThermostatButton_LowersTheCoolSetPoint_AndItsLabelFollows()
         Tap("GoSecond")
         Dim cool As Double = CType(CType(Util.HSThermostats("HVAC_0"), Thermostat).Sensors("K0"), ThermSensor).Current_CoolSet
