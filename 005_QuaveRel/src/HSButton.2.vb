@@ -404,6 +404,7 @@ Partial Public Class HSButton
                                         If (frm.DialogResult = DialogResult.Yes) Then
                                             Util.TriggerEvent(CInt(Data.wp_ListBox().SelectValue(Data.wp_ListBox().SelectedIndex)), ControlListBox.SelectedItem)
                                         End If
+                                        frm.Dispose()
 
                                 End Select
 
@@ -656,11 +657,14 @@ Partial Public Class HSButton
 
                                     ' Writing the text back raises this event again, and the flag
                                     ' makes that nested call return at once. The write-back runs
-                                    ' on every change and moves the caret to the end.
+                                    ' only when line breaks were stripped, and moves the caret to
+                                    ' the end; other edits keep the caret where the user put it.
                                     bInTextBoxChange = True
-                                    ControlTextBox.Text = t
-                                    ControlTextBox.SelectionStart = ControlTextBox.Text.Length
-                                    ControlTextBox.ScrollToCaret()
+                                    If ControlTextBox.Text <> t Then
+                                        ControlTextBox.Text = t
+                                        ControlTextBox.SelectionStart = ControlTextBox.Text.Length
+                                        ControlTextBox.ScrollToCaret()
+                                    End If
                                     bInTextBoxChange = False
 
                                     tbp = Nothing

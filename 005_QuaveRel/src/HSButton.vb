@@ -193,7 +193,7 @@ Partial Public Class HSButton
                                             ' that stays open for the animation.
                                             myPictureBox.Image = Image.FromStream(IO.File.OpenRead(Util.GF(myImageFile)))
                                         Else
-                                            NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, myPictureBox.Image)
+                                            NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, myPictureBox.Image)
                                         End If
                                     Else
                                         Dim tempImage As Image = GetStatus_Image(myPictureBox.Image, Selected, False)

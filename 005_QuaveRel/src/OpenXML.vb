@@ -17,8 +17,8 @@ Public Class OpenXML
     End Sub
 
     ''' <summary>
-    ''' A saved configuration is loaded only after the current screens are cleared, so they are gone
-    ''' even if loading fails.
+    ''' A saved configuration is loaded only after the current screens are cleared; a cancel or a
+    ''' failure puts them back.
     ''' </summary>
     Private Sub OpenButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenButton.Click
         Dim sFile As String = ""
@@ -44,16 +44,15 @@ Public Class OpenXML
                     colScreenForms.Add(theScreenForm)
                 Next
             End SyncLock
-            ' The screen list is emptied before the file dialog opens, so cancelling does not keep
-            ' the current screens.
+            ' The screen list is emptied before the file dialog opens; the saved copy goes back
+            ' below on a cancel or a failure.
             Util.ScreenCollection.Clear()
 
 
             OpenFileDialog1.InitialDirectory = WindowsDefaultProjectFolderPath
             OpenFileDialog1.FileName = sFile
-            ' The dialog's result is not checked, so whatever name is in FileName is loaded,
-            ' including on cancel.
-            OpenFileDialog1.ShowDialog()
+            ' Cancel loads nothing.
+            If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Try
 
             sFile = OpenFileDialog1.FileName
             ' The old project's forms go as well, else Show_Screens would show them again by title.
@@ -68,6 +67,13 @@ Public Class OpenXML
 
             MsgBox("Error loading project: " & ex.Message)
         End Try
+        ' Unless a project was loaded, the current screens go back in place.
+        If Me.DialogResult <> DialogResult.OK And Not colScreenForms Is Nothing Then
+            Util.ScreenCollection.Clear()
+            For Each theScreenForm In colScreenForms
+                Util.ScreenCollection.Add(theScreenForm)
+            Next
+        End If
 
     End Sub
 

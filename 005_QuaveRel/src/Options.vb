@@ -48,9 +48,8 @@ Public Class Options
         End Try
 
         If FBD.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            ' The chosen folder is saved by the caller on OK, so Cancel discards it.
             lblRootPath.Text = FBD.SelectedPath
-            ' The chosen folder is saved at once, so pressing Cancel afterwards does not undo it.
-            Settings("RootGraphicsPath", False, "False") = FBD.SelectedPath
         End If
 
     End Sub

@@ -141,11 +141,14 @@ Public Class ScreenFormReal
 
         Dim g As Graphics
         Dim bm As Image
-        bm = Me.BackgroundImage
+        ' The wallpaper itself, not an earlier composite (which the getter would return).
+        bm = MyBase.BackgroundImage
         Try
             ' A zero client width or height makes the Bitmap constructor throw. The previous
-            ' composite, if any, is then kept.
+            ' composite, if any, is then kept; else it is disposed once replaced.
+            Dim oldComposite As Image = RealBackgroundImage
             RealBackgroundImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
+            If oldComposite IsNot Nothing Then oldComposite.Dispose()
         Catch ex As Exception
 
         End Try

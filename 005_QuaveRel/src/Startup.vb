@@ -8,8 +8,8 @@ Public Class Startup
 
     Public NeedToReloadDataFromBravoBex As Boolean
 
-    Declare Function OpenIcon Lib "user32" (ByVal hwnd As Long) As Long
-    Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As Long) As Long
+    Declare Function OpenIcon Lib "user32" (ByVal hwnd As IntPtr) As Integer
+    Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As IntPtr) As Integer
 
     Public Sub New()
         InitializeComponent()
@@ -121,7 +121,7 @@ Public Class Startup
 
         If NetConfigOpen = False And DisableMainTimer = False Then
             Try
-                ' An empty string means no reload is pending. The cache is deleted and all screens
+                ' An empty string means no reload is pending. The cache is emptied and all screens
                 ' are closed before the new configuration loads. The request is cleared
                 ' afterwards, so each request is handled only once.
                 If Util.ReloadConfigFile <> "" Then
@@ -228,7 +228,6 @@ Public Class Startup
 
     Public Sub ShowIt()
         Try
-            MsgBox("message")
             If Me.InvokeRequired Then
                 Me.Invoke(New Show_Delegate(AddressOf ShowItLocal))
             Else
@@ -241,7 +240,6 @@ Public Class Startup
 
     Private Sub ShowItLocal()
         If Not m Is Nothing Then
-            MsgBox("message2")
             m.Visible = True
             m.BringToFront()
             m.Show()
@@ -595,19 +593,21 @@ Public Class Startup
                 MHandler_ClientConfig_Real() 'get the network configuration from the user
             End If
 
-            ' Flags are found by substring search anywhere in the command line. A value starts
-            ' three characters after its flag, skipping the flag and one space. For example, "-p
-            ' C:\x.xml" gives "C:\x.xml". The -p value runs to the end of the line, including any
-            ' later flags.
+            ' Flags are found by substring search in the command line, outside the -p value. A
+            ' value starts three characters after its flag, skipping the flag and one space. For
+            ' example, "-p C:\x.xml" gives "C:\x.xml". The -p value runs to the next flag (" -a",
+            ' " -h", " -n", " -s", " -t") or to the end of the line.
+            Dim Flags As String = Command()
             If Command() <> "" Then
                 ep = Command().IndexOf("-p")
                 ' The -p project is saved as LastProject before -h is checked, so it is stored
                 ' even when -h then ends the program.
                 If ep <> -1 Then
-                    SubProject = Command().Substring(ep + 3)
+                    SubProject = System.Text.RegularExpressions.Regex.Split(Command().Substring(ep + 3), " -[ahnst](?= |$)")(0)
+                    Flags = Command().Remove(ep + 3, SubProject.Length)
                     Settings("LastProject", Boolean.FalseString, Boolean.FalseString) = SubProject
                 End If
-                ep = Command().IndexOf("-h")
+                ep = Flags.IndexOf("-h")
                 If ep <> -1 Then
                     MsgBox("QuaveRel command line parameters:" & vbNewLine & _
                            "-p path_to_xml_project_file" & vbNewLine & _
@@ -616,17 +616,17 @@ Public Class Startup
                            "-t add a title bar to all screens")
                     End
                 End If
-                ep = Command().IndexOf("-t")
+                ep = Flags.IndexOf("-t")
                 If ep <> -1 Then
                     AddTitleBarOverride = True
                 End If
-                ep = Command().IndexOf("-n")
+                ep = Flags.IndexOf("-n")
                 If ep <> -1 Then
                     NoShowInTaskbarOverride = True
                 End If
-                ep = Command().IndexOf("-a")
+                ep = Flags.IndexOf("-a")
                 If ep <> -1 Then
-                    Project = Command().Substring(ep + 3)
+                    Project = Flags.Substring(ep + 3)
                     ep = Project.IndexOf("-")
                     If ep <> -1 Then
                         Project = Project.Substring(0, ep)
@@ -634,7 +634,7 @@ Public Class Startup
                     Project = Project.Trim
                     ServerLocation = Project
                 End If
-                ep = Command().IndexOf("-s")
+                ep = Flags.IndexOf("-s")
                 If ep <> -1 Then
                     'they want a single instance
                     Dim aProcess As Process
@@ -1023,23 +1023,23 @@ Public Class Startup
             'get all subdirectories 
             Dim subs() As String = Directory.GetDirectories(dir)
             Dim i As Integer
+            'delete the files in the directory, whether or not it has subdirectories
+            Dim files() As String = Directory.GetFiles(dir)
+            Dim fileName As String
+            For Each fileName In files
+                File.Delete(fileName)
+            Next
             For i = 0 To subs.Length - 1 'do for each subdirectory
                 'Get all the files in the directory
                 Dim subfiles() As String = Directory.GetFiles(subs(i))
-                Dim files() As String = Directory.GetFiles(dir)
-                Dim fileName As String
-                For Each fileName In files
-                    File.Delete(fileName)
-                Next
                 If recursive = True Then 'and delete any files in it
                     Dim subfile As String
                     For Each subfile In subfiles
                         File.Delete(subfile)
                     Next
-                    Dim sub2dir As String
-                    For Each sub2dir In subs
-                        RecursiveDelete(sub2dir, recursive)
-                    Next
+                    'empty this subdirectory, then remove it
+                    RecursiveDelete(subs(i), recursive)
+                    Directory.Delete(subs(i))
                 End If
             Next
             RecursiveDelete = True
