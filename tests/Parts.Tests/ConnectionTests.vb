@@ -82,10 +82,16 @@ Public Class ConnectionTests
     <Fact>
     Public Sub LoadConfig_ReloadsTheNamedProjectFromTheProgramFolder()
         File.Copy(Project, Path.Combine(Path.GetDirectoryName(GetType(Startup).Assembly.Location), "reload.xml"), True)
-        Dim old As ScreenFormReal = ShowPanel()
-        Server.Send("LOADCONFIG reload.xml")
-        Pump.Until(Function() Screen("Main") IsNot Nothing AndAlso Screen("Main") IsNot old AndAlso Screen("Main").Visible)
-        Util.gStartup.tmrConnect.Enabled = False
+        ' The reload empties the cache, a folder of files alone, then one with a subfolder.
+        For Each cached In {Path.Combine(Util.RootPath, "cache", "old.png"), Path.Combine(Util.RootPath, "cache", "sub", "old.png")}
+            Directory.CreateDirectory(Path.GetDirectoryName(cached))
+            File.WriteAllText(cached, "")
+            Dim old As ScreenFormReal = ShowPanel()
+            Server.Send("LOADCONFIG reload.xml")
+            Pump.Until(Function() Screen("Main") IsNot Nothing AndAlso Screen("Main") IsNot old AndAlso Screen("Main").Visible)
+            Util.gStartup.tmrConnect.Enabled = False
+            Assert.False(File.Exists(cached) Or Directory.Exists(Path.Combine(Util.RootPath, "cache", "sub")))
+        Next
     End Sub
 
     <Fact>

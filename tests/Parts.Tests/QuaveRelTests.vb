@@ -107,9 +107,11 @@ Public Class QuaveRelTests
 
     <Fact>
     Public Sub Start_ShowsSplashThenMainScreenWithServerData_AsTheFlagsSay()
-        Dim proj = CopyPanel()
+        ' A "-h" inside the project's path is no flag, and a flag may follow the path.
+        Dim proj = Path.Combine(Directory.CreateDirectory(Path.Combine(Home, "my-home")).FullName, "p.xml")
+        File.Copy(Project, proj)
         Seed("ServerLocation=nohost", "LastProject=/none.xml")
-        Start("-t -n -a 127.0.0.1 -p " & proj)
+        Start("-t -a 127.0.0.1 -p " & proj & " -n")
         WaitWin("QuaveRel Starting...", mapped:=False)
         Server.WaitFor(":" & Name & ":")
         WaitWin("70", "Main")
@@ -190,6 +192,14 @@ Public Class QuaveRelTests
         Dim other = Path.Combine(Home, "other.xml")
         File.WriteAllText(other, File.ReadAllText(proj).Replace(">Light On<", ">Lamp On<"))
         Dim main = WaitWin("Main")
+        ' Cancel in the file dialog loads nothing; Cancel on the form shows the project again.
+        Click(main, main.Width - 5)
+        Click(WaitWin("Menu PopUp"), 40, 12 + 19)
+        Click(WaitWin("Open Screen Configuration...", "OpenXML"))
+        Click(WaitWin("p.xml", "Open"))
+        Run("xdotool", "key Escape")
+        Click(WaitWin("Cancel", "OpenXML"))
+        WaitWin("Light On", "Main")
         Click(main, main.Width - 5)
         Click(WaitWin("Menu PopUp"), 40, 12 + 19)
         Click(WaitWin("Open Screen Configuration...", "OpenXML"))
@@ -242,6 +252,21 @@ Public Class QuaveRelTests
         p = Start()
         Click(WaitWin("Light On", "Main"))
         Ended(p)
+    End Sub
+
+    <Fact>
+    Public Sub BuildBackground_Again_DrawsTheWallpaperNotTheOldComposite()
+        Using f As New QuaveRel.ScreenFormReal With {.ClientSize = New Size(8, 8), .BackgroundImageLayout = ImageLayout.Stretch}
+            For Each c In {Color.Red, Color.Blue}
+                Dim b As New Bitmap(2, 2)
+                Using g = Graphics.FromImage(b)
+                    g.Clear(c)
+                End Using
+                f.BackgroundImage = b
+                f.BuildBackground(Nothing)
+                Assert.Equal(c.ToArgb, CType(f.BackgroundImage, Bitmap).GetPixel(4, 4).ToArgb)
+            Next
+        End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
