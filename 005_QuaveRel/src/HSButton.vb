@@ -39,7 +39,7 @@ Partial Public Class HSButton
 
                     If Selected Then
                         myfont = New Font(.FontNameSelected, .FontSizeSelected, .FontStyleSelected)
-                        myLabel.Font = myfont
+                        ReplaceFont(myLabel, myfont)
                         ' The plain text is set first. A status case below may overwrite it, and
                         ' any other status type keeps this text.
                         myLabel.Text = .Text
@@ -63,7 +63,7 @@ Partial Public Class HSButton
                         End Select
                     Else
                         myfont = New Font(.FontName, .FontSize, .FontStyle)
-                        myLabel.Font = myfont
+                        ReplaceFont(myLabel, myfont)
                         myLabel.Text = .Text
                         SetColor(.FontColor, myLabel.ForeColor, Color.Black)
                         SetColor(.BackColor, myLabel.BackColor, Color.Gray)
