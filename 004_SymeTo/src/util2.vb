@@ -179,6 +179,14 @@ Public Module util2
 
 
     ''' <summary>
+    ''' The first find at or after start (0-based) in txt becomes value; the text before start is
+    ''' left as it is.
+    ''' </summary>
+    Private Function ReplaceAt(ByVal txt As String, ByVal start As Integer, ByVal find As String, ByVal value As String) As String
+        Return txt.Substring(0, start) & Replace(txt, find, value, start + 1, 1)
+    End Function
+
+    ''' <summary>
     ''' Expands placeholder tokens in txt, and Nothing or empty input gives "". Fixed tokens are
     ''' swapped first, then up to six bracketed [$NAME=params] tokens are expanded, one per pass.
     ''' Any exception returns the text as expanded so far.
@@ -321,7 +329,7 @@ Public Module util2
                 End If
 
                 'Remove the replacement action from the string
-                txt = txt.Substring(0, ActionString_start) & Replace(txt, "[" & actString & "]", strAction, ActionString_start + 1, 1)
+                txt = ReplaceAt(txt, ActionString_start, "[" & actString & "]", strAction)
 
                 ' This token alone has now become its bare name where its "[" was, and each case
                 ' swaps the name there for the value, so an earlier token of the same name is left
@@ -358,7 +366,7 @@ Public Module util2
                             Try
                                 Dim xs As HSTrackBar
                                 xs = CType(HSButton.RealControl, HSTrackBar)
-                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION, xs.Value.ToString, ActionString_start + 1, 1)
+                                txt = ReplaceAt(txt, ActionString_start, ACTION, xs.Value.ToString)
                                 ' Expands any tokens still left once the trackbar value is in
                                 ' place.
                                 txt = ReplacementVars(txt)
@@ -386,7 +394,7 @@ Public Module util2
                         Catch ex As Exception
                             ActionValue = ""
                         End Try
-                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_RSS, ActionValue, ActionString_start + 1, 1)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_RSS, ActionValue)
                         Continue For
 
                         'Do a RegEx replace
@@ -396,7 +404,7 @@ Public Module util2
                         ' returns the text with $REGEXREPLACE still in it.
                         Dim x() As String = Split(strActParms, "->")
                         Value = Regex.Replace(x(0), x(1), x(2))
-                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXREPLACE, Value, ActionString_start + 1, 1)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_REGEXREPLACE, Value)
                         Continue For
 
                         'Do a Regex Match
@@ -417,10 +425,10 @@ Public Module util2
                                 Expression = Expression.Remove(Expression.Length - 1, 1)
 
                                 Value = Regex.Match(x(0), Expression).Value
-                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXMATCH, Value, ActionString_start + 1, 1)
+                                txt = ReplaceAt(txt, ActionString_start, ACTION_REGEXMATCH, Value)
 
                             Catch ex As Exception
-                                txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_REGEXMATCH, "", ActionString_start + 1, 1)
+                                txt = ReplaceAt(txt, ActionString_start, ACTION_REGEXMATCH, "")
                             End Try
                         End If
 
@@ -431,28 +439,28 @@ Public Module util2
                     ' without them the culture's general date-time text is used.
                     Case ACTION_DATetIME
                         If strActParms <> "" Then
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATetIME, Format(HostTime, strActParms), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATetIME, Format(HostTime, strActParms))
                         Else
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATetIME, CStr(HostTime), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATetIME, CStr(HostTime))
                         End If
                         Continue For
 
                     Case ACTION_TIME
                         If strActParms <> "" Then
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_TIME, Format(HostTime, strActParms), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_TIME, Format(HostTime, strActParms))
                         Else
                             ' Defaults to 12-hour time with an AM/PM designator, e.g. 03:05 PM.
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_TIME, Format(HostTime, "hh:mm tt"), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_TIME, Format(HostTime, "hh:mm tt"))
                         End If
                         Continue For
 
                     Case ACTION_DATE
                         If strActParms <> "" Then
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATE, Format(HostTime, strActParms), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATE, Format(HostTime, strActParms))
                         Else
                             ' Defaults to the full month name, an unpadded day and a four-digit
                             ' year.
-                            txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_DATE, Format(HostTime, "MMMM d yyyy"), ActionString_start + 1, 1)
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATE, Format(HostTime, "MMMM d yyyy"))
                         End If
                         Continue For
 
@@ -464,14 +472,14 @@ Public Module util2
                         Dim ActionValue As String = ""
 
                         ActionValue = Util.RunHSScript(strActParms, "Main", "")
-                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_SCRIPT, ActionValue, ActionString_start + 1, 1)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_SCRIPT, ActionValue)
                         Continue For
 
 
                     Case ACTION_FREEMEM
                         Dim mem As Integer
                         mem = OpenNETCF.WindowsCE.MemoryManagement.AvailablePhysicalMemory
-                        txt = txt.Substring(0, ActionString_start) & Replace(txt, ACTION_FREEMEM, mem.ToString, ActionString_start + 1, 1)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_FREEMEM, mem.ToString)
                 End Select
 
             Catch ex As Exception
