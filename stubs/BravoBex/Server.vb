@@ -21,7 +21,7 @@
 ' - RUNSCRIPT|script|proc|params: a script is a text; {params} becomes the params, {12} the status
 '   of device 12. A blank proc is Main.
 ' - THERMOSTATCOMMAND|plug|therm|sensor|heat|cool|mode|fan|hold, "-1" = no change (005
-'   HSButton.4.vb:1315). mode sets setMode and opMode, fan sets fanSet and fan; an opStatus other
+'   HSButton.HandleAction.vb:1315). mode sets setMode and opMode, fan sets fanSet and fan; an opStatus other
 '   than -1 becomes 1 (calling) when a heat or auto mode is under the heat set point or a cool or
 '   auto mode over the cool set point, else 2. Pushes THERMOSTATCHANGE|record.
 ' - Music record: the 26 MusicInfo fields in declaration order, joined by Chr(3);
