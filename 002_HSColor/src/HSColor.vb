@@ -132,13 +132,13 @@ Public Class HSColor
         If s.Contains("[A=") Then
             'Okay, you insisted, so here's ARGB format
             Try
-                Dim sss As String = s.Trim
-                Dim i As Integer = InStr(sss, "[")
-                sss = Mid(sss, i + 1)
-                i = InStr(sss, "]")
-                sss = Microsoft.VisualBasic.Left(sss, i - 1)
-                sss = Replace(sss, " ", "")
-                Dim sSplit() As String = Split(sss, ",")
+                Dim inner As String = s.Trim
+                Dim i As Integer = InStr(inner, "[")
+                inner = Mid(inner, i + 1)
+                i = InStr(inner, "]")
+                inner = Microsoft.VisualBasic.Left(inner, i - 1)
+                inner = Replace(inner, " ", "")
+                Dim sSplit() As String = Split(inner, ",")
                 s2 = "   "
                 For i = 0 To UBound(sSplit)
                     Dim sSplit2() As String = Split(sSplit(i), "=")
@@ -292,9 +292,9 @@ Public Class HSColor
     End Sub
 
     Private Sub butColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butColor.Click
-        Dim ColorDIN As New ColorDialog
+        Dim dlg As New ColorDialog
         ' _Color is used, so while transparent the dialog opens on the last opaque color.
-        ColorDIN.Color = _Color
+        dlg.Color = _Color
         ' Sixteen dialog slots are used. Slot 0 holds the current color and slots 1 to 15 hold the
         ' stored list.
         Dim CustomColors(15) As Integer
@@ -302,13 +302,13 @@ Public Class HSColor
         For c As Integer = 1 To 15
             CustomColors(c) = _CustomColorsI(c - 1)
         Next
-        ColorDIN.CustomColors = CustomColors
-        If ColorDIN.ShowDialog = Windows.Forms.DialogResult.OK Then
+        dlg.CustomColors = CustomColors
+        If dlg.ShowDialog = Windows.Forms.DialogResult.OK Then
             For c As Integer = 1 To 15
-                _CustomColorsI(c - 1) = ColorDIN.CustomColors(c)
+                _CustomColorsI(c - 1) = dlg.CustomColors(c)
             Next
             ColorsI2C()
-            Color = ColorDIN.Color
+            Color = dlg.Color
         End If
     End Sub
 
