@@ -43,7 +43,7 @@ Public Class HSColor
             ' Color equality also compares the name, so an unnamed color with this ARGB value
             ' would not equal Color.Transparent. It is swapped for the named value so the
             ' Transparent checks below match.
-            If NewColor.ToArgb = 16777215 Then
+            If NewColor.ToArgb = Color.Transparent.ToArgb Then
                 NewColor = Color.Transparent
             End If
             If NewColor = Color.Transparent And _TransOK = False Then
@@ -160,12 +160,9 @@ Public Class HSColor
     End Function
     Private Function GetKnownColor(ByVal c As Drawing.Color) As String
 
-        Dim arr As Array
-        arr = System.[Enum].GetValues(GetType(KnownColor))
         ' The first enum entry with the same ARGB wins, so a system color name can be shown.
-        For Each kc As KnownColor In arr
-            Dim testColor As Drawing.Color = Color.FromKnownColor(kc)
-            If testColor.ToArgb = c.ToArgb Then
+        For Each kc As KnownColor In System.[Enum].GetValues(GetType(KnownColor))
+            If Color.FromKnownColor(kc).ToArgb = c.ToArgb Then
                 Return kc.ToString
             End If
         Next
@@ -186,8 +183,7 @@ Public Class HSColor
             G = getOppositeInteger(G)
             B = getOppositeInteger(B)
             ' Alpha is kept, so the corner button has the same opacity as the chosen color.
-            Dim retColor As Color = Color.FromArgb(A, R, G, B)
-            Return retColor
+            Return Color.FromArgb(A, R, G, B)
         Catch ex As Exception
             Return colorIN
         End Try
@@ -245,10 +241,9 @@ Public Class HSColor
             Return _CustomColorsI
         End Get
         Set(ByVal value As Integer())
-            Dim i As Integer() = value
             ' Shorter input is padded and longer input is cut, so the list always has 15 entries.
-            ReDim Preserve i(14)
-            _CustomColorsI = i
+            ReDim Preserve value(14)
+            _CustomColorsI = value
             ColorsI2C()
         End Set
     End Property
@@ -275,9 +270,8 @@ Public Class HSColor
             Return _CustomColorsC
         End Get
         Set(ByVal value As Color())
-            Dim i() As Color = value
-            ReDim Preserve i(14)
-            _CustomColorsC = i
+            ReDim Preserve value(14)
+            _CustomColorsC = value
             ColorsC2I()
         End Set
     End Property
