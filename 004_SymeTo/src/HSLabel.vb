@@ -234,9 +234,9 @@ Partial Public Class HSLabel
                     Dim fontstring As New StringFormat
                     ' Font size is multiplied by Util.AppData.FontScaling, so the measured size
                     ' and drawn size both follow the global scaling.
-                    Dim fontarial As New Font(Font.Name, Font.Size * Util.AppData.FontScaling, Font.Style)
+                    Dim scaledFont As New Font(Font.Name, Font.Size * Util.AppData.FontScaling, Font.Style)
                     fontstring.FormatFlags = StringFormatFlags.NoClip
-                    txtsize = g.MeasureString(Text, fontarial)
+                    txtsize = g.MeasureString(Text, scaledFont)
                     Select Case TextAlign
                         Case ContentAlignment.MiddleCenter
                             fontstring.Alignment = StringAlignment.Center
@@ -313,17 +313,17 @@ Partial Public Class HSLabel
                     ' copy sits where the first began.
                     If (AutoMarquee And txtsize.Width > Width) Then
                         txtscroll &= "..." & Text
-                        txtsizemarquee = g.MeasureString(Text & "...", fontarial)
+                        txtsizemarquee = g.MeasureString(Text & "...", scaledFont)
                     End If
                     Dim txtbrush As New SolidBrush(ForeColor)
                     If scrolling Then
                         ' While scrolling, TextAlign is ignored. Text starts at ScrollOffset and
                         ' is centred vertically from its measured height.
-                        g.DrawString(txtscroll, fontarial, txtbrush, ScrollOffset, (Me.Height / 2) - (txtsize.Height / 2))
+                        g.DrawString(txtscroll, scaledFont, txtbrush, ScrollOffset, (Me.Height / 2) - (txtsize.Height / 2))
                     Else
-                        g.DrawString(txtscroll, fontarial, txtbrush, ClientRectangle, fontstring)
+                        g.DrawString(txtscroll, scaledFont, txtbrush, ClientRectangle, fontstring)
                     End If
-                    txtbrush.Dispose() : fontarial.Dispose() : fontstring.Dispose()
+                    txtbrush.Dispose() : scaledFont.Dispose() : fontstring.Dispose()
                     Try
                     Catch ex As Exception
 
