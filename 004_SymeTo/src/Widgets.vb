@@ -438,14 +438,14 @@ Public Class HSTrackBar
                 ' Without a pointer image a bar is drawn, as wide as the smaller of three
                 ' SmallChanges and TickFrequency; SmallChange 1 and TickFrequency 10 give 3
                 ' pixels, centred on the value.
-                Dim theSmallChange As Integer = Math.Min(m_SmallChange * 3, m_TickFrequency)
+                Dim barThickness As Integer = Math.Min(m_SmallChange * 3, m_TickFrequency)
                 Dim barbrush As New SolidBrush(ForeColor)
                 If m_Orientation = Orientation.Horizontal Then
                     ' A zero range makes the position infinite; the conversion throws and the
                     ' Catch skips the bar.
-                    g.FillRectangle(barbrush, CInt(((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(theSmallChange / 2)), CInt(Me.Height / 4), theSmallChange, CInt(Me.Height / 2))
+                    g.FillRectangle(barbrush, CInt(((Me.Width - 1) / (m_Maximum - m_Minimum) * (m_Value - m_Minimum)) - Int(barThickness / 2)), CInt(Me.Height / 4), barThickness, CInt(Me.Height / 2))
                 Else
-                    g.FillRectangle(barbrush, CInt(Me.Width / 4), CInt(((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(theSmallChange / 2)), CInt(Me.Width / 2), theSmallChange)
+                    g.FillRectangle(barbrush, CInt(Me.Width / 4), CInt(((Me.Height - 1) / (m_Maximum - m_Minimum) * (m_Maximum - m_Value)) - Int(barThickness / 2)), CInt(Me.Width / 2), barThickness)
                 End If
                 barbrush.Dispose()
             Catch ex As Exception
