@@ -2,22 +2,22 @@ Public Class PPCMessage
     Private _message As String = ""
     Private _notificationHTML As String
     Private _showBubble As Boolean = False
-    Private DURATION As Integer = 3
+    Private _closeTime As Integer = 3
     Private _notification As New MyCENotification.Notification
     Private _hIcon As IntPtr 'Icon
     Private Const TITLE As String = "QuaveRel Notification"
 
     Public Property CloseTime() As Integer
         Get
-            Return DURATION
+            Return _closeTime
         End Get
         Set(ByVal Value As Integer)
             ' A CloseTime of 0 is stored as 999, so setting 0 reads back 999. Any other value,
             ' negatives included, is kept as given.
             If Value = 0 Then
-                DURATION = 999
+                _closeTime = 999
             Else
-                DURATION = Value
+                _closeTime = Value
             End If
         End Set
     End Property
@@ -59,7 +59,7 @@ Public Class PPCMessage
         ' set to False.
         _showBubble = True
         If _showBubble Then
-            _notification.Add(_notificationHTML, TITLE, DURATION, _hIcon)
+            _notification.Add(_notificationHTML, TITLE, _closeTime, _hIcon)
         End If
     End Sub
 
