@@ -12,7 +12,7 @@ Partial Public Class HSLabel
     Private backgroundImg As Image = Nothing
     Public ImageFormatSelected As ImageFormatTypes
 
-    Public TextAlign As Integer = 32
+    Public TextAlign As Integer = ContentAlignment.MiddleCenter
 
     Enum HSLabelType
         Type_Button

@@ -111,7 +111,7 @@ Public Class WidgetProp_Group : Inherits WidgetProps
     <NonSerialized(), Xml.Serialization.XmlIgnore()> Public WidgetCollection As New ArrayList
 
     Public BackImageFile As String = ""
-    Public BackgroundImageLayout As Integer = 1
+    Public BackgroundImageLayout As Integer = ImageFormatTypes.Stretched
     Public _BorderStyle As BorderStyle = BorderStyle.None
 End Class
 

@@ -389,7 +389,7 @@ Public Class WidgetProp_Label
     Public FontSize As Single = 10.0F
     Public FontStyle As System.Drawing.FontStyle = System.Drawing.FontStyle.Bold
     Public FontColor As Integer = Color.Black.ToArgb
-    Public TextAlign As Integer = 32
+    Public TextAlign As Integer = ContentAlignment.MiddleCenter
     Public FontColorSelected As Integer = Color.Black.ToArgb
     Public FontStyleSelected As System.Drawing.FontStyle = System.Drawing.FontStyle.Bold
     Public FontSizeSelected As Single = 10.0F
@@ -414,7 +414,7 @@ Public Class WidgetProp_Label
     Public BackImageFileSelectedURL As String
 
     Public Sub New()
-        If Util.AppData.DefaultScreenType = "Android" Then
+        If Util.AppData.DefaultScreenType = QuaveRelData.TYPE_ANDROID Then
             FontName = "Droid Sans"
             FontNameSelected = "Droid Sans"
             FontSize = 14.0F
@@ -432,7 +432,7 @@ Public Class WidgetProp_Button
     Public FontSize As Single = 10.0F
     Public FontStyle As System.Drawing.FontStyle = System.Drawing.FontStyle.Regular
     Public FontColor As Integer = Color.Black.ToArgb
-    Public TextAlign As Integer = 32
+    Public TextAlign As Integer = ContentAlignment.MiddleCenter
     Public FontColorSelected As Integer = Color.Crimson.ToArgb
     Public FontStyleSelected As System.Drawing.FontStyle = System.Drawing.FontStyle.Bold
     Public FontSizeSelected As Single = 10.0F
