@@ -52,19 +52,19 @@ Partial Public Class HSButton
     Private Sub ShowScreenOnly(ByRef sc As ScreenForm, Optional ByVal skipSpecial As Boolean = False)
 
         Dim scf As ScreenForm
-        Dim scff As ScreenFormReal
-        Dim menu_name As String
+        Dim scr As ScreenFormReal
+        Dim locScreenTitle As String
         Dim sc_special As ScreenForm
 
         Try
 
 
-            menu_name = sc.ScreenData.ScreenTitle.ToLower
+            locScreenTitle = sc.ScreenData.ScreenTitle.ToLower
             ' If no real form is found, nothing new is shown, but other screens are still hidden.
-            scff = Util.Get_ScreenFormReal(sc)
+            scr = Util.Get_ScreenFormReal(sc)
 
             'See Passcode
-            If HandleScreenPasscode(scff) = False Then
+            If HandleScreenPasscode(scr) = False Then
                 Exit Sub
             End If
 
@@ -76,25 +76,25 @@ Partial Public Class HSButton
                     ' If no special screen can be built, the normal screen is shown instead.
                     sc_special = Util.BuildSpecialScreen("", sc.ScreenData.ScreenTitle)
                     If Not sc_special Is Nothing Then
-                        scff = Util.Get_ScreenFormReal(sc_special)
+                        scr = Util.Get_ScreenFormReal(sc_special)
                         ' ShowDialog blocks until the special screen closes, so the busy flag is
                         ' cleared before the call rather than after it.
                         ActionBusy = False
-                        scff.ShowDialog()
+                        scr.ShowDialog()
                         Exit Sub
                     End If
                 End If
             End If
 
             'Hide all other screens
-            If Not scff Is Nothing Then
+            If Not scr Is Nothing Then
 
                 ' The target is shown before the others are hidden, so a visible screen is always
                 ' on top during the switch.
-                DoAnimateWindow(sc.ScreenData.Animate_Style, sc.ScreenData.Animate_Delay, scff, True)
-                scff.Show()
-                scff.BringToFront()
-                scff.Refresh()
+                DoAnimateWindow(sc.ScreenData.Animate_Style, sc.ScreenData.Animate_Delay, scr, True)
+                scr.Show()
+                scr.BringToFront()
+                scr.Refresh()
 
                 Util.ForceScreenDataUpdate = True
 
@@ -107,7 +107,7 @@ Partial Public Class HSButton
 
                             ' Titles compare case-insensitively, so the target and any screen
                             ' sharing its title stay visible.
-                            If scf.ScreenData.ScreenTitle.ToLower <> menu_name Then
+                            If scf.ScreenData.ScreenTitle.ToLower <> locScreenTitle Then
                                 scf.ActiveForm.Hide()
                                 scf.ActiveForm.Refresh()
                             End If
