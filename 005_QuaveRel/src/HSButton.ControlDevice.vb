@@ -158,27 +158,27 @@ Partial Public Class HSButton
                         If .ControlData Is Nothing Then Exit Sub
                         Util.CAPIHandleIRCommand(ActDvEvRef, .ControlData)
                     Case CAPIControlType.Status
-                        Dim cdd As Integer
+                        Dim holdStatus As Integer
                         Try
                             ' Data that won't convert to Integer falls back to 0, but a missing
                             ' value still aborts.
-                            cdd = .ControlData
+                            holdStatus = .ControlData
                         Catch ex As Exception
-                            cdd = 0
+                            holdStatus = 0
                         End Try
                         If .ControlValue Is Nothing Then Exit Sub
-                        Util.CAPIHandleStatus(ActDvEvRef, .ControlValue.ToString, cdd)
+                        Util.CAPIHandleStatus(ActDvEvRef, .ControlValue.ToString, holdStatus)
                     Case CAPIControlType.Values
-                        Dim cs As Integer
+                        Dim holdval As Integer
                         If .ControlValue Is Nothing Then Exit Sub
                         Try
                             ' Late-bound conversion rounds to even, e.g. a Double 2.5 becomes 2.
                             ' Any failure sends nothing.
-                            cs = .ControlValue
+                            holdval = .ControlValue
                         Catch ex As Exception
                             Exit Sub
                         End Try
-                        Util.SetDeviceValue(ActDvEvRef, cs)
+                        Util.SetDeviceValue(ActDvEvRef, holdval)
                     ' Other control types are ignored.
                     Case Else
                 End Select
