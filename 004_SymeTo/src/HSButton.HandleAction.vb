@@ -533,13 +533,13 @@ Partial Public Class HSButton
                                 ' reported below.
                                 Dim volLevel As Integer
 464:                                volLevel = 655.35 * volInt
-465:                                Dim raX As UInteger = volLevel
+465:                                Dim channelLevel As UInteger = volLevel
                                 ' waveOutSetVolume takes the left channel in the low word and
                                 ' the right in the high word. Both get the same level: 65535
                                 ' becomes &HFFFFFFFF.
                                 Dim dwVolume As UInteger
-466:                                dwVolume = raX << &H10
-467:                                dwVolume += raX
+466:                                dwVolume = channelLevel << &H10
+467:                                dwVolume += channelLevel
 468:                                waveOutSetVolume(IntPtr.Zero, dwVolume)
 470:                            Catch ex As Exception
 471:                                MsgBox("Error setting vol: " & ex.Message & " " & Err.Erl.ToString)

@@ -809,14 +809,14 @@ Adjust_Level:
                                 ' 65535, and 50 gives 32767.5, which rounds to 32768. Only 0 to
                                 ' 100 keeps each channel within 16 bits.
                                 v = 655.35 * iVol
-                                Dim vTwinWord As UInt32
-                                vTwinWord = CType(v, UInt32)
+                                Dim channelLevel As UInt32
+                                channelLevel = CType(v, UInt32)
                                 Dim vol As UInt32
                                 ' waveOutSetVolume takes the left channel in the low word and the
                                 ' right channel in the high word. The same level goes into both,
                                 ' so 50 gives &H80008000.
-                                vol = vTwinWord << 16
-                                vol = vol + vTwinWord
+                                vol = channelLevel << 16
+                                vol = vol + channelLevel
 
                                 Util.waveOutSetVolume(CType(IntPtr.Zero, Int32), vol)
                             Catch ex As Exception
