@@ -122,14 +122,14 @@ Partial Public Class HSButton
 120:                            Dim toShow As ScreenForm = Nothing
 121:                            OKToHide = False
 122:                            SyncLock screenLockObj
-123:                                For Each ssff As ScreenForm In ScreenCollection
-124:                                    If ssff IsNot Nothing Then
-125:                                        If ssff.ScreenData IsNot Nothing Then
-126:                                            If ssff.ScreenData.IsMain Then
-127:                                                toShow = ssff
+123:                                For Each scf As ScreenForm In ScreenCollection
+124:                                    If scf IsNot Nothing Then
+125:                                        If scf.ScreenData IsNot Nothing Then
+126:                                            If scf.ScreenData.IsMain Then
+127:                                                toShow = scf
 128:                                            End If
-129:                                            If ssff.ActiveForm IsNot Nothing Then
-130:                                                If ssff.ActiveForm.Visible Then
+129:                                            If scf.ActiveForm IsNot Nothing Then
+130:                                                If scf.ActiveForm.Visible Then
 131:                                                    OKToHide = True
 132:                                                End If
 133:                                            End If
@@ -1020,8 +1020,8 @@ Partial Public Class HSButton
 863:                                    End If
                                 Next
 864:                                If hasVals Then
-865:                                    Dim numbytes As Integer = MyHSClient.ServerCmd(HSClient.ServerCommand.COMMAND, "THERMOSTATCOMMAND", parms & "|" & Join(reqvals, "|"))
-866:                                    response = MyHSClient.GetResponse(numbytes, 20)
+865:                                    Dim sid As Integer = MyHSClient.ServerCmd(HSClient.ServerCommand.COMMAND, "THERMOSTATCOMMAND", parms & "|" & Join(reqvals, "|"))
+866:                                    response = MyHSClient.GetResponse(sid, 20)
 867:                                    If response Is Nothing Then Exit Select
 868:                                    If response.Trim = "" Then Exit Select
 869:                                    If response.Trim.ToUpper = "OK" Then
