@@ -36,7 +36,7 @@ Partial Public Class HSButton
         Dim ThisTouchAction As TouchAction
         Dim ButtonActs As List(Of TouchAction)
         Dim HSB As HSButton
-        Dim TempScreenData As ScreenForm
+        Dim toShow As ScreenForm
 
         If Util.ShuttingDown Then
             Exit Sub
@@ -256,17 +256,17 @@ Partial Public Class HSButton
                             End SyncLock
 
                             ' If no screen is visible now, show the main screen.
-                            TempScreenData = Nothing
+                            toShow = Nothing
                             Util.OKToHide = False ' don't let this happen
                             SyncLock Util.screenLockObj
                                 ' After any screen action, the screens are scanned again. OKToHide
                                 ' is reused here to mean that at least one screen is visible, and
-                                ' TempScreenData keeps the last screen marked main.
+                                ' toShow keeps the last screen marked main.
                                 For Each frmS As ScreenForm In Util.ScreenCollection
                                     If Not frmS Is Nothing Then
                                         If Not frmS.ScreenData Is Nothing Then
                                             If frmS.ScreenData.IsMain = True Then
-                                                TempScreenData = frmS
+                                                toShow = frmS
                                             End If
                                             If Not frmS.ActiveForm Is Nothing Then
                                                 If frmS.ActiveForm.Visible Then
@@ -283,7 +283,7 @@ Partial Public Class HSButton
                             ' instead, so the panel is never left with nothing on screen. gOpen is
                             ' created on first use.
                             If Util.OKToHide = False Then
-                                If TempScreenData Is Nothing Then
+                                If toShow Is Nothing Then
                                     Try
                                         If Util.gOpen Is Nothing Then
                                             Util.gOpen = New OpenXML
@@ -295,7 +295,7 @@ Partial Public Class HSButton
                                         ' no sub
                                     End Try
                                 Else
-                                    If TempScreenData.ActiveForm Is Nothing Then
+                                    If toShow.ActiveForm Is Nothing Then
                                         Try
                                             If Util.gOpen Is Nothing Then
                                                 Util.gOpen = New OpenXML
@@ -307,7 +307,7 @@ Partial Public Class HSButton
                                             ' no sub
                                         End Try
                                     Else
-                                        TempScreenData.ActiveForm.Show()
+                                        toShow.ActiveForm.Show()
                                     End If
                                 End If
                             End If
@@ -754,16 +754,16 @@ Adjust_Level:
                                 ' even integer. For example, 2500 ms gives 250 steps, 15 ms gives
                                 ' 2 steps and 25 ms also gives 2 steps. A value of 1 to 5 ms gives
                                 ' 0 steps and no wait.
-                                Dim ii As Integer = CType(ThisTouchAction.ActValue / 10, Integer)
+                                Dim loopCount As Integer = CType(ThisTouchAction.ActValue / 10, Integer)
                                 ' instead of waiting the full amount of time like we used to, 
                                 ' we now wait in short steps and check for shutdown.
 
-                                If ii > 0 Then
+                                If loopCount > 0 Then
                                     ' DoEvents keeps the screens painting during the wait, and
                                     ' each step checks for shutdown. Presses made during the wait
                                     ' reach HandleAction while ActionBusy is set, so they are
                                     ' dropped.
-                                    For jj As Integer = 1 To ii
+                                    For jj As Integer = 1 To loopCount
                                         If Util.ShuttingDown Then GoTo Handle_None
                                         Thread.Sleep(10)
                                         Application.DoEvents()
@@ -928,12 +928,12 @@ Adjust_Level:
                                 Select Case HSB.Data.WidgetType
                                     Case DataModel.widget_types.HS_Image
                                         If Me.Data.WidgetType = DataModel.widget_types.HS_TrackBar Then
-                                            Dim Maxx As Integer = Me.Data.wp_TrackBar.Maximum
-                                            Dim tData As Double = Me.ControlTrackBar.Value
+                                            Dim maxval As Integer = Me.Data.wp_TrackBar.Maximum
+                                            Dim curVal As Double = Me.ControlTrackBar.Value
                                             Dim theAlpha As Integer
                                             Dim theVal As Double
                                             Try
-                                                theVal = tData / Maxx
+                                                theVal = curVal / maxval
                                             Catch ex As Exception
                                                 theVal = 0
                                             End Try
