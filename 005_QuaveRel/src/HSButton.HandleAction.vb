@@ -818,7 +818,7 @@ Adjust_Level:
                                 vol = channelLevel << 16
                                 vol = vol + channelLevel
 
-                                Util.waveOutSetVolume(CType(IntPtr.Zero, Int32), vol)
+                                Util.waveOutSetVolume(IntPtr.Zero, vol)
                             Catch ex As Exception
                                 MsgBox("Error setting vol: " & ex.Message & " " & Err.Erl.ToString)
                             End Try
