@@ -754,11 +754,11 @@ Partial Public Class HSButton
                                                 ' the second, -406 the third. Other values play
                                                 ' nothing. A missing target throws and is dropped
                                                 ' here.
-                                                Case -400
+                                                Case Music_Control.Control_PL_Artist
 636:                                                    PlayMusic(mi.a0_PlugName.Trim, mi.a0_APINum, hs.ControlListBox.SelectedItem, "", "", "", "", "", "", "")
-637:                                                Case -402
+637:                                                Case Music_Control.Control_PL_Album
 638:                                                    PlayMusic(mi.a0_PlugName.Trim, mi.a0_APINum, "", hs.ControlListBox.SelectedItem, "", "", "", "", "", "")
-639:                                                Case -406
+639:                                                Case Music_Control.Control_PL_Playlist
 640:                                                    PlayMusic(mi.a0_PlugName.Trim, mi.a0_APINum, "", "", hs.ControlListBox.SelectedItem, "", "", "", "", "")
 641:                                            End Select
 642:                                        Catch ex As Exception
@@ -771,15 +771,15 @@ Partial Public Class HSButton
                                                 ' using the last artist and album. -400 and -402
                                                 ' pass the selected item as the first or second
                                                 ' argument. -406 adds nothing.
-                                                Case -409
+                                                Case Music_Control.Control_PL_Selector
 648:                                                    If hs.music_display_mode = music_display_mode_values.display_tracks Then
 649:                                                        MusicAddTrackToPlaylist(mi.a0_PlugName.Trim, mi.a0_APINum, hs.LastArtist, hs.LastAlbum, hs.ControlListBox.SelectedItem)
 650:                                                    End If
-651:                                                Case -400
+651:                                                Case Music_Control.Control_PL_Artist
 652:                                                    MusicAddTrackToPlaylist(mi.a0_PlugName.Trim, mi.a0_APINum, hs.ControlListBox.SelectedItem, "", "")
-653:                                                Case -402
+653:                                                Case Music_Control.Control_PL_Album
 654:                                                    MusicAddTrackToPlaylist(mi.a0_PlugName.Trim, mi.a0_APINum, "", hs.ControlListBox.SelectedItem, "")
-655:                                                Case -406
+655:                                                Case Music_Control.Control_PL_Playlist
                                                     'disallowed
 656:                                            End Select
 657:                                        Catch ex As Exception

@@ -1114,11 +1114,11 @@ Adjust_Level:
                                                 ' argument gets the selected item: -400 the first,
                                                 ' -402 the second, -406 the third. A missing control
                                                 ' throws, and the exception is swallowed.
-                                                Case -400 ' Genre
+                                                Case util2.Music_Control.Control_PL_Artist ' Genre
                                                     Util.PlayMusic(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, HSB1.ControlListBox.SelectedItem, "", "", "", "", "", "", "")
-                                                Case -402 ' in HTPC, -402 is artists
+                                                Case util2.Music_Control.Control_PL_Album ' in HTPC, -402 is artists
                                                     Util.PlayMusic(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, "", HSB1.ControlListBox.SelectedItem, "", "", "", "", "", "")
-                                                Case -406 ' Album
+                                                Case util2.Music_Control.Control_PL_Playlist ' Album
                                                     Util.PlayMusic(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, "", "", HSB1.ControlListBox.SelectedItem, "", "", "", "", "")
                                                 Case Else ' tracks, no need to handle
                                             End Select
@@ -1137,7 +1137,7 @@ Adjust_Level:
 
                                             ' Get value from listbox based on type (Genre, Artist, Album, or Track)
                                             Select Case HSB1.Data.HS_Status_Ref_DeSel
-                                                Case -409 ' playlist
+                                                Case util2.Music_Control.Control_PL_Selector ' playlist
                                                     ' A playlist list adds to a playlist only while it
                                                     ' shows tracks. The last artist and album chosen
                                                     ' identify the track.
@@ -1145,11 +1145,11 @@ Adjust_Level:
                                                         ' we only add to a playlist if we display tracks only
                                                         Util.MusicAddTrackToPlaylist(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, HSB1.LastArtist, HSB1.LastAlbum, HSB1.ControlListBox.SelectedItem)
                                                     End If
-                                                Case -400 ' Genre
+                                                Case util2.Music_Control.Control_PL_Artist ' Genre
                                                     Util.MusicAddTrackToPlaylist(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, HSB1.ControlListBox.SelectedItem, "", "")
-                                                Case -402 ' in HTPC, -402 is artists
+                                                Case util2.Music_Control.Control_PL_Album ' in HTPC, -402 is artists
                                                     Util.MusicAddTrackToPlaylist(tMusicInfo.a0_PlugName.Trim, tMusicInfo.a0_APINum, "", HSB1.ControlListBox.SelectedItem, "")
-                                                Case -406 ' Album
+                                                Case util2.Music_Control.Control_PL_Playlist ' Album
                                                     ' do not handle
                                             End Select
 
