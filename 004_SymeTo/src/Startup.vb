@@ -753,10 +753,10 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         StartingUp = True
         System.Threading.Thread.CurrentThread.Name = "Main Thread " & Now.ToString
 
-        Dim pi As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
+        Dim exeFolder As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
 
 
-        Dim splash As String = pi & "\CustomSplash.bmp"
+        Dim splash As String = exeFolder & "\CustomSplash.bmp"
         ' A CustomSplash.bmp in the program folder overrides the built-in splash image.
         If File.Exists(splash) Then
             Me.PictureBox1.Image = MyImageFromFile(splash)
@@ -827,8 +827,8 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
         End If
         Try
-            Dim excel_pid As Integer = OpenNETCF.Diagnostics.ProcessHelper.GetCurrentProcessID
-            Dim excel_tid As Integer = OpenNETCF.Diagnostics.ProcessHelper.GetCurrentThreadID
+            Dim ownPid As Integer = OpenNETCF.Diagnostics.ProcessHelper.GetCurrentProcessID
+            Dim ownTid As Integer = OpenNETCF.Diagnostics.ProcessHelper.GetCurrentThreadID
 
             Dim isOpen As Boolean = False
             Dim iOpenCount As Integer = 0
@@ -838,7 +838,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
             ' isOpen is true whenever this process appears in the list. iOpenCount counts every
             ' process with this exe name, including this one.
             For Each proc In procList
-                If proc.ProcessID = excel_pid Then
+                If proc.ProcessID = ownPid Then
                     isOpen = True
                 End If
                 If System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName).Trim.ToLower = proc.ExeFile.Trim.ToLower Then
@@ -851,7 +851,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
             If isOpen = True And iOpenCount > 1 Then
                 ' kill all other instances
                 For Each proc In procList
-                    If proc.ProcessID <> excel_pid Then
+                    If proc.ProcessID <> ownPid Then
                         ' if module name matches our module name then kill that process
                         If System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName).Trim.ToLower = proc.ExeFile.Trim.ToLower Then
                             proc.Kill()
@@ -1216,9 +1216,9 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
     Public Sub ChangeRootPath_Real()
         Dim open1 As New OpenFileDialog
-        Dim pi As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
+        Dim exeFolder As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
 
-        RootPath = pi & "\Skins"
+        RootPath = exeFolder & "\Skins"
         Settings("RootGraphicsPath", False, "False") = RootPath
 
         MsgBox("root path set to " & RootPath)
@@ -1228,7 +1228,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
     Public Sub Show_Screens()
         Dim blnset As Boolean
         Dim s As ScreenForm
-        Dim m As ScreenFormReal = Nothing
+        Dim mainForm As ScreenFormReal = Nothing
         OKToHide = False
 
 
@@ -1249,7 +1249,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                 ' If several screens are marked main, the last one in the collection is the one
                 ' shown.
                 If s.ScreenData.IsMain = True Then
-                    m = Get_ScreenFormReal(s)
+                    mainForm = Get_ScreenFormReal(s)
                     blnset = True
                 Else
                     LblStatus.Text = "Building screen: " & s.ScreenData.ScreenTitle
@@ -1266,7 +1266,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
                 OKToHide = True
                 ' OKToHide is true only when a main screen was found, so the splash is hidden only
                 ' then.
-                m.Show()
+                mainForm.Show()
             Else
                 MsgBox("Warning, no screen was marked as a main screen, so no screens to show", MsgBoxStyle.Critical)
                 OKToHide = False
@@ -1395,8 +1395,8 @@ Screen.PrimaryScreen.Bounds.Height - Screen.PrimaryScreen.WorkingArea.Height
             Dim targetDirectories() As String = System.IO.Directory.GetDirectories(dir)
             Dim fileList As String()
             Dim fileEntry As String
-            Dim subdirectories As String()
-            Dim subdir As String
+            Dim subfiles As String()
+            Dim subfile As String
             Dim k As String
             Dim i As Integer
             fileList = System.IO.Directory.GetFiles(dir)
@@ -1404,11 +1404,11 @@ Screen.PrimaryScreen.Bounds.Height - Screen.PrimaryScreen.WorkingArea.Height
                 System.IO.File.Delete(fileEntry)
             Next
             For i = 0 To targetDirectories.Length - 1 ' delete all files
-                subdirectories = System.IO.Directory.GetFiles(targetDirectories(i))
+                subfiles = System.IO.Directory.GetFiles(targetDirectories(i))
 
                 If recursive = True Then
-                    For Each subdir In subdirectories
-                        System.IO.File.Delete(subdir)
+                    For Each subfile In subfiles
+                        System.IO.File.Delete(subfile)
                     Next
                     'we route this to itself
                     For Each k In targetDirectories
