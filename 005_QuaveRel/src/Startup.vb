@@ -525,7 +525,7 @@ Public Class Startup
         Dim spl As TimeSpan
         Dim lSeconds As Long
         Dim I As Integer
-        Dim HSProcessCnt As Integer
+        Dim copyCount As Integer
         Dim aProcessList() As Process
         Dim aProcess As Process
         spl = New TimeSpan
@@ -539,13 +539,13 @@ Public Class Startup
                     Dim isCopy As Boolean = aProcessList(I).ProcessName.Trim.ToUpper = "QUAVEREL"
                     ' Under Mono another copy is named after mono itself; its modules name QuaveRel.exe.
                     If Not isCopy Then
-                        For Each m As ProcessModule In aProcessList(I).Modules
-                            If m.ModuleName.ToUpper = "QUAVEREL.EXE" Then isCopy = True
+                        For Each procModule As ProcessModule In aProcessList(I).Modules
+                            If procModule.ModuleName.ToUpper = "QUAVEREL.EXE" Then isCopy = True
                         Next
                     End If
                     If isCopy Then
-                        HSProcessCnt += 1
-                        If HSProcessCnt = 2 Then    ' more then one instance of this program detected
+                        copyCount += 1
+                        If copyCount = 2 Then    ' more then one instance of this program detected
                             Return True
                         End If
 
@@ -566,8 +566,8 @@ Public Class Startup
         Dim secs As Int32
         Dim s As DateTime
         tmrStartup.Enabled = False
-        Dim Project As String
-        Dim SubProject As String
+        Dim serverAddress As String
+        Dim projectPath As String
         Dim ep As Integer
         System.Windows.Forms.Application.DoEvents()
         Try
@@ -603,9 +603,9 @@ Public Class Startup
                 ' The -p project is saved as LastProject before -h is checked, so it is stored
                 ' even when -h then ends the program.
                 If ep <> -1 Then
-                    SubProject = System.Text.RegularExpressions.Regex.Split(Command().Substring(ep + 3), " -[ahnst](?= |$)")(0)
-                    Flags = Command().Remove(ep + 3, SubProject.Length)
-                    Settings("LastProject", Boolean.FalseString, Boolean.FalseString) = SubProject
+                    projectPath = System.Text.RegularExpressions.Regex.Split(Command().Substring(ep + 3), " -[ahnst](?= |$)")(0)
+                    Flags = Command().Remove(ep + 3, projectPath.Length)
+                    Settings("LastProject", Boolean.FalseString, Boolean.FalseString) = projectPath
                 End If
                 ep = Flags.IndexOf("-h")
                 If ep <> -1 Then
@@ -626,13 +626,13 @@ Public Class Startup
                 End If
                 ep = Flags.IndexOf("-a")
                 If ep <> -1 Then
-                    Project = Flags.Substring(ep + 3)
-                    ep = Project.IndexOf("-")
+                    serverAddress = Flags.Substring(ep + 3)
+                    ep = serverAddress.IndexOf("-")
                     If ep <> -1 Then
-                        Project = Project.Substring(0, ep)
+                        serverAddress = serverAddress.Substring(0, ep)
                     End If
-                    Project = Project.Trim
-                    ServerLocation = Project
+                    serverAddress = serverAddress.Trim
+                    ServerLocation = serverAddress
                 End If
                 ep = Flags.IndexOf("-s")
                 If ep <> -1 Then
