@@ -20,21 +20,21 @@ Partial Class Startup
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.butEnd = New System.Windows.Forms.Button()
         Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog()
         Me.tmrStartup = New System.Windows.Forms.Timer(Me.components)
         Me.LblStatus = New System.Windows.Forms.Label()
         Me.LblVer = New System.Windows.Forms.Label()
         Me.SuspendLayout()
         '
-        'Button1
+        'butEnd
         '
-        Me.Button1.Location = New System.Drawing.Point(189, 260)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(86, 23)
-        Me.Button1.TabIndex = 0
-        Me.Button1.Text = "End Program"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.butEnd.Location = New System.Drawing.Point(189, 260)
+        Me.butEnd.Name = "butEnd"
+        Me.butEnd.Size = New System.Drawing.Size(86, 23)
+        Me.butEnd.TabIndex = 0
+        Me.butEnd.Text = "End Program"
+        Me.butEnd.UseVisualStyleBackColor = True
         '
         'OpenFileDialog1
         '
@@ -67,7 +67,7 @@ Partial Class Startup
         Me.ControlBox = False
         Me.Controls.Add(Me.LblVer)
         Me.Controls.Add(Me.LblStatus)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.butEnd)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Name = "Startup"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
@@ -77,7 +77,7 @@ Partial Class Startup
 
     End Sub
 
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents butEnd As System.Windows.Forms.Button
     Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
     Friend WithEvents tmrStartup As System.Windows.Forms.Timer
     Friend WithEvents LblStatus As System.Windows.Forms.Label

@@ -954,7 +954,7 @@ Public Class Startup
     ''' <summary>
     ''' This closes and disposes every screen, ends the connection and stops the process.
     ''' </summary>
-    Private Sub Exit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub Exit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles butEnd.Click
         'find the current visible screen
         Dim aScreen As ScreenForm
         Dim skey As String
