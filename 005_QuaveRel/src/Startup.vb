@@ -328,7 +328,7 @@ Public Class Startup
                         Try
                             ' Image references are dropped first, including those of widgets
                             ' inside groups, before the control lists are cleared.
-                            For Each button In CType(aScreen, ScreenForm).HSControls 'cycle through all the controls on the form
+                            For Each button In aScreen.HSControls 'cycle through all the controls on the form
                                 button.SelectedImage = Nothing
                                 button.UnSelectedImage = Nothing
                                 If button.Data.WidgetType = widget_types.WidgetGroup Then
@@ -343,7 +343,7 @@ Public Class Startup
                         Catch ex As Exception
                         End Try
 
-                        CType(aScreen, ScreenForm).HSControls.Clear()
+                        aScreen.HSControls.Clear()
                         aScreen.ScreenData = Nothing
                         aScreen.SFDevicesUsed = Nothing
                         aScreen.backgroundImage = Nothing
