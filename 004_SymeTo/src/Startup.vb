@@ -889,8 +889,7 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 
         Try
 
-            Dim currentDomain As AppDomain = AppDomain.CurrentDomain
-            AddHandler currentDomain.UnhandledException, AddressOf MYExceptionHandler
+            AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MYExceptionHandler
 
         Catch ex As Exception
 

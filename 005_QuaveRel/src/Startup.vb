@@ -876,9 +876,7 @@ Public Class Startup
         'show the data directory configuration dialog
         Dim aD As Options
         aD = New Options
-        Dim DR As DialogResult
-        DR = aD.ShowDialog()
-        If DR = DialogResult.OK Then
+        If aD.ShowDialog() = DialogResult.OK Then
             Dim n As String
             n = aD.RootPathEntered.Trim
             ' The setting is written only when the trimmed path actually changes.
