@@ -117,16 +117,16 @@ Partial Public Class ScreenFormReal
         End Try
     End Sub
 
-	Private Sub SFR_MouseEvUp(ByVal sender As Object, ByVal m As System.Windows.Forms.MouseEventArgs)
+	Private Sub SFR_MouseEvUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
 		LeftDown = Date.MaxValue
 		Me.ContextMenu = New ContextMenu
 		Me.ContextMenu = Nothing
 	End Sub
-	Private Sub SFR_MouseEvDown(ByVal sender As Object, ByVal m As System.Windows.Forms.MouseEventArgs)
+	Private Sub SFR_MouseEvDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
 
         If gStartup.RestoreDimLevel Then Exit Sub
 
-        If m.Button = MouseButtons.Left Then
+        If e.Button = MouseButtons.Left Then
             LeftDown = Now
             If DownTimer Is Nothing Then
                 DownTimer = New System.Windows.Forms.Timer
@@ -151,7 +151,7 @@ Partial Public Class ScreenFormReal
         End If
     End Sub
 
-    Private Sub SFR_MouseClick(ByVal sender As Object, ByVal m As System.EventArgs)
+    Private Sub SFR_MouseClick(ByVal sender As Object, ByVal e As System.EventArgs)
         If DownTimer IsNot Nothing Then DownTimer.Enabled = False
         LeftDown = Date.MaxValue
         Me.ContextMenu = New ContextMenu
@@ -160,7 +160,7 @@ Partial Public Class ScreenFormReal
 
     Public Sub ScreenFormRealCMPopup()
 
-        Dim My_default As System.Drawing.Point = PointToClient(MousePosition)
+        Dim touchPoint As System.Drawing.Point = PointToClient(MousePosition)
         Dim Tripped As Boolean = False
 
         If AppData Is Nothing Then Exit Sub
@@ -172,30 +172,30 @@ Partial Public Class ScreenFormReal
 
         Select Case AppData.MenuPopupLocation
             Case HSTMenuLocation.UpperLeft
-                If My_default.X <= AppData.MenuSelectSize And My_default.Y <= AppData.MenuSelectSize Then
+                If touchPoint.X <= AppData.MenuSelectSize And touchPoint.Y <= AppData.MenuSelectSize Then
                     Tripped = True
                 End If
             Case HSTMenuLocation.UpperRight
-                If My_default.X >= maxx - AppData.MenuSelectSize And My_default.Y <= AppData.MenuSelectSize Then
+                If touchPoint.X >= maxx - AppData.MenuSelectSize And touchPoint.Y <= AppData.MenuSelectSize Then
                     Tripped = True
                 End If
             Case HSTMenuLocation.LowerLeft
-                If My_default.X <= AppData.MenuSelectSize And My_default.Y >= maxy - AppData.MenuSelectSize Then
+                If touchPoint.X <= AppData.MenuSelectSize And touchPoint.Y >= maxy - AppData.MenuSelectSize Then
                     Tripped = True
                 End If
             Case HSTMenuLocation.LowerRight
-                If My_default.X >= maxx - AppData.MenuSelectSize And My_default.Y >= maxy - AppData.MenuSelectSize Then
+                If touchPoint.X >= maxx - AppData.MenuSelectSize And touchPoint.Y >= maxy - AppData.MenuSelectSize Then
                     Tripped = True
                 End If
             Case Else
-                If My_default.X >= maxx - AppData.MenuSelectSize And My_default.Y <= AppData.MenuSelectSize Then
+                If touchPoint.X >= maxx - AppData.MenuSelectSize And touchPoint.Y <= AppData.MenuSelectSize Then
                     Tripped = True
                 End If
         End Select
 
         If Tripped Then
             Me.ContextMenu = MyMenu
-            MyMenu.Show(Me, My_default)
+            MyMenu.Show(Me, touchPoint)
         Else
             Me.ContextMenu = New ContextMenu
             Me.ContextMenu = Nothing
@@ -312,7 +312,7 @@ Partial Public Class ScreenFormReal
 
 	Private Sub ScreenFormReal_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
 		Dim c As Control
-		Dim [of] As Boolean
+		Dim fExists As Boolean
 
 		If HSControls Is Nothing Then Exit Sub
 
@@ -325,11 +325,11 @@ Partial Public Class ScreenFormReal
 			End Try
 		End If
 
-		[of] = False
+		fExists = False
         For Each c In Me.Controls
 			Try
 				If c.Name = "status_text_message" Then
-					[of] = True
+					fExists = True
 					MessageLabel = c
 					Exit For
 				End If
@@ -337,7 +337,7 @@ Partial Public Class ScreenFormReal
 			End Try
         Next
 
-		If Not [of] Then
+		If Not fExists Then
 			Dim NewLabel As New Label
 			NewLabel.Name = "status_text_message"
 			NewLabel.BackColor = Color.Yellow
