@@ -182,29 +182,29 @@ Public Class ScreenFormReal
                         ' Only HS_Image widgets flagged _DrawOnBackground are baked into the
                         ' composite.
                         If Not b Is Nothing AndAlso b.Data.WidgetType = widget_types.HS_Image AndAlso b.Data.wp_Image._DrawOnBackground Then
-                            Dim ba As WidgetProp_Image
-                            Dim bd As System.Drawing.Image
+                            Dim ip As WidgetProp_Image
+                            Dim img As System.Drawing.Image
 
 
-                            ba = b.Data.wp_Image
-                            If ba.ImageFile = "" Then
+                            ip = b.Data.wp_Image
+                            If ip.ImageFile = "" Then
                                 ' With no file, the widget becomes a solid block of its BackColor
                                 ' at its own size.
-                                bd = New Bitmap(ba.Width, ba.Height)
-                                Dim G2 As Graphics = Graphics.FromImage(bd)
-                                G2.Clear(Color.FromArgb(ba.BackColor))
+                                img = New Bitmap(ip.Width, ip.Height)
+                                Dim G2 As Graphics = Graphics.FromImage(img)
+                                G2.Clear(Color.FromArgb(ip.BackColor))
                                 G2.Dispose()
 
                             Else
-                                NetUtil.PreBuildImage(Util.GF(ba.ImageFile), ba.Left, ba.Top, ba.Width, ba.Height, Me, ba.ImageFormatSelected, ba.BackColor, bd)
+                                NetUtil.PreBuildImage(Util.GF(ip.ImageFile), ip.Left, ip.Top, ip.Width, ip.Height, Me, ip.ImageFormatSelected, ip.BackColor, img)
                             End If
 
 
-                            ba = Nothing
+                            ip = Nothing
                             ' If no image was produced, the widget is skipped and the rest are
                             ' still drawn.
-                            If (bd Is Nothing = False) Then
-                                g.DrawImage(bd, b.Data.wp_Image.Left, b.Data.wp_Image.Top)
+                            If (img Is Nothing = False) Then
+                                g.DrawImage(img, b.Data.wp_Image.Left, b.Data.wp_Image.Top)
                             End If
 
                         End If
@@ -300,30 +300,30 @@ Public Class ScreenFormReal
         If HSControls Is Nothing = False Then
             If HSControls.Count > 0 Then
                 Try
-                    Dim thbc As HSButton
-                    For Each thbc In HSControls
+                    Dim btn As HSButton
+                    For Each btn In HSControls
                         ' Only widgets not yet drawn are drawn, so reactivation does not redraw
                         ' everything.
-                        If thbc.Drawn = False Then
-                            thbc.Draw(1, 1, 1, 1, False)
+                        If btn.Drawn = False Then
+                            btn.Draw(1, 1, 1, 1, False)
                         End If
                     Next
-                Catch except As Exception
+                Catch ex As Exception
 
                 End Try
 
             End If
 
-            Dim b As System.Windows.Forms.Control
+            Dim c As System.Windows.Forms.Control
             Dim fExists As Boolean = False
             ' The label is found by name so repeated activation reuses it instead of adding
             ' another.
-            For Each b In Controls
+            For Each c In Controls
 
                 Try
-                    If b.Name = "status_text_message" Then
+                    If c.Name = "status_text_message" Then
                         fExists = True
-                        MessageLabel = b
+                        MessageLabel = c
                         Exit For
 
                     End If
