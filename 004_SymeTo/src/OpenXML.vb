@@ -29,8 +29,8 @@ Public Class OpenXML
             ' Copy the screens while holding screenLockObj, so the list cannot change during the
             ' loop.
             SyncLock Util.screenLockObj
-                For Each lst As ScreenForm In Util.ScreenCollection
-                    tmpColl.Add(lst)
+                For Each sf As ScreenForm In Util.ScreenCollection
+                    tmpColl.Add(sf)
                 Next
 
             End SyncLock
@@ -42,8 +42,8 @@ Public Class OpenXML
             OpenFileDialog1.FileName = path
             ' Cancel loads nothing: the remembered screens go back and this form stays up.
             If OpenFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then
-                For Each lst As ScreenForm In tmpColl
-                    Util.ScreenCollection.Add(lst)
+                For Each sf As ScreenForm In tmpColl
+                    Util.ScreenCollection.Add(sf)
                 Next
                 Exit Sub
             End If
