@@ -52,9 +52,9 @@ Public Class HSClient
         If NetUtil.Connected = False Then
             Return "WFR Timeout"
         End If
-        Dim dtest As DateTime = Now
+        Dim waitStart As DateTime = Now
         LastError = ""
-        Do While DateDiff(DateInterval.Second, dtest, Now) < timeout_secs And ShuttingDownComm = False
+        Do While DateDiff(DateInterval.Second, waitStart, Now) < timeout_secs And ShuttingDownComm = False
             If CDbl(RetData.RetData_ID) = id Then
                 Return RetData.RetData_Data
             End If
@@ -115,18 +115,18 @@ Public Class HSClient
             Dim chars(ret) As Char
             rbuffer &= New String(chars, 0, rdecoder.GetChars(buffer, 0, ret, chars, 0))
             Dim termPos As Integer = InStr(rbuffer, TERMINATOR)
-            Dim arr As String
+            Dim msg As String
             Do While termPos > 0
                 If ShuttingDownComm Then
                     Exit Sub
                 End If
-                arr = Left(rbuffer, termPos - 1)
+                msg = Left(rbuffer, termPos - 1)
                 If termPos + 1 > Len(rbuffer) Then
                     rbuffer = ""
                 Else
                     rbuffer = Mid(rbuffer, termPos + 1)
                 End If
-                ProcessCommand(arr)
+                ProcessCommand(msg)
                 termPos = InStr(rbuffer, TERMINATOR)
             Loop
             ' The next read stays on this read's own connection, even if it was replaced meanwhile.
@@ -334,11 +334,11 @@ Public Class HSClient
 
                         End If
                         If parts(0).Trim.ToUpper = "DEVICECHANGE" Then
-                            Dim ret As Integer = CInt(Val(parts(1).Trim))
+                            Dim dvRef As Integer = CInt(Val(parts(1).Trim))
                             Try
                                 Dim dv As DeviceInfo = Nothing
                                 Try
-                                    dv = HSDevices("K" & ret.ToString)
+                                    dv = HSDevices("K" & dvRef.ToString)
                                 Catch ex As Exception
                                     dv = Nothing
                                 End Try
@@ -351,7 +351,7 @@ Public Class HSClient
 
                             End Try
                             Try
-                                RaiseEvent DeviceStatusChange(ret)
+                                RaiseEvent DeviceStatusChange(dvRef)
                             Catch ex As Exception
 
                             End Try
