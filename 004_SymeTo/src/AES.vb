@@ -26,14 +26,12 @@ Public Class AES
     Private Function encodeDigest(ByVal text As String) As Byte()
         Dim encoder As New MD5CryptoServiceProvider
         Dim encodedBytes() As Byte = Encoding.UTF8.GetBytes(text)
-        Dim secretKey() As Byte = encoder.ComputeHash(encodedBytes)
-        Return secretKey
+        Return encoder.ComputeHash(encodedBytes)
     End Function
 
     Public Function Encrypt(ByVal data As String) As Byte()
         Dim decryptedBytes() As Byte = Encoding.UTF8.GetBytes(data)
-        Dim encryptedData() As Byte = encryptor.TransformFinalBlock(decryptedBytes, 0, decryptedBytes.Length)
-        Return encryptedData
+        Return encryptor.TransformFinalBlock(decryptedBytes, 0, decryptedBytes.Length)
     End Function
 
 End Class

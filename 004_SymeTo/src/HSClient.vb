@@ -67,8 +67,7 @@ Public Class HSClient
         If id = 0 Then
             Return ""
         End If
-        Dim resp As String = WaitForReturn(id, timeout_secs)
-        Return resp
+        Return WaitForReturn(id, timeout_secs)
     End Function
     Public Function ServerCmd(ByVal CommandType As ServerCommand, ByVal Command As String, Optional ByVal Parameters As String = "") As Integer
         If OffLineMode Then
@@ -150,8 +149,7 @@ Public Class HSClient
             End If
             If cmdName = "PLAYMP3" Then
                 Dim filebaseo As String = "speakmp3.mp3"
-                Dim foo As String = parts(1)
-                Dim b64() As Byte = Convert.FromBase64String(foo)
+                Dim b64() As Byte = Convert.FromBase64String(parts(1))
                 Dim curpath As String = System.IO.Path.GetDirectoryName( _
                  System.Reflection.Assembly.GetExecutingAssembly().GetModules()(0).FullyQualifiedName)
                 filebaseo = curpath & "\" & filebaseo
@@ -180,8 +178,7 @@ Public Class HSClient
             End If
             If cmdName = "PLAYWAV" Then
                 Dim filebaseo As String = "speakwav.wav"
-                Dim foo As String = parts(1)
-                Dim b64() As Byte = Convert.FromBase64String(foo)
+                Dim b64() As Byte = Convert.FromBase64String(parts(1))
                 Dim curpath As String = System.IO.Path.GetDirectoryName( _
                  System.Reflection.Assembly.GetExecutingAssembly().GetModules()(0).FullyQualifiedName)
                 filebaseo = curpath & "\" & filebaseo
@@ -210,8 +207,7 @@ Public Class HSClient
             End If
             If UBound(parts) > 0 Then
                 If IsNumeric(cmdName) Then
-                    Dim xx As Integer = InStr(cmd, "|")
-                    RetData.RetData_Data = Mid(cmd, xx + 1).Trim
+                    RetData.RetData_Data = Mid(cmd, InStr(cmd, "|") + 1).Trim
                     RetData.RetData_ID = cmdName
                     Exit Sub
                 Else
@@ -325,8 +321,7 @@ Public Class HSClient
                         End If
                         If parts(0).Trim.ToUpper = "RSSDATACHANGE" Then
                             Try
-                                Dim strx As String = cmd.Substring(cmd.IndexOf("|") + 1)
-                                Dim arr() As String = Split(strx, Chr(3))
+                                Dim arr() As String = Split(cmd.Substring(cmd.IndexOf("|") + 1), Chr(3))
                                 RaiseEvent RSSDataChange(arr(0), arr(1), arr(2), arr(3))
                             Catch ex As Exception
 
