@@ -492,14 +492,14 @@ Public Class HSClient
                 Thread.Sleep(1)
             Loop
             MyTCPClient.GetStream.BeginRead(buffer, 0, BUF_SIZE, AddressOf ClientRead, MyTCPClient)
-            Dim connID As Integer = ServerCmd(ServerCommand.CONNECT, "CONNECT", Dns.GetHostName & ":" & instance_name & ":" & CInt(NetUtil.Client_Type) & ":" & Assembly.GetExecutingAssembly.GetName.Version.ToString & ":" & CInt(NetUtil.Client_Platform))
+            Dim connID As Integer = ServerCmd(ServerCommand.CONNECT, "CONNECT", Dns.GetHostName & ":" & instance_name & ":" & NetUtil.Client_Type & ":" & Assembly.GetExecutingAssembly.GetName.Version.ToString & ":" & CInt(NetUtil.Client_Platform))
             Dim resp As String = MyHSClient.GetResponse(connID, 5)
             If resp = "WFR Timeout" Then
                 dt = Now
                 Do While DateDiff(DateInterval.Second, dt, Now) < 2
                     Thread.Sleep(1)
                 Loop
-                connID = ServerCmd(ServerCommand.CONNECT, "CONNECT", Dns.GetHostName & ":" & instance_name & ":" & CInt(NetUtil.Client_Type) & ":" & Assembly.GetExecutingAssembly.GetName.Version.ToString & ":" & CInt(NetUtil.Client_Platform))
+                connID = ServerCmd(ServerCommand.CONNECT, "CONNECT", Dns.GetHostName & ":" & instance_name & ":" & NetUtil.Client_Type & ":" & Assembly.GetExecutingAssembly.GetName.Version.ToString & ":" & CInt(NetUtil.Client_Platform))
                 resp = MyHSClient.GetResponse(connID, 5)
             End If
         Catch ex As Exception
