@@ -138,7 +138,7 @@ Public Class HSClient
             Dim parts = Split(cmd, "|")
             Dim cmdName As String = parts(0).Trim.ToUpper
             If cmdName = "BROADCAST" And StartingUp = False Then
-                gStartup.SetConnectionTimer(30000)
+                gStartup.SetConnectionTimer(TIMER_CONNECT_INTERVAL)
                 BroadcastQ.Enqueue(cmd)
                 BroadcastAREvent.Set()
                 Exit Sub
