@@ -2,15 +2,15 @@ Imports System.Security.Cryptography
 Imports System.Text
 Public Class AES
 
-    Private Shared rawSecretKey() As Byte = {&H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0}
+    Private Shared iv() As Byte = {&H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0}
     Private rijndaelDecryptor As ICryptoTransform
     Private encryptor As ICryptoTransform
 
     Public Sub New(ByVal passphrase As String)
         Dim secretKey() As Byte = encodeDigest(passphrase)
         Dim rijndael As New RijndaelManaged
-        rijndaelDecryptor = rijndael.CreateDecryptor(secretKey, rawSecretKey)
-        encryptor = rijndael.CreateEncryptor(secretKey, rawSecretKey)
+        rijndaelDecryptor = rijndael.CreateDecryptor(secretKey, iv)
+        encryptor = rijndael.CreateEncryptor(secretKey, iv)
     End Sub
 
     Public Function Decrypt(ByVal encryptedData() As Byte) As String
