@@ -173,7 +173,7 @@ Partial Public Class HSButton
                                     If Me.Data.HS_Status_Ref_DeSel < 0 Then
                                         '------- GET <SPECIALS> --------
                                         ' Get a value from our special value selection... i.e. music, device, or event data.
-                                        If Me.Data.HS_Status_Ref_DeSel = -409 Then
+                                        If Me.Data.HS_Status_Ref_DeSel = Music_Control.Control_PL_Selector Then
                                             '-------- GET <SPECIAL MUSIC VALUE> --------
                                             mi = Nothing
                                             mi = Util.GetMusicInfo(Me.Data.HS_Status_DeSel_KeyString, Me.Data.HS_Status_DeSel_KeyNum2)
@@ -234,7 +234,7 @@ Partial Public Class HSButton
                                                 End If
                                             End If
 
-                                        ElseIf Me.Data.HS_Status_Ref_DeSel = -600 Then
+                                        ElseIf Me.Data.HS_Status_Ref_DeSel = DeviceControlAssoc Then
                                             '------- GET <SPECIAL DEVICES> --------
                                             di = CType(Util.HSDevices(Me.ListDeviceRef), DeviceInfo)
                                             If di IsNot Nothing Then
@@ -285,7 +285,7 @@ Partial Public Class HSButton
                                                 End If
                                             End If
 
-                                        ElseIf Me.Data.HS_Status_Ref_DeSel = -601 Then
+                                        ElseIf Me.Data.HS_Status_Ref_DeSel = EventsControlAssoc Then
                                             '------- GET <SPECIAL EVENTS> --------
                                             If Me.Data.HS_Status_DeSel_ID <> Nothing Then
                                                 hsb3 = Util.Get_HSButton_By_ID(Me.Data.HS_Status_DeSel_ID, Nothing)
@@ -380,9 +380,9 @@ Partial Public Class HSButton
                                     ' For the three special sources the scroll position is kept.
                                     ' For all others TopIndex is set to Nothing, which is 0, so
                                     ' the list returns to its top.
-                                    If Me.Data.HS_Status_Ref_DeSel = -409 _
-                                        Or Me.Data.HS_Status_Ref_DeSel = -600 _
-                                        Or Me.Data.HS_Status_Ref_DeSel = -601 Then
+                                    If Me.Data.HS_Status_Ref_DeSel = Music_Control.Control_PL_Selector _
+                                        Or Me.Data.HS_Status_Ref_DeSel = DeviceControlAssoc _
+                                        Or Me.Data.HS_Status_Ref_DeSel = EventsControlAssoc Then
                                         'We are only changing/pointing to a button instead of selecting an item.
                                         ' So there is most likely one item to be shown.
                                     Else

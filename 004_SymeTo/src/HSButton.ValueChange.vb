@@ -59,7 +59,7 @@ Partial Public Class HSButton
                                     ElseIf Data.HS_Status_Ref_DeSel < 0 Then
                                         ' Special References
                                         Select Case Data.HS_Status_Ref_DeSel
-                                            Case -601
+                                            Case EventsControlAssoc
                                                 Select Case events_display_mode
                                                     Case events_display_mode_values.display_groups  ' Groups, select a group and boot it down to events
                                                         ' Picking a group only switches to its events.
@@ -88,7 +88,7 @@ Partial Public Class HSButton
                                             ' the chosen device's controls. Each step stores the
                                             ' picked item, and some steps also store the scroll
                                             ' position of the level left behind.
-                                            Case -600
+                                            Case DeviceControlAssoc
                                                 Select Case device_display_mode
                                                     Case device_display_mode_values.display_location2  ' location, boot down to location 2
                                                         ListLocation2 = ControlListBox.SelectedItem
@@ -138,7 +138,7 @@ Partial Public Class HSButton
                                                             Next
                                                         End If
                                                 End Select
-                                            Case -409
+                                            Case Music_Control.Control_PL_Selector
                                                 ' handle music
                                                 Dim tmp_item As String = ControlListBox.SelectedItem
                                                 ' Music levels run categories, genres, artists,
@@ -291,7 +291,7 @@ Partial Public Class HSButton
                                                         music_display_mode = music_display_mode_values.display_tracks
                                                         ControlListBox.TopIndex = 0
                                                 End Select
-                                            Case -408
+                                            Case Music_Control.Control_PL_CurrentPlaylist
                                                 ' screens 
                                                 Try
                                                     ' Sends command 17 with the matched value up to its
@@ -432,7 +432,7 @@ Partial Public Class HSButton
                                             ElseIf Data.HS_Status_Ref_DeSel < 0 Then
                                                 ' Special References
                                                 Select Case Data.HS_Status_Ref_DeSel
-                                                    Case -408
+                                                    Case Music_Control.Control_PL_CurrentPlaylist
                                                 End Select
                                             End If
                                             ' HandleAction runs only when the selected text

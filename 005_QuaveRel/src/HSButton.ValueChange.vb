@@ -144,7 +144,7 @@ Partial Public Class HSButton
 
                         Select Case Data.HS_Status_Ref_DeSel
 
-                            Case -409 ' music  
+                            Case Music_Control.Control_PL_Selector ' music  
                                 ' change a music display mode
 
                                 selected_text = ControlListBox.SelectedItem
@@ -303,7 +303,7 @@ Partial Public Class HSButton
                                 End Select
 
 
-                            Case -408 ' play file
+                            Case Music_Control.Control_PL_CurrentPlaylist ' play file
                                 Try
                                     ' Only the text before the first backslash is sent, so "a\b"
                                     ' sends "a". A missing or short SelectValue throws and nothing
@@ -314,7 +314,7 @@ Partial Public Class HSButton
                                 End Try
 
 
-                            Case -600 ' devices
+                            Case DeviceControlAssoc ' devices
 
                                 ' Device browsing narrows by location2, then location1, then
                                 ' device, then one of that device's controls.
@@ -385,7 +385,7 @@ Partial Public Class HSButton
                                 End Select
 
 
-                            Case -601 ' events
+                            Case EventsControlAssoc ' events
 
                                 Select Case events_display_mode
 
@@ -579,7 +579,7 @@ Partial Public Class HSButton
 
                                 ElseIf (Data.HS_Status_Ref_DeSel < 0) Then
                                     Select Case Data.HS_Status_Ref_DeSel
-                                        Case -408 ' play a music file
+                                        Case Music_Control.Control_PL_CurrentPlaylist ' play a music file
 
                                     End Select
                                 End If
