@@ -833,7 +833,7 @@ Partial Public Class HSButton
 
         '---------- DRAW THE SPECIFIC TYPE OF CONTROL ----------
 
-        Select Case CType(Me.Data, HSWidgetData).WidgetType
+        Select Case Me.Data.WidgetType
             Case widget_types.HS_Button
                 Me.Draw_Button(wFactor, hFactor, OrigWidth, OrigHeight, CurrWidth, CurrHeight, ResetControl)
             Case widget_types.HS_Label
