@@ -65,8 +65,7 @@ Partial Public Class HSButton
                     If .FontSize = Nothing Then
                         .FontSize = 12
                     End If
-                    Dim fnt As Font = New Font(.FontName, .FontSize, .FontStyle)
-                    c.Font = fnt
+                    c.Font = New Font(.FontName, .FontSize, .FontStyle)
 
                     c.SelectBackColor = Color.FromArgb(.BackColorSelected)
                     c.SelectForeColor = Color.FromArgb(._FontColorSelected)
@@ -469,13 +468,11 @@ Partial Public Class HSButton
         ' text.
         If Me.device_display_mode = device_display_mode_values.display_devices Then
             ' Grab device graphic for the index supplied using index value.
-            Dim Refnum As String
             Dim ptr As String
             Try
                 ' The first character of the stored value is dropped and the rest must parse as an
                 ' Integer. Otherwise CInt throws and im is left as the caller passed it.
                 ptr = Me.Data.wp_ListBox.SelectValue(index).Substring(1)
-                Refnum = ""
                 im = CType(Util.Get_ItemStatus_to_Object(CInt(ptr), "", 0, 0, StatusType.Status_Image, "", "", "", 0, "", "", Nothing, False), Image)
 
             Catch ex As Exception
@@ -715,9 +712,7 @@ Partial Public Class HSButton
         Get
             If Me.Data.WidgetType = widget_types.HS_ListBox Then
                 If Me.ControlListBox IsNot Nothing Then
-                    Dim hsl As HSListBox
-                    hsl = Me.ControlListBox
-                    Return hsl.SelectedItem
+                    Return Me.ControlListBox.SelectedItem
                 End If
             End If
             ' Non-listbox widgets, and listboxes without a live control, report an empty string.

@@ -362,7 +362,7 @@ Partial Public Class HSButton
                                                             ' need to tickle it
                                                             Call Util.CAPIHandleStatus(Data.HS_Status_Ref_DeSel, "dimab", ControlTrackBar.Value)
                                                         Else
-                                                            Dim rvalue As Boolean = Util.SetDeviceValue(Data.HS_Status_Ref_DeSel, ControlTrackBar.Value)
+                                                            Call Util.SetDeviceValue(Data.HS_Status_Ref_DeSel, ControlTrackBar.Value)
                                                         End If
                                                     End If
                                                 Catch ex As Exception
