@@ -29,7 +29,7 @@ Partial Public Class HSButton
         Dim allPair() As Util.Pair
         Dim status As String
         Dim i As Integer
-        Dim ilISI As Integer
+        Dim nKept As Integer
         Dim si As Integer
         Dim selindex As Integer
         Dim hsb As HSButton
@@ -147,24 +147,24 @@ Partial Public Class HSButton
                                     For si = 0 To UBound(rPair)
                                         If ._Filter <> "" Then
                                             If FilterMatch(rPair(si).Name, ._Filter) = True Then
-                                                .SelectText(ilISI) = rPair(si).Name
-                                                .SelectValue(ilISI) = rPair(si).Value
-                                                items.Add(.SelectText(ilISI))
-                                                ilISI = ilISI + 1
+                                                .SelectText(nKept) = rPair(si).Name
+                                                .SelectValue(nKept) = rPair(si).Value
+                                                items.Add(.SelectText(nKept))
+                                                nKept = nKept + 1
                                             End If
                                         Else
-                                            .SelectText(ilISI) = rPair(si).Name
-                                            .SelectValue(ilISI) = rPair(si).Value
-                                            items.Add(.SelectText(ilISI))
-                                            ilISI = ilISI + 1
+                                            .SelectText(nKept) = rPair(si).Name
+                                            .SelectValue(nKept) = rPair(si).Value
+                                            items.Add(.SelectText(nKept))
+                                            nKept = nKept + 1
                                         End If
                                     Next si
                                     ' This trims both arrays to the entries the filter kept. For
                                     ' example, 5 pairs with 3 matches leaves indices 0..2. If
-                                    ' nothing matches, ilISI is 0 and the arrays become empty, so
+                                    ' nothing matches, nKept is 0 and the arrays become empty, so
                                     ' the matching loop below does nothing.
-                                    ReDim Preserve .SelectText(ilISI - 1)
-                                    ReDim Preserve .SelectValue(ilISI - 1)
+                                    ReDim Preserve .SelectText(nKept - 1)
+                                    ReDim Preserve .SelectValue(nKept - 1)
 
                                     ' A negative DeSel reference selects a special source; the
                                     ' numbered ones are music, devices and events, and any other
@@ -415,9 +415,9 @@ Partial Public Class HSButton
                             Case StatusType.Status_Text
                                 c.items.Clear()
                                 If .SelectText IsNot Nothing Then
-                                    For ilISI = 0 To UBound(.SelectText)
-                                        c.items.Add(.SelectText(ilISI))
-                                    Next ilISI
+                                    For nKept = 0 To UBound(.SelectText)
+                                        c.items.Add(.SelectText(nKept))
+                                    Next nKept
                                     ' The stored index is applied unchanged; it is assumed to fit
                                     ' the stored texts.
                                     c.SelectedIndex = .SelectedIndex
@@ -594,13 +594,13 @@ Partial Public Class HSButton
             ' Is the filter a - range filter?
             If filter.IndexOf("*") <> -1 Then
                 ' Yes 
-                Dim t1 As String = filter.Substring(0, filter.IndexOf("*"))
+                Dim prefix As String = filter.Substring(0, filter.IndexOf("*"))
                 ' Only the text before the first "*" counts, compared case-insensitively with the
                 ' same number of leading characters. For example, "ro*" matches "Rock". An item
                 ' shorter than the prefix makes Substring throw, and the Catch falls through to
                 ' Return True.
-                Dim t3 As String = stitem.Substring(0, t1.Length)
-                If t1.ToLower = t3.ToLower Then
+                Dim itemStart As String = stitem.Substring(0, prefix.Length)
+                If prefix.ToLower = itemStart.ToLower Then
 
                 Else
                     Return False
