@@ -245,15 +245,15 @@ Partial Public Class HSButton
                                                 Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "", ListPlaylist, "", "", "", "", selected_text)
                                             End If
                                         Else
-                                            Dim la As String
+                                            Dim la_artist As String
                                             Dim la_album As String
                                             Dim la_genre As String
 
-                                            la = ""
+                                            la_artist = ""
                                             If (ListArtist = "All Artists") Then
-                                                la = ""
+                                                la_artist = ""
                                             Else
-                                                la = ListArtist
+                                                la_artist = ListArtist
                                             End If
 
                                             la_album = ""
@@ -271,11 +271,11 @@ Partial Public Class HSButton
                                             End If
 
                                             If (selected_text = "All Tracks") Then
-                                                Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, la, la_album, "", la_genre, "", "", "", "")
-                                            ElseIf (la = "" And la_album = "" And la_genre = "") Then
+                                                Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, la_artist, la_album, "", la_genre, "", "", "", "")
+                                            ElseIf (la_artist = "" And la_album = "" And la_genre = "") Then
                                                 Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "", "", "", selected_text, "", "", "")
                                             Else
-                                                Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, la, la_album, "", la_genre, "", "", "", selected_text)
+                                                Util.PlayMusic(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, la_artist, la_album, "", la_genre, "", "", "", selected_text)
                                             End If
                                         End If
 
@@ -550,26 +550,26 @@ Partial Public Class HSButton
                     If (ControlDropList Is Nothing) Then Exit Sub
 
 
-                    Dim tbp As WidgetProp_DropList = Data.wp_DropList()
+                    Dim dlp As WidgetProp_DropList = Data.wp_DropList()
 
                     ' The index is stored first, so a repeated event for the same index does
                     ' nothing. With no selection, SelectedItem is Nothing and ToString throws into
                     ' the outer Catch after the -1 index has already been stored.
-                    If (tbp.SelectedIndex <> ControlDropList.SelectedIndex) Then
-                        tbp.SelectedIndex = ControlDropList.SelectedIndex
+                    If (dlp.SelectedIndex <> ControlDropList.SelectedIndex) Then
+                        dlp.SelectedIndex = ControlDropList.SelectedIndex
 
                         selected_text = ""
                         selected_text = ControlDropList.SelectedItem.ToString
-                        For i = 0 To UBound(tbp.SelectText)
-                            If (selected_text.Trim = tbp.SelectText(i).Trim) Then
+                        For i = 0 To UBound(dlp.SelectText)
+                            If (selected_text.Trim = dlp.SelectText(i).Trim) Then
                                 If (Data.HS_Status_Ref_DeSel > 0) Then
                                     ' set a device value
                                     If (NetUtil.Connected) Then
-                                        If (tbp.SelectValue Is Nothing = False) Then
-                                            If (UBound(tbp.SelectValue) >= i) Then
-                                                If (tbp.SelectValue(i) Is Nothing = False) Then
+                                        If (dlp.SelectValue Is Nothing = False) Then
+                                            If (UBound(dlp.SelectValue) >= i) Then
+                                                If (dlp.SelectValue(i) Is Nothing = False) Then
                                                     Try
-                                                        Util.SetDeviceValue(Data.HS_Status_Ref_DeSel, CInt(Val(tbp.SelectValue(i).Trim)))
+                                                        Util.SetDeviceValue(Data.HS_Status_Ref_DeSel, CInt(Val(dlp.SelectValue(i).Trim)))
                                                     Catch ex As Exception
                                                     End Try
                                                 End If
@@ -594,7 +594,7 @@ Partial Public Class HSButton
                     End If
 
 
-                    tbp = Nothing
+                    dlp = Nothing
 
                 Case widget_types.HS_ListBox
 
