@@ -216,15 +216,15 @@ DoLoc1:
                     ' HS_ListBox widgets with a non-empty filter.
                     Dim dlist As String() = Split(CType(Me.Data.wp_ListBox.DeviceTypeFilter.ToLower, String), "#:#")
                     Dim dvx As DeviceInfo
-                    Dim _ax As String
+                    Dim devType As String
 
                     For Each entry In HSDevices
                         dvx = CType(entry.Value, DeviceInfo)
                         Dim accepted As Boolean = False
                         If Me.Data.WidgetType = widget_types.HS_ListBox Then
                             If Not Me.Data.wp_ListBox.DeviceTypeFilter = "" Then
-                                For Each _ax In dlist
-                                    If dvx.dev_type_string.ToLower = _ax.ToLower Then
+                                For Each devType In dlist
+                                    If dvx.dev_type_string.ToLower = devType.ToLower Then
                                         accepted = True
                                     End If
                                 Next
@@ -279,16 +279,16 @@ DoLoc1:
 
                     Dim cpairs(0) As Pair
                     If hsd.Control.Count > 0 Then
-                        Dim _cx As CAPIControl
-                        For Each _cx In hsd.Control
+                        Dim ctl As CAPIControl
+                        For Each ctl In hsd.Control
                             ' "Toggle On/Off" is never offered as a choice.
-                            If _cx.Label <> "Toggle On/Off" Then
+                            If ctl.Label <> "Toggle On/Off" Then
                                 ReDim Preserve cpairs(cnt)
-                                cpairs(cnt).Name = _cx.Label
-                                cpairs(cnt).Value = _cx.Label
+                                cpairs(cnt).Name = ctl.Label
+                                cpairs(cnt).Value = ctl.Label
                                 ' A control whose label equals the device's current status
                                 ' preselects that row in the list box, as a side effect on Data.
-                                If _cx.Label = hsd.Status.Status Then
+                                If ctl.Label = hsd.Status.Status Then
                                     Data.wp_ListBox.SelectedIndex = cnt
 
                                 End If
@@ -313,13 +313,13 @@ DoLoc1:
 
             ReDim DefValue(pl2.Count - 1)
             cnt = 0
-            Dim _Cp As Current_Playlist
-            For Each _Cp In pl2
-                DefValue(cnt).Name = _Cp.Track & " by " & _Cp.Artist
+            Dim song As Current_Playlist
+            For Each song In pl2
+                DefValue(cnt).Name = song.Track & " by " & song.Artist
                 ' VB strings have no escape sequences, so each separator here is three literal
                 ' backslashes. A track "T" on album "A" by "R" gives the value T\\\A\\\R, and any
                 ' reader must split on that three-character sequence.
-                DefValue(cnt).Value = _Cp.Track & "\\\" & _Cp.Album & "\\\" & _Cp.Artist
+                DefValue(cnt).Value = song.Track & "\\\" & song.Album & "\\\" & song.Artist
                 cnt += 1
             Next
 
@@ -385,7 +385,7 @@ DoLoc1:
                 Case music_display_mode_values.display_playlists
 
                     Dim s() As String = Get_Current_PlayLists(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2)
-                    Dim iii As Integer
+                    Dim idx As Integer
                     If s Is Nothing Then
                         Dim emp(0) As Pair
                         emp(0).Name = "No Playlists"
@@ -394,15 +394,15 @@ DoLoc1:
                     End If
 
                     ReDim DefValue(UBound(s))
-                    For iii = 0 To UBound(s)
-                        DefValue(iii).Name = s(iii)
-                        DefValue(iii).Value = s(iii)
+                    For idx = 0 To UBound(s)
+                        DefValue(idx).Name = s(idx)
+                        DefValue(idx).Value = s(idx)
                     Next
 
                     Return DefValue
 
                 Case music_display_mode_values.display_genres
-                    Dim kkk(-1) As Pair
+                    Dim pairs(-1) As Pair
 
                     Dim s() As String = Get_Current_Genres(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2)
                     If s Is Nothing Then
@@ -411,25 +411,25 @@ DoLoc1:
                         emp(0).Value = "All Genres"
                         Return emp
                     Else
-                        ReDim kkk(0)
-                        kkk(0).Name = "All Genres"
-                        kkk(0).Value = "All Genres"
+                        ReDim pairs(0)
+                        pairs(0).Name = "All Genres"
+                        pairs(0).Value = "All Genres"
 
                     End If
 
-                    Dim iii As Integer
+                    Dim idx As Integer
 
                     ' ReDim Preserve keeps "All Genres" at index 0, and the server list is shifted
                     ' up by one.
-                    ReDim Preserve kkk(UBound(s) + 1)
-                    For iii = 0 To UBound(s)
-                        kkk(iii + 1).Name = s(iii)
-                        kkk(iii + 1).Value = s(iii)
+                    ReDim Preserve pairs(UBound(s) + 1)
+                    For idx = 0 To UBound(s)
+                        pairs(idx + 1).Name = s(idx)
+                        pairs(idx + 1).Value = s(idx)
                     Next
 
-                    Return kkk
+                    Return pairs
                 Case music_display_mode_values.display_artists
-                    Dim kkk(0) As Pair
+                    Dim pairs(0) As Pair
                     Dim gen As String
                     ' The "All Genres" sentinel is passed to the server as an empty filter.
                     If ListGenre = "All Genres" Then gen = "" Else gen = ListGenre
@@ -440,22 +440,22 @@ DoLoc1:
                         emp(0).Value = "All Artists"
                         Return emp
                     Else
-                        ReDim kkk(0)
-                        kkk(0).Name = "All Artists"
-                        kkk(0).Value = "All Artists"
+                        ReDim pairs(0)
+                        pairs(0).Name = "All Artists"
+                        pairs(0).Value = "All Artists"
 
                     End If
-                    Dim iii As Integer
+                    Dim idx As Integer
 
-                    ReDim Preserve kkk(UBound(s) + 1)
-                    For iii = 0 To UBound(s)
-                        kkk(iii + 1).Name = s(iii)
-                        kkk(iii + 1).Value = s(iii)
+                    ReDim Preserve pairs(UBound(s) + 1)
+                    For idx = 0 To UBound(s)
+                        pairs(idx + 1).Name = s(idx)
+                        pairs(idx + 1).Value = s(idx)
                     Next
 
-                    Return kkk
+                    Return pairs
                 Case music_display_mode_values.display_albums
-                    Dim kkk(0) As Pair
+                    Dim pairs(0) As Pair
                     Dim gen As String
                     If ListGenre = "All Genres" Then gen = "" Else gen = ListGenre
 
@@ -469,20 +469,20 @@ DoLoc1:
                         emp(0).Value = "All Albums"
                         Return emp
                     Else
-                        ReDim kkk(0)
-                        kkk(0).Name = "All Albums"
-                        kkk(0).Value = "All Albums"
+                        ReDim pairs(0)
+                        pairs(0).Name = "All Albums"
+                        pairs(0).Value = "All Albums"
                     End If
 
-                    Dim iii As Integer
+                    Dim idx As Integer
 
-                    ReDim Preserve kkk(UBound(s) + 1)
-                    For iii = 0 To UBound(s)
-                        kkk(iii + 1).Name = s(iii)
-                        kkk(iii + 1).Value = s(iii)
+                    ReDim Preserve pairs(UBound(s) + 1)
+                    For idx = 0 To UBound(s)
+                        pairs(idx + 1).Name = s(idx)
+                        pairs(idx + 1).Value = s(idx)
                     Next
 
-                    Return kkk
+                    Return pairs
 
                 Case music_display_mode_values.display_tracks
 
@@ -528,38 +528,38 @@ DoLoc1:
 
                     ' One extra slot holds the "All Tracks" header at index 0. For example, 10
                     ' tracks give 11 entries.
-                    Dim kkk(UBound(tracks) + 1) As Pair
-                    kkk(0).Name = "All Tracks"
-                    kkk(0).Value = "All Tracks"
+                    Dim pairs(UBound(tracks) + 1) As Pair
+                    pairs(0).Name = "All Tracks"
+                    pairs(0).Value = "All Tracks"
 
-                    Dim iii As Integer
+                    Dim idx As Integer
 
 
-                    For iii = 0 To UBound(tracks)
-                        kkk(iii + 1).Name = tracks(iii)
-                        kkk(iii + 1).Value = tracks(iii)
+                    For idx = 0 To UBound(tracks)
+                        pairs(idx + 1).Name = tracks(idx)
+                        pairs(idx + 1).Value = tracks(idx)
                     Next
 
-                    Return kkk
+                    Return pairs
 
 
             End Select
         ElseIf val_ref = -500 Then
-            Dim ___s As String
+            Dim feedText As String
             If Selected Then
                 ' The selected state uses the Sel feed settings and the deselected state uses the
                 ' DeSel ones. Only the URL passes through ReplacementVars.
-                ___s = CType(Get_RSSData_StatusItem_to_Object(ReplacementVars(Data.RSSURLSel), Data.RSSTableSel, Data.RSSItemSel, Data.RSSRowSel, StatusType.Value, Data.RSSUserSel, Data.RSSPassSel), String)
+                feedText = CType(Get_RSSData_StatusItem_to_Object(ReplacementVars(Data.RSSURLSel), Data.RSSTableSel, Data.RSSItemSel, Data.RSSRowSel, StatusType.Value, Data.RSSUserSel, Data.RSSPassSel), String)
             Else
-                ___s = CType(Get_RSSData_StatusItem_to_Object(ReplacementVars(Data.RSSURLDeSel), Data.RSSTableDeSel, Data.RSSItemDeSel, Data.RSSRowDeSel, StatusType.Value, Data.RSSUserDeSel, Data.RSSPassDeSel), String)
+                feedText = CType(Get_RSSData_StatusItem_to_Object(ReplacementVars(Data.RSSURLDeSel), Data.RSSTableDeSel, Data.RSSItemDeSel, Data.RSSRowDeSel, StatusType.Value, Data.RSSUserDeSel, Data.RSSPassDeSel), String)
             End If
 
             ' VB's string compare treats Nothing as "", so a null feed result also returns
             ' DefValue.
-            If ___s <> "" Then
+            If feedText <> "" Then
                 ' Feed items are separated by Chr(4), and each item becomes both Name and Value.
                 ' For example, "a" & Chr(4) & "b" gives two pairs.
-                Dim allparts() As String = Split(___s, Chr(4))
+                Dim allparts() As String = Split(feedText, Chr(4))
 
                 Dim Values() As Pair
                 ReDim Values(UBound(allparts))
@@ -592,7 +592,7 @@ DoLoc1:
         Dim dev As DeviceInfo = Nothing
         Dim img As Image = Nothing
 
-        Dim ___ref As Integer
+        Dim statusRef As Integer
         Dim keystr As String
         Dim keynum1 As Integer
         Dim keynum2 As Integer
@@ -612,13 +612,13 @@ DoLoc1:
         End If
 
         If Selected Then
-            ___ref = Data.HS_Status_Ref_Sel
+            statusRef = Data.HS_Status_Ref_Sel
         Else
-            ___ref = Data.HS_Status_Ref_DeSel
+            statusRef = Data.HS_Status_Ref_DeSel
         End If
 
 
-        If ___ref = 0 Then
+        If statusRef = 0 Then
             If ReturnFilename Then Return ""
             Return DefImage
         End If
@@ -645,7 +645,7 @@ DoLoc1:
         End If
 
         Dim tempimage As Object = Nothing
-        tempimage = Get_ItemStatus_to_Object(___ref, keystr, keynum1, keynum2, StatusType.Status_Image, ReplacementVars(rss_url), rss_table, rss_item, rss_row, "", "", Me.Data.StatusImages, ReturnFilename)
+        tempimage = Get_ItemStatus_to_Object(statusRef, keystr, keynum1, keynum2, StatusType.Status_Image, ReplacementVars(rss_url), rss_table, rss_item, rss_row, "", "", Me.Data.StatusImages, ReturnFilename)
         If tempimage Is Nothing Then
             If ReturnFilename Then Return ""
             Return DefImage
