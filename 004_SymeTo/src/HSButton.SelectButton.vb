@@ -31,11 +31,11 @@ Partial Class HSButton
                                 Case 1 'Text
                                     ControlButton.Text = GetStatus_Text(.Text, Selected)
                                 Case 2 'Image/Var display
-                                    Dim ix As Image = Nothing
+                                    Dim myImage As Image = Nothing
                                     ' Here a Nothing result clears the background image. The image
                                     ' passed in is the one Util.SetImage just set from the file.
-                                    ix = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
-                                    ControlButton.BackgroundImage = ix
+                                    myImage = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
+                                    ControlButton.BackgroundImage = myImage
                                 Case 3 'Value
                                     ControlButton.Text = GetStatus_ValueString(.Text, Selected)
                             End Select
@@ -51,14 +51,14 @@ Partial Class HSButton
                                 Case 1 'Text
                                     ControlButton.Text = GetStatus_Text(.Text, Selected)
                                 Case 2 'Use image/var display
-                                    Dim ix As Image = Nothing
+                                    Dim myImage As Image = Nothing
                                     ' MyName is never Nothing when GetStatus_Image runs on this
                                     ' deselected path.
                                     If Data.MyName Is Nothing = True Then
                                         Data.MyName = " "
                                     End If
-                                    ix = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
-                                    ControlButton.BackgroundImage = ix
+                                    myImage = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
+                                    ControlButton.BackgroundImage = myImage
                                 Case 3 'Value
                                     ControlButton.Text = GetStatus_ValueString(.Text, Selected)
                             End Select
@@ -111,14 +111,14 @@ Partial Class HSButton
                                     ' below still runs.
                                     Try
                                         If Data.HS_Status_Ref_Sel > 0 Then
-                                            Dim iux As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)
-                                            NetUtil.PreBuildImage(Util.GF(iux), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, ControlPictureBox.Image)
+                                            Dim myImageFile As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)
+                                            NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, ControlPictureBox.Image)
                                         Else
-                                            Dim ix As Image = GetStatus_Image(ControlPictureBox.Image, Selected, False)
+                                            Dim tempImage As Image = GetStatus_Image(ControlPictureBox.Image, Selected, False)
                                             ' A Nothing result leaves the current image in place.
-                                            If ix Is Nothing Then
+                                            If tempImage Is Nothing Then
                                             Else
-                                                ControlPictureBox.Image = ix
+                                                ControlPictureBox.Image = tempImage
                                             End If
                                         End If
                                     Catch
@@ -138,10 +138,10 @@ Partial Class HSButton
                                         ' Variables are expanded before the comparison, so a
                                         ' changed variable value yields a new URL and forces a
                                         ' rebuild. The same URL reuses the cached image.
-                                        Dim iux As String = util2.ReplacementVars(.ImageFileSelectedURL)
-                                        If SelectedImage Is Nothing Or SelectedImageURL <> iux Then
-                                            SelectedImage = NetUtil.PreBuildImage(iux, .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, ControlPictureBox.Image)
-                                            SelectedImageURL = iux
+                                        Dim url As String = util2.ReplacementVars(.ImageFileSelectedURL)
+                                        If SelectedImage Is Nothing Or SelectedImageURL <> url Then
+                                            SelectedImage = NetUtil.PreBuildImage(url, .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColorSelected, ControlPictureBox.Image)
+                                            SelectedImageURL = url
                                         Else
                                             ControlPictureBox.Image = SelectedImage
                                         End If
@@ -164,13 +164,13 @@ Partial Class HSButton
                                 Case 2 'Use image/var display
                                     Try
                                         If Data.HS_Status_Ref_DeSel > 0 Then
-                                            Dim iux As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)
-                                            NetUtil.PreBuildImage(Util.GF(iux), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, ControlPictureBox.Image)
+                                            Dim myImageFile As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)
+                                            NetUtil.PreBuildImage(Util.GF(myImageFile), .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, ControlPictureBox.Image)
                                         Else
-                                            Dim ix As Image = GetStatus_Image(ControlPictureBox.Image, Selected, False)
-                                            If ix Is Nothing Then
+                                            Dim tempImage As Image = GetStatus_Image(ControlPictureBox.Image, Selected, False)
+                                            If tempImage Is Nothing Then
                                             Else
-                                                ControlPictureBox.Image = ix
+                                                ControlPictureBox.Image = tempImage
                                             End If
                                         End If
                                     Catch
@@ -192,10 +192,10 @@ Partial Class HSButton
                                         ' Video URLs are not loaded here. For video, only the
                                         ' refresh timer below is started.
                                         If ._IsVideo = False Then
-                                            Dim iux As String = util2.ReplacementVars(.ImageFileURL)
-                                            If UnSelectedImage Is Nothing Or UnSelectedImageURL <> iux Then
-                                                UnSelectedImage = NetUtil.PreBuildImage(iux, .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, ControlPictureBox.Image)
-                                                UnSelectedImageURL = iux
+                                            Dim url As String = util2.ReplacementVars(.ImageFileURL)
+                                            If UnSelectedImage Is Nothing Or UnSelectedImageURL <> url Then
+                                                UnSelectedImage = NetUtil.PreBuildImage(url, .Left, .Top, .Width, .Height, MyParent, .ImageFormatSelected, .BackColor, ControlPictureBox.Image)
+                                                UnSelectedImageURL = url
                                             Else
                                                 ControlPictureBox.Image = UnSelectedImage
                                             End If

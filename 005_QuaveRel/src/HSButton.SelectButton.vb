@@ -18,8 +18,8 @@ Partial Public Class HSButton
 	Private Sub Select_Button(ByVal Selected As Boolean)
 		If Util.ShuttingDown Then Exit Sub
 
-		Dim p As Integer
-		Dim c As Integer
+		Dim Y As Integer
+		Dim X As Integer
 		Dim myLabel As HSLabel
 		Dim myfont As Font
 		Dim myImage As Image
@@ -93,8 +93,8 @@ Partial Public Class HSButton
 
 
 				Application.DoEvents()
-				c = myLabel.Left
-				p = myLabel.Top
+				X = myLabel.Left
+				Y = myLabel.Top
 			End If
 		Catch ex As Exception
             MsgBox("Exception selecting button (" + Selected.ToString + "/" + Erl.ToString + "): " + ex.Message)
