@@ -356,11 +356,11 @@ Partial Public Class HSButton
                                         ' unchanged.
                                         For c = 0 To UBound(wp.SelectText) 'See if there are excerpt matches available in the MusicServerButton's pool
                                             If CurValue.Trim = wp.SelectText(c).Trim Then
-                                                For qw As Integer = 0 To .Items.Count - 1  'Look to see if the value actually exists in the combo box
-                                                    If .Items(qw).ToString.Trim = wp.SelectText(c).Trim Then
+                                                For itemIndex As Integer = 0 To .Items.Count - 1  'Look to see if the value actually exists in the combo box
+                                                    If .Items(itemIndex).ToString.Trim = wp.SelectText(c).Trim Then
                                                         'Select the proper match from the list box 
-                                                        wp.SelectedIndex = qw
-                                                        .SelectedIndex = qw
+                                                        wp.SelectedIndex = itemIndex
+                                                        .SelectedIndex = itemIndex
                                                         Exit For
                                                     End If
                                                 Next
@@ -388,8 +388,8 @@ Partial Public Class HSButton
                                     'Do nothing because the feedback status are all set to "0"
                                     If Not wp.SelectText Is Nothing Then
                                         .Items.Clear()
-                                        For qw As Integer = 0 To wp.SelectText.Length - 1
-                                            .Items.Add(wp.SelectText(qw))
+                                        For itemIndex As Integer = 0 To wp.SelectText.Length - 1
+                                            .Items.Add(wp.SelectText(itemIndex))
                                         Next
                                     End If
                             End Select
