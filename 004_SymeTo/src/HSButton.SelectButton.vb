@@ -28,15 +28,15 @@ Partial Class HSButton
                             SetColor(.BackColorSelected, ControlButton.BackColor, Color.Gray)
                             Util.SetImage(.BackImageFileSelected, ControlButton.BackgroundImage)
                             Select Case Data.HS_Status_Type_Sel
-                                Case 1 'Text
+                                Case StatusType.Status_Text
                                     ControlButton.Text = GetStatus_Text(.Text, Selected)
-                                Case 2 'Image/Var display
+                                Case StatusType.Status_Image
                                     Dim myImage As Image = Nothing
                                     ' Here a Nothing result clears the background image. The image
                                     ' passed in is the one Util.SetImage just set from the file.
                                     myImage = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
                                     ControlButton.BackgroundImage = myImage
-                                Case 3 'Value
+                                Case StatusType.Value
                                     ControlButton.Text = GetStatus_ValueString(.Text, Selected)
                             End Select
                         Else
@@ -48,9 +48,9 @@ Partial Class HSButton
                             SetColor(.BackColor, ControlButton.BackColor, Color.Gray)
                             Util.SetImage(.BackImageFile, ControlButton.BackgroundImage)
                             Select Case Data.HS_Status_Type_DeSel
-                                Case 1 'Text
+                                Case StatusType.Status_Text
                                     ControlButton.Text = GetStatus_Text(.Text, Selected)
-                                Case 2 'Use image/var display
+                                Case StatusType.Status_Image
                                     Dim myImage As Image = Nothing
                                     ' MyName is never Nothing when GetStatus_Image runs on this
                                     ' deselected path.
@@ -59,7 +59,7 @@ Partial Class HSButton
                                     End If
                                     myImage = GetStatus_Image(ControlButton.BackgroundImage, Selected, False)
                                     ControlButton.BackgroundImage = myImage
-                                Case 3 'Value
+                                Case StatusType.Value
                                     ControlButton.Text = GetStatus_ValueString(.Text, Selected)
                             End Select
                         End If
@@ -105,7 +105,7 @@ Partial Class HSButton
                             'Is Selected
                             SetColor(.BackColorSelected, ControlPictureBox.BackColor, Color.Gray)
                             Select Case Data.HS_Status_Type_Sel
-                                Case 2 'Use image/var display
+                                Case StatusType.Status_Image
                                     ' Any error while building the status image is swallowed here,
                                     ' so the picture keeps its current look and the timer step
                                     ' below still runs.
@@ -161,7 +161,7 @@ Partial Class HSButton
                             'DeSelected
                             SetColor(.BackColor, ControlPictureBox.BackColor, Color.Gray)
                             Select Case Data.HS_Status_Type_DeSel
-                                Case 2 'Use image/var display
+                                Case StatusType.Status_Image
                                     Try
                                         If Data.HS_Status_Ref_DeSel > 0 Then
                                             Dim myImageFile As String = GetStatus_Image(ControlPictureBox.Image, Selected, True)

@@ -57,7 +57,7 @@ Partial Public Class HSButton
                 ' The background is prebuilt once, on the first select that has a back image file,
                 ' and cached in SelectedImage. Later selects only reassign the cached image.
                 If SelectedImage Is Nothing And BackImageFile <> "" Then 'Load the background trackbar image (Clear the background from the normal frame area and add the image)
-                    SelectedImage = NetUtil.PreBuildImage(GF(BackImageFile), wp.Left, wp.Top, wp.Width, wp.Height, Me.MyParent, 1, wp.BackColor, .BackgroundImage)
+                    SelectedImage = NetUtil.PreBuildImage(GF(BackImageFile), wp.Left, wp.Top, wp.Width, wp.Height, Me.MyParent, ImageFormatTypes.Stretched, wp.BackColor, .BackgroundImage)
                 Else
                     .BackgroundImage = SelectedImage
                 End If

@@ -66,7 +66,7 @@ Partial Public Class HSButton
                 Return DefValue
             End If
 
-        ElseIf val_ref = -601 Then
+        ElseIf val_ref = EventsControlAssoc Then
             'events
             Select Case events_display_mode
                 Case events_display_mode_values.display_groups
@@ -144,7 +144,7 @@ Partial Public Class HSButton
 
             End Select
 
-        ElseIf val_ref = -600 Then
+        ElseIf val_ref = DeviceControlAssoc Then
             'devices
 
             Select Case device_display_mode
@@ -304,7 +304,7 @@ DoLoc1:
                     Return cpairs
             End Select
 
-        ElseIf val_ref = -408 Then
+        ElseIf val_ref = Music_Control.Control_PL_CurrentPlaylist Then
             ' current playlist
             Dim pl2 As List(Of Current_Playlist) = Get_Current_Playlist(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2)
 
@@ -324,7 +324,7 @@ DoLoc1:
             Next
 
             Return DefValue
-        ElseIf val_ref = -400 Then
+        ElseIf val_ref = Music_Control.Control_PL_Artist Then
             'artist
             Dim s() As String = Get_Current_Artists(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "")
             If s Is Nothing Then Return DefValue
@@ -338,7 +338,7 @@ DoLoc1:
 
             Return DefValue
 
-        ElseIf val_ref = -402 Then
+        ElseIf val_ref = Music_Control.Control_PL_Album Then
             'album
             Dim s() As String = Get_Current_Albums(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2, "", "")
             If s Is Nothing Then Return DefValue
@@ -350,7 +350,7 @@ DoLoc1:
             Next
             Return DefValue
 
-        ElseIf val_ref = -406 Then
+        ElseIf val_ref = Music_Control.Control_PL_Playlist Then
             'playlist
             Dim s() As String = Get_Current_PlayLists(Data.HS_Status_DeSel_KeyString, Data.HS_Status_DeSel_KeyNum2)
             If s Is Nothing Then Return DefValue
@@ -362,7 +362,7 @@ DoLoc1:
             Next
             Return DefValue
 
-        ElseIf val_ref = -409 Then
+        ElseIf val_ref = Music_Control.Control_PL_Selector Then
             'category
             Select Case display_mode
                 Case music_display_mode_values.display_categories
@@ -544,7 +544,7 @@ DoLoc1:
 
 
             End Select
-        ElseIf val_ref = -500 Then
+        ElseIf val_ref = RSSDataAssoc Then
             Dim feedText As String
             If Selected Then
                 ' The selected state uses the Sel feed settings and the deselected state uses the

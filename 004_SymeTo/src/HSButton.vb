@@ -538,7 +538,7 @@ Partial Public Class HSButton
             If IT Is Nothing Then Return DefText
             Return IT.ToString
 
-        ElseIf -500 = X Then
+        ElseIf util2.RSSDataAssoc = X Then
             IT = Util.Get_ItemStatus_to_Object(X, "", 0, 0, StatusType.Status_Text, util2.ReplacementVars(RSS), Table, Item, RSSRow, User, Pass)
             If IT Is Nothing Then Return DefText
             ' A "wfr timeout" reply keeps the caller's default text rather than showing the
@@ -693,7 +693,7 @@ Partial Public Class HSButton
                 If IT Is Nothing Then Return DefValue
                 Return CDbl(IT)
 
-            ElseIf -500 = X Then
+            ElseIf util2.RSSDataAssoc = X Then
                 IT = Util.Get_ItemStatus_to_Object(X, "", 0, 0, StatusType.Status_Text, util2.ReplacementVars(RSS), Table, Item, RSSRow, User, Pass)
                 If IT Is Nothing Then Return DefValue
                 Return CDbl(IT)
