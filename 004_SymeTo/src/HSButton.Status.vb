@@ -214,7 +214,7 @@ DoLoc1:
                     ' The filter is lowercased and split on "#:#". For example, "Lamp#:#Fan"
                     ' accepts device types "lamp" or "fan" in any case. It only applies to
                     ' HS_ListBox widgets with a non-empty filter.
-                    Dim dlist As String() = Split(CType(Me.Data.wp_ListBox.DeviceTypeFilter.ToLower, String), "#:#")
+                    Dim dlist As String() = Split(Me.Data.wp_ListBox.DeviceTypeFilter.ToLower, "#:#")
                     Dim dvx As DeviceInfo
                     Dim devType As String
 
