@@ -244,8 +244,7 @@ DoLoc1:
                                         ' devices sharing a name still get separate rows. The list
                                         ' is sorted by this key string, not by name, so "K10"
                                         ' comes before "K9".
-                                        Dim keystring As String = "K" & dvx.ref.ToString
-                                        Dev_List.Add(keystring, dvx.Name)
+                                        Dev_List.Add("K" & dvx.ref.ToString, dvx.Name)
                                     Catch ex As Exception
 
                                     End Try
@@ -265,8 +264,7 @@ DoLoc1:
                     ReDim DevPairs(Dev_List.Count - 1)
                     cnt = 0
                     For Each entry In Dev_List
-                        Dim ds As String = CType(entry.Value, String)
-                        DevPairs(cnt).Name = ds
+                        DevPairs(cnt).Name = CType(entry.Value, String)
                         DevPairs(cnt).Value = entry.Key.ToString()
                         cnt += 1
                     Next
