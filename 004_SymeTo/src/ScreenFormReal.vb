@@ -6,7 +6,7 @@ Partial Public Class ScreenFormReal
 	Public ScreenData As ScreenData
 
     Public HSControls As New ArrayList
-	Friend m As PPCMessage
+	Friend messageForm As PPCMessage
 	Public BackgroundImageLayout As Integer
     Public SF As ScreenForm = Nothing
 

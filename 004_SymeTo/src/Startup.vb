@@ -21,7 +21,7 @@ Imports OpenNETCF.Windows.Forms
 
 Partial Public Class Startup : Inherits System.Windows.Forms.Form
 
-    Private m As PPCMessage
+    Private messageForm As PPCMessage
     Private UPNPObj As UPNP
     Public NeedToReloadDataFromBravoBex As Boolean
     Public BackForm As Form
@@ -459,12 +459,12 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
             Catch ex As Exception
                 secs = 0
             End Try
-            If m Is Nothing Then
-                m = New PPCMessage
+            If messageForm Is Nothing Then
+                messageForm = New PPCMessage
             End If
-            m.CloseTime = secs
-            m.Message = sMsg
-            m.Show()
+            messageForm.CloseTime = secs
+            messageForm.Message = sMsg
+            messageForm.Show()
         Catch ex As Exception
 
         End Try
@@ -791,8 +791,8 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
         BackFormList.Width = BackForm.Width
         AddHandler BackForm.MouseDown, AddressOf BackFormButExit
 
-        m = New PPCMessage
-        m.ShowBubble = True
+        messageForm = New PPCMessage
+        messageForm.ShowBubble = True
         BackForm.Menu = Nothing
         BackForm.ControlBox = False
         BackForm.FormBorderStyle = FormBorderStyle.None

@@ -117,7 +117,7 @@ Public Class ScreenFormReal
     ''' last position.
     ''' </summary>
     Public InitialLeft, InitialTop As Integer  
-    Friend m As FrmMessage4
+    Friend messageForm As FrmMessage4
     Public BackgroundImageLayout As Integer
     Public SF As ScreenForm = Nothing
     Private MyMenu As ContextMenu

@@ -4,8 +4,8 @@ Partial Public Class Startup
     ''' Shows a broadcast or caller ID message in the message window for secs seconds.
     ''' </summary>
     Public Sub ShowMessage(ByVal msg As String, ByVal secs As Integer, ByVal owner As Form)
-        If m Is Nothing OrElse m.IsDisposed Then m = New FrmMessage4
-        m.ShowMessage(msg, secs)
+        If messageForm Is Nothing OrElse messageForm.IsDisposed Then messageForm = New FrmMessage4
+        messageForm.ShowMessage(msg, secs)
     End Sub
 
     ''' <summary>

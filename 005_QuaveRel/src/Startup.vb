@@ -3,7 +3,7 @@ Imports system.IO
 Imports System.Reflection
 Public Class Startup
     Inherits System.Windows.Forms.Form
-    Friend m As FrmMessage4
+    Friend messageForm As FrmMessage4
     Dim UPNPObj As UPNP
 
     Public NeedToReloadDataFromBravoBex As Boolean
@@ -239,10 +239,10 @@ Public Class Startup
     End Sub
 
     Private Sub ShowItLocal()
-        If Not m Is Nothing Then
-            m.Visible = True
-            m.BringToFront()
-            m.Show()
+        If Not messageForm Is Nothing Then
+            messageForm.Visible = True
+            messageForm.BringToFront()
+            messageForm.Show()
         End If
 
     End Sub

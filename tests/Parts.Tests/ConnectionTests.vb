@@ -69,7 +69,7 @@ Public Class ConnectionTests
         Pump.Until(Function() Message() = "Dinner is ready")
         Server.Send("CALLERIDINFO 555-0100|Ann Lee|Ann|Lee|Acme|2")
         Pump.Until(Function() Message().Contains("555-0100") And Message().Contains("Ann Lee"))
-        Assert.True(Util.gStartup.m.Visible)
+        Assert.True(Util.gStartup.messageForm.Visible)
     End Sub
 
     <Fact>
@@ -155,7 +155,7 @@ Public Class ConnectionTests
     End Function
 
     Private Function Message() As String
-        If Util.gStartup.m Is Nothing Then Return ""
-        Return Util.gStartup.m.Controls.OfType(Of Label).First.Text
+        If Util.gStartup.messageForm Is Nothing Then Return ""
+        Return Util.gStartup.messageForm.Controls.OfType(Of Label).First.Text
     End Function
 End Class
