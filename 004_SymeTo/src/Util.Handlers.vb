@@ -461,7 +461,7 @@ Partial Module Util
         Dim s_prev As Boolean = hsb.Selected
 
         If hsb.Selected Then
-                If Request = -408 Then
+                If Request = Music_Control.Control_PL_CurrentPlaylist Then
                     ' A request of -408 with an unchanged playlist timestamp (difference of
                     ' exactly zero seconds) leaves the selection alone and only goes on to check
                     ' group children; otherwise the timestamp is copied so the next identical
@@ -474,7 +474,7 @@ Partial Module Util
 
                 ElseIf Request = hsb.Data.HS_Status_Ref_Sel Then
                     'This occurs when an RSS image did not change. This will (unfortunately) force an update.
-                    If Request = -500 Then
+                    If Request = RSSDataAssoc Then
                         hsb.UpdateOnyIfStatusChanged = True
                         hsb.Selected = s_prev
                     Else
@@ -482,7 +482,7 @@ Partial Module Util
                         hsb.Selected = s_prev
                     End If
 
-                ElseIf Request = -500 Then
+                ElseIf Request = RSSDataAssoc Then
                     'this is an RSS item
                     If hsb.Data.WidgetType = widget_types.HS_Label Then
                         If hsb.Data.wp_Label.Text.IndexOf("[$RSS") <> -1 Then
@@ -507,13 +507,13 @@ Partial Module Util
         Else
             ' Request -240 against a deselect reference of -409 or -408 forces this button
             ' selected instead of leaving it deselected.
-            If Request = -240 And hsb.Data.HS_Status_Ref_DeSel = -409 Then
+            If Request = -240 And hsb.Data.HS_Status_Ref_DeSel = Music_Control.Control_PL_Selector Then
                 'Ignore request false when request is -240 and hsb.Data.HS_Status_Ref_Deselect = Play_List_ID
                 hsb.Selected = True
-            ElseIf Request = -240 And hsb.Data.HS_Status_Ref_DeSel = -408 Then
+            ElseIf Request = -240 And hsb.Data.HS_Status_Ref_DeSel = Music_Control.Control_PL_CurrentPlaylist Then
                 hsb.Selected = True
             ElseIf Request = hsb.Data.HS_Status_Ref_DeSel Then
-                If Request = -408 Then
+                If Request = Music_Control.Control_PL_CurrentPlaylist Then
                     If Music_CurrentPlaylist_Last_Updated.Subtract(hsb.Music_CurrentPlaylist_Updated).TotalSeconds = 0 Then
                         GoTo CheckGroup
                     Else
@@ -521,7 +521,7 @@ Partial Module Util
                     End If
                 End If
 
-                If Request = -500 Then
+                If Request = RSSDataAssoc Then
                     'This occurs when an RSS image did not change. This will (unfortunately) force an update.
                     hsb.UpdateOnyIfStatusChanged = True
                     hsb.Selected = s_prev
@@ -529,7 +529,7 @@ Partial Module Util
                     hsb.UpdateOnyIfStatusChanged = True
                     hsb.Selected = s_prev
                 End If
-            ElseIf Request = -500 Then
+            ElseIf Request = RSSDataAssoc Then
                 'this is an RSS item
                 If hsb.Data.WidgetType = widget_types.HS_Label Then
                     If hsb.Data.wp_Label.Text.IndexOf("[$RSS") <> -1 Then

@@ -405,7 +405,7 @@ Partial Module Util
         If sc Is Nothing Then Exit Sub
         If sc.ScreenData Is Nothing Then Exit Sub
 
-        If sc.ScreenData.Screen_BackgroundMode = 2 Then
+        If sc.ScreenData.Screen_BackgroundMode = background_modes.BACK_IMAGE Then
             ' scr.BackgroundImage is a property passed ByRef, so VB copies SetImage's result back
             ' into it when the call returns.
             SetImage(sc.ScreenData.Screen_BackgroundImage, scr.BackgroundImage)

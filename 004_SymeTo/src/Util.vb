@@ -220,7 +220,7 @@ Partial Module Util
                                     Next
                                 End SyncLock
                             End If
-                        ElseIf DevCode <= -100 And DevCode >= -199 Then
+                        ElseIf DevCode <= Therm_Assoc_Start And DevCode >= Therm_Assoc_End Then
                             Dim blnFound As Boolean = False
                             SyncLock screenLockObj
                                 For Each scf0 As ScreenForm In ScreenCollection
@@ -358,7 +358,7 @@ Partial Module Util
                                         ' These negative ranges have no per-control Try. An
                                         ' exception ends the whole pass, and items still in
                                         ' SFDeviceChange wait for the next call.
-                                        Case -299 To -200, -408, -199 To -100, -500
+                                        Case Music_Assoc_End To Music_Assoc_Start, Music_Control.Control_PL_CurrentPlaylist, Therm_Assoc_End To Therm_Assoc_Start, RSSDataAssoc
                                             If HSI Is Nothing = False Then
                                                 If HSI.Count > 0 Then
                                                     For Each c In HSI
