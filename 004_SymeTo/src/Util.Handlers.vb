@@ -22,13 +22,9 @@ Partial Module Util
 
 #Region "Handlers"
     Public Sub MHandler_ClientConfig_Real()
-        Dim DR As DialogResult
-
         Dim NC As NetConfig = New NetConfig
 
-        DR = NC.ShowDialog
-
-        If DR = System.Windows.Forms.DialogResult.OK Then
+        If NC.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             'Connect To Bravobex
             Dim retmsg As String = ""
 

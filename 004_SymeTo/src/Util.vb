@@ -453,12 +453,10 @@ Partial Module Util
             sf.ScreenData.AlphaValue = SC.ScreenData.AlphaValue
         End If
 
-        Dim iBackColor As Integer
         Try
-            iBackColor = sf.ScreenData.Screen_BackgroundColor
             ' The integer is a packed ARGB value. For example, -16777216 (&HFF000000) gives opaque
             ' black. A value that does not convert is ignored and the default color stays.
-            sf.BackColor = System.Drawing.Color.FromArgb(iBackColor)
+            sf.BackColor = System.Drawing.Color.FromArgb(sf.ScreenData.Screen_BackgroundColor)
 
         Catch ex As Exception
 

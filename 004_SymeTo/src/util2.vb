@@ -364,9 +364,7 @@ Public Module util2
 
                         ElseIf HSButton.Data.WidgetType = widget_types.HS_TrackBar Then
                             Try
-                                Dim xs As HSTrackBar
-                                xs = CType(HSButton.RealControl, HSTrackBar)
-                                txt = ReplaceAt(txt, ActionString_start, ACTION, xs.Value.ToString)
+                                txt = ReplaceAt(txt, ActionString_start, ACTION, CType(HSButton.RealControl, HSTrackBar).Value.ToString)
                                 ' Expands any tokens still left once the trackbar value is in
                                 ' place.
                                 txt = ReplacementVars(txt)
@@ -469,17 +467,12 @@ Public Module util2
                         ' With no script name the bare $SCRIPT stays in the text. Otherwise the
                         ' script's Main runs and its return value is inserted.
                         If strActParms = "" Then Continue For
-                        Dim ActionValue As String = ""
-
-                        ActionValue = Util.RunHSScript(strActParms, "Main", "")
-                        txt = ReplaceAt(txt, ActionString_start, ACTION_SCRIPT, ActionValue)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_SCRIPT, Util.RunHSScript(strActParms, "Main", ""))
                         Continue For
 
 
                     Case ACTION_FREEMEM
-                        Dim mem As Integer
-                        mem = OpenNETCF.WindowsCE.MemoryManagement.AvailablePhysicalMemory
-                        txt = ReplaceAt(txt, ActionString_start, ACTION_FREEMEM, mem.ToString)
+                        txt = ReplaceAt(txt, ActionString_start, ACTION_FREEMEM, OpenNETCF.WindowsCE.MemoryManagement.AvailablePhysicalMemory.ToString)
                 End Select
 
             Catch ex As Exception
