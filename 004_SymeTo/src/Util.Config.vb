@@ -26,7 +26,7 @@ Partial Module Util
         If dv Is Nothing And (targetScreen <> "") Then
             Dim sf As ScreenForm
             Dim sfFound As ScreenForm = Nothing
-            Dim hcFound As Collection
+            Dim devicesFound As Collection
             ' look for the screen
             SyncLock Util.screenLockObj
                 For Each sf In Util.ScreenCollection
@@ -49,19 +49,19 @@ Partial Module Util
             End SyncLock
             ' No screen of that title: nothing to display.
             If sfFound Is Nothing Then Return Nothing
-            hcFound = New Collection
+            devicesFound = New Collection
             Dim keyvalueDv As DictionaryEntry
             Dim dvbuild As DeviceInfo
             For Each keyvalueDv In Util.HSDevices
                 dvbuild = CType(keyvalueDv.Value, DeviceInfo)
                 For Each Str As String In ScreenDevice_Types
                     If Str = dvbuild.dev_type_string Then
-                        hcFound.Add(dvbuild)
+                        devicesFound.Add(dvbuild)
                     End If
                 Next
             Next
             ' More than one matching device returns the device chooser instead of picking one.
-            If hcFound.Count > 1 Then
+            If devicesFound.Count > 1 Then
                 ' filter the devices
                 For Each sf In Util.ScreenCollection
                     If sf.ScreenData.ScreenTitle.ToLower = "devicechooser" Then
@@ -90,9 +90,9 @@ Partial Module Util
                 ' though devices matched.
                 Return Nothing
 
-            ElseIf hcFound.Count > 0 Then
+            ElseIf devicesFound.Count > 0 Then
                 ' Collection is 1-based, so Item(1) is the single matching device.
-                dv = CType(hcFound.Item(1), DeviceInfo)
+                dv = CType(devicesFound.Item(1), DeviceInfo)
             Else
                 'nothing to display
                 Return Nothing
@@ -100,7 +100,7 @@ Partial Module Util
         End If
 
         If Not dv Is Nothing Then
-            Dim thermfound2 As Boolean
+            Dim thermFound As Boolean
             Dim thermx As Thermostat
             thermx = Nothing
             ' first look for a thermostat
@@ -111,7 +111,7 @@ Partial Module Util
                 thermx = CType(keyvalueTherm.Value, Thermostat)
                 If Not thermx Is Nothing Then
                     If thermx.ThermName.ToLower = dv.Name.ToLower Then
-                        thermfound2 = True
+                        thermFound = True
                         ThermNumber = thermx.ThermNumber
                         Exit For
                     End If
@@ -119,7 +119,7 @@ Partial Module Util
             Next
             ' After the loop thermx still holds the last thermostat visited even when none
             ' matched, so it must be cleared here or that thermostat's plugin would be used below.
-            If thermfound2 = False Then
+            If thermFound = False Then
                 thermx = Nothing
             End If
 

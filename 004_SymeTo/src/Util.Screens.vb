@@ -181,8 +181,8 @@ Partial Module Util
                     Else
                         gStartup.BackFormMessage("Desrialize Error: Unknown object type (5)=" & ob.GetType.ToString)
                     End If
-                    Dim objectType As String
-                    objectType = ""
+                    Dim lastCheck As String
+                    lastCheck = ""
                     If oaMine IsNot Nothing Then
                         Dim button As HSButton
                         Dim CopyButton As HSButton
@@ -192,26 +192,26 @@ Partial Module Util
                         ' A mismatch fails the cast outside the inner Try and ends the load
                         ' through the general Catch.
                         For Each sc In oaMine
-                            objectType = "sc is nothing"
+                            lastCheck = "sc is nothing"
                             If sc Is Nothing Then
                                 'do nothing
                             Else
                                 bd = sc.obj
-                                objectType = "bd is nothing"
+                                lastCheck = "bd is nothing"
                                 If bd Is Nothing Then
                                     ' do nothing
                                 Else
                                     Try
-                                        objectType = "col does not contain the screen"
+                                        lastCheck = "col does not contain the screen"
                                         If ScreensLoaded.ContainsKey(bd.ScreenName) = False Then
                                             ' do nothing
                                         Else
                                             sf = ScreensLoaded.Item(bd.ScreenName)
-                                            objectType = "hscontrols is nothing"
+                                            lastCheck = "hscontrols is nothing"
                                             If sf.HSControls Is Nothing Then
                                                 ' do nothing
                                             Else
-                                                objectType = "count is zero"
+                                                lastCheck = "count is zero"
                                                 If sf.HSControls.Count = 0 Then
                                                     ' do nothing
                                                 Else
@@ -219,11 +219,11 @@ Partial Module Util
                                                     '    exists and if so
                                                     ' 2. are we dealing with a child or a existing widget?
                                                     slookforgroup = Get_MemberOfGroupName(bd).Trim
-                                                    objectType = "slookforgroup is empty"
+                                                    lastCheck = "slookforgroup is empty"
                                                     If slookforgroup = "" Then
                                                         ' do nothing
                                                     Else
-                                                        objectType = ""
+                                                        lastCheck = ""
                                                         ' first search for the parent group
                                                         For Each button In sf.HSControls
                                                             If button.Data.WidgetType = widget_types.WidgetGroup Then

@@ -232,7 +232,7 @@ Public Module util2
 
         Const ACTION_TIME As String = "$TIME"
         Const ACTION_DATE As String = "$DATE"
-        Const ACTION_DATetIME As String = "$DATETIME"
+        Const ACTION_DATETIME As String = "$DATETIME"
 
         Dim Value As String
 
@@ -340,31 +340,31 @@ Public Module util2
                     Case ACTION 'Get the value of another control
 
                         'Local Variables
-                        Dim HSButton As HSButton
+                        Dim hsb As HSButton
                         ' Parameters must hold exactly one "->". Otherwise, or if no control
                         ' matches, the text is returned with the bare $ELEMENT left in it.
                         Dim x() As String = Split(strActParms, "->")
 
                         If UBound(x) <> 1 Then Return txt
-                        HSButton = Util.Get_HSButton_By_Name(x(0), x(1))
-                        If HSButton Is Nothing Then Return txt
-                        If HSButton.Data.WidgetType = widget_types.HS_Label Then
+                        hsb = Util.Get_HSButton_By_Name(x(0), x(1))
+                        If hsb Is Nothing Then Return txt
+                        If hsb.Data.WidgetType = widget_types.HS_Label Then
                             Try
                                 Dim sb As New Text.StringBuilder
                                 sb.Append(txt)
                                 ' After the bracket removal the 8-character "$ELEMENT" starts
                                 ' where the "[" was, so only that span is replaced with the label
                                 ' text.
-                                sb = sb.Replace(ACTION, HSButton.RealControl.Text, ActionString_start, 8)
+                                sb = sb.Replace(ACTION, hsb.RealControl.Text, ActionString_start, 8)
                                 txt = sb.ToString
                                 Continue For
                             Catch ex As Exception
                                 Return txt
                             End Try
 
-                        ElseIf HSButton.Data.WidgetType = widget_types.HS_TrackBar Then
+                        ElseIf hsb.Data.WidgetType = widget_types.HS_TrackBar Then
                             Try
-                                txt = ReplaceAt(txt, ActionString_start, ACTION, CType(HSButton.RealControl, HSTrackBar).Value.ToString)
+                                txt = ReplaceAt(txt, ActionString_start, ACTION, CType(hsb.RealControl, HSTrackBar).Value.ToString)
                                 ' Expands any tokens still left once the trackbar value is in
                                 ' place.
                                 txt = ReplacementVars(txt)
@@ -435,11 +435,11 @@ Public Module util2
 
                     ' All time tokens use HostTime, not LocalTime. Parameters are a format string;
                     ' without them the culture's general date-time text is used.
-                    Case ACTION_DATetIME
+                    Case ACTION_DATETIME
                         If strActParms <> "" Then
-                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATetIME, Format(HostTime, strActParms))
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATETIME, Format(HostTime, strActParms))
                         Else
-                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATetIME, CStr(HostTime))
+                            txt = ReplaceAt(txt, ActionString_start, ACTION_DATETIME, CStr(HostTime))
                         End If
                         Continue For
 
