@@ -203,7 +203,7 @@ Partial Module Util
                         If DevCode > 0 Then
                             ' Connection is checked for each code because it can drop partway
                             ' through the queue.
-                            If (True) And NetUtil.Connected Then
+                            If NetUtil.Connected Then
                                 SyncLock screenLockObj
                                     For Each scf0 As ScreenForm In ScreenCollection
                                         If scf0 Is Nothing = False Then
