@@ -620,8 +620,8 @@ Next_ButtonID:
             ' FromStream doesn't lock the file !!!!!!!!!!!!!!!!
             ' The stream is closed once the bitmap is built, or its build failed; any failure
             ' returns Nothing.
-            Using byts As New FileStream(sFile, FileMode.Open, FileAccess.Read)
-                nobj = New Bitmap(byts)
+            Using imageStream As New FileStream(sFile, FileMode.Open, FileAccess.Read)
+                nobj = New Bitmap(imageStream)
             End Using
             Return nobj
         Catch ex As Exception
