@@ -52,11 +52,11 @@ Partial Public Class HSButton
                             Case StatusType.Status_Text
                                 Dim tmp_Text As String = GetStatus_Text(.Text, Selected)
                                 tmp_Text = util2.ReplacementVars(tmp_Text)
-                                ' UpdateOnyIfStatusChanged is a one-shot flag. When the text is
+                                ' UpdateOnlyIfStatusChanged is a one-shot flag. When the text is
                                 ' unchanged, the call ends here and the flag is cleared. The
                                 ' border, visibility and Refresh steps below are skipped.
-                                If tmp_Text = curLabel.Text And UpdateOnyIfStatusChanged = True Then
-                                    UpdateOnyIfStatusChanged = False
+                                If tmp_Text = curLabel.Text And UpdateOnlyIfStatusChanged = True Then
+                                    UpdateOnlyIfStatusChanged = False
                                     Exit Sub
                                 End If
                                 curLabel.Text = tmp_Text
@@ -66,8 +66,8 @@ Partial Public Class HSButton
                                 Me.SetTextUsingBrowser(tmp_Text, curLabel, ._IsHTML)
                             Case StatusType.Value
                                 Dim txt_Val As String = GetStatus_Value(0, Selected, 0).ToString
-                                If txt_Val = curLabel.Text And UpdateOnyIfStatusChanged = True Then
-                                    UpdateOnyIfStatusChanged = False
+                                If txt_Val = curLabel.Text And UpdateOnlyIfStatusChanged = True Then
+                                    UpdateOnlyIfStatusChanged = False
                                     Exit Sub
                                 End If
                                 curLabel.Text = txt_Val
@@ -115,7 +115,7 @@ Partial Public Class HSButton
                             Case Else
                                 Dim txt_Text As String = .Text
                                 txt_Text = util2.ReplacementVars(txt_Text)
-                                If curLabel.Text = txt_Text And UpdateOnyIfStatusChanged = True Then Exit Sub
+                                If curLabel.Text = txt_Text And UpdateOnlyIfStatusChanged = True Then Exit Sub
                                 curLabel.Text = txt_Text
                         End Select
                     Else
@@ -211,8 +211,8 @@ Partial Public Class HSButton
                                 End If
                                 ' HTML content is never short-circuited, so the browser is
                                 ' reloaded even when the text is the same.
-                                If tmp_Text = curLabel.Text And UpdateOnyIfStatusChanged = True And ._IsHTML = False Then
-                                    UpdateOnyIfStatusChanged = False
+                                If tmp_Text = curLabel.Text And UpdateOnlyIfStatusChanged = True And ._IsHTML = False Then
+                                    UpdateOnlyIfStatusChanged = False
                                     Exit Sub
                                 End If
                                 curLabel.Text = tmp_Text
@@ -242,8 +242,8 @@ Partial Public Class HSButton
                                             txt_Val = tmp_val.ToString
                                     End Select
                                 End If
-                                If txt_Val = curLabel.Text And UpdateOnyIfStatusChanged = True Then
-                                    UpdateOnyIfStatusChanged = False
+                                If txt_Val = curLabel.Text And UpdateOnlyIfStatusChanged = True Then
+                                    UpdateOnlyIfStatusChanged = False
                                     Exit Sub
                                 End If
                                 curLabel.Text = txt_Val
@@ -329,7 +329,7 @@ Partial Public Class HSButton
                             Case Else
                                 Dim txt_Text As String = .Text
                                 txt_Text = util2.ReplacementVars(txt_Text)
-                                If curLabel.Text = txt_Text And UpdateOnyIfStatusChanged = True Then
+                                If curLabel.Text = txt_Text And UpdateOnlyIfStatusChanged = True Then
                                 Else
                                     curLabel.Text = txt_Text
                                 End If
@@ -339,7 +339,7 @@ Partial Public Class HSButton
                     curLabel.BorderStyle = ._BorderStyle
                 End With
                 ' The flag is cleared here so it applies to one call only.
-                UpdateOnyIfStatusChanged = False
+                UpdateOnlyIfStatusChanged = False
                 curLabel.Visible = Me.Data.wp_Label._Visible
 
                 curLabel.Refresh()

@@ -62,7 +62,7 @@ Partial Public Class HSButton
     Public UnSelectedImage As System.Drawing.Image = Nothing
     Public SelectedImageURL As String
     Public UnSelectedImageURL As String
-    Public UpdateOnyIfStatusChanged As Boolean
+    Public UpdateOnlyIfStatusChanged As Boolean
     Public CEBrowserScrollBar As NetUtil.ScrollBarHelper
     Private SelectedPointerImage As System.Drawing.Image = Nothing
 

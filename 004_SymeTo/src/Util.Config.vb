@@ -384,16 +384,16 @@ Partial Module Util
                                                         ' IndexOf is case-sensitive, so "$date" in lower
                                                         ' case is not matched.
                                                         If c.Data.wp_Label.Text.IndexOf("$DATE") <> -1 Or c.Data.wp_Label.Text.IndexOf("$TIME") <> -1 Or c.Data.wp_Label.Text.IndexOf("$BATTERY") <> -1 Then
-                                                            c.UpdateOnyIfStatusChanged = True
+                                                            c.UpdateOnlyIfStatusChanged = True
                                                             ' Assigning Selected to itself changes no state; it
                                                             ' is there only to run the Selected setter.
-                                                            ' UpdateOnyIfStatusChanged is set first so it is in
+                                                            ' UpdateOnlyIfStatusChanged is set first so it is in
                                                             ' effect when the setter runs.
                                                             c.Selected = c.Selected
                                                         End If
                                                     Else
                                                         If c.Data.wp_Label.Text.IndexOf("$") <> -1 Then
-                                                            c.UpdateOnyIfStatusChanged = True
+                                                            c.UpdateOnlyIfStatusChanged = True
                                                             c.Selected = c.Selected
                                                         End If
                                                     End If
@@ -410,12 +410,12 @@ Partial Module Util
                                                                 If iHC.Data.WidgetType = widget_types.HS_Label Then
                                                                     If TimeOnly Then
                                                                         If iHC.Data.wp_Label.Text.IndexOf("$DATE") <> -1 Or iHC.Data.wp_Label.Text.IndexOf("$TIME") <> -1 Or iHC.Data.wp_Label.Text.IndexOf("$BATTERY") <> -1 Then
-                                                                            iHC.UpdateOnyIfStatusChanged = True
+                                                                            iHC.UpdateOnlyIfStatusChanged = True
                                                                             iHC.Selected = iHC.Selected
                                                                         End If
                                                                     Else
                                                                         If iHC.Data.wp_Label.Text.IndexOf("$") <> -1 Then
-                                                                            iHC.UpdateOnyIfStatusChanged = True
+                                                                            iHC.UpdateOnlyIfStatusChanged = True
                                                                             iHC.Selected = iHC.Selected
                                                                         End If
                                                                     End If
@@ -442,7 +442,7 @@ Partial Module Util
 
     ''' <summary>
     ''' Refreshes every label, visible or not, whose text refers to element name on screen
-    ''' screen_name. Unlike the other refreshes it leaves UpdateOnyIfStatusChanged as it was.
+    ''' screen_name. Unlike the other refreshes it leaves UpdateOnlyIfStatusChanged as it was.
     ''' </summary>
     Public Sub CheckDependentElements(ByVal screen_name As String, ByVal name As String)
         If ScreenCollection Is Nothing Then Return
@@ -517,7 +517,7 @@ Partial Module Util
                                                     ' Top-level controls are redrawn unconditionally,
                                                     ' while controls inside groups only update if their
                                                     ' status changed.
-                                                    c.UpdateOnyIfStatusChanged = False
+                                                    c.UpdateOnlyIfStatusChanged = False
                                                     c.Selected = c.Selected
                                                     If c.Data.WidgetType = widget_types.WidgetGroup Then
                                                         Dim hg As WidgetProp_Group
@@ -528,7 +528,7 @@ Partial Module Util
                                                             If hg.WidgetCollection.Count > 0 Then
                                                                 'do individual items
                                                                 For Each iHC As HSButton In hg.WidgetCollection
-                                                                    iHC.UpdateOnyIfStatusChanged = True
+                                                                    iHC.UpdateOnlyIfStatusChanged = True
                                                                     iHC.Selected = iHC.Selected
                                                                 Next iHC
                                                             End If

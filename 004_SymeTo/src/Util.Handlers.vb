@@ -452,7 +452,7 @@ Partial Module Util
         If hsb.Data Is Nothing Then Return
         Dim Request As Integer = ci.code
 
-        ' The prior selection is written back after setting UpdateOnyIfStatusChanged, so a match
+        ' The prior selection is written back after setting UpdateOnlyIfStatusChanged, so a match
         ' refreshes the button without flipping its state.
         Dim s_prev As Boolean = hsb.Selected
 
@@ -471,10 +471,10 @@ Partial Module Util
                 ElseIf Request = hsb.Data.HS_Status_Ref_Sel Then
                     'This occurs when an RSS image did not change. This will (unfortunately) force an update.
                     If Request = RSSDataAssoc Then
-                        hsb.UpdateOnyIfStatusChanged = True
+                        hsb.UpdateOnlyIfStatusChanged = True
                         hsb.Selected = s_prev
                     Else
-                        hsb.UpdateOnyIfStatusChanged = True
+                        hsb.UpdateOnlyIfStatusChanged = True
                         hsb.Selected = s_prev
                     End If
 
@@ -497,7 +497,7 @@ Partial Module Util
 
 
                 Else
-                    hsb.UpdateOnyIfStatusChanged = True
+                    hsb.UpdateOnlyIfStatusChanged = True
                     hsb.Selected = s_prev
                 End If
         Else
@@ -519,10 +519,10 @@ Partial Module Util
 
                 If Request = RSSDataAssoc Then
                     'This occurs when an RSS image did not change. This will (unfortunately) force an update.
-                    hsb.UpdateOnyIfStatusChanged = True
+                    hsb.UpdateOnlyIfStatusChanged = True
                     hsb.Selected = s_prev
                 Else
-                    hsb.UpdateOnyIfStatusChanged = True
+                    hsb.UpdateOnlyIfStatusChanged = True
                     hsb.Selected = s_prev
                 End If
             ElseIf Request = RSSDataAssoc Then

@@ -278,7 +278,7 @@ Partial Module Util
         Notify_Of_Change_Code(RSSDataAssoc)
     End Sub
 
-    Public Sub ClearRSSDataCach()
+    Public Sub ClearRSSDataCache()
         RSSData.Clear()
     End Sub
 

@@ -158,7 +158,7 @@ Public Class Startup
                             ' The cached RSS data is cleared and devices are refreshed only after
                             ' the full reload succeeds.
                             If r.Trim = "" Then
-                                ClearRSSDataCach()
+                                ClearRSSDataCache()
                                 Force_HSDevice_Update("")
                             End If
                         Catch ex As Exception
