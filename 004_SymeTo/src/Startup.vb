@@ -184,23 +184,23 @@ Public Shared Function FindWindow(ByVal _ClassName As String, ByVal _WindowName 
 #Region "Get_Outta_Here"
     Private Sub Startup_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Me.Finalize()
-        GOH_Real()
+        Get_Outta_Here_Real()
     End Sub
     Public Delegate Sub Get_Outta_Here_Delegate()
     Public Sub Get_Outta_Here()
         If Me.InvokeRequired Then
-            Dim d As New Get_Outta_Here_Delegate(AddressOf GOH_Real)
+            Dim d As New Get_Outta_Here_Delegate(AddressOf Get_Outta_Here_Real)
             Me.Invoke(d)
         Else
-            GOH_Real()
+            Get_Outta_Here_Real()
         End If
     End Sub
-    Private Sub GOH_Real()
+    Private Sub Get_Outta_Here_Real()
 
         Dim plist() As OpenNETCF.ToolHelp.ProcessEntry = OpenNETCF.ToolHelp.ProcessEntry.GetProcesses
         Dim p As OpenNETCF.ToolHelp.ProcessEntry
         For Each p In plist
-            ' The current process has the same exe name, so it is killed too. GOH_Real ends the
+            ' The current process has the same exe name, so it is killed too. Get_Outta_Here_Real ends the
             ' program, and nothing after it in a caller is meant to run.
             If System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName).Trim.ToLower = p.ExeFile.Trim.ToLower Then
                 p.Kill()

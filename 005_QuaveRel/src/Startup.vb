@@ -21,14 +21,14 @@ Public Class Startup
     'this is how other threads can request a close of this form and exit of the program. Required delegate as well
     Sub Get_Outta_Here()
         If Me.InvokeRequired Then
-            ' Invoke is synchronous, so the calling thread waits here until GOH_Real runs. That
+            ' Invoke is synchronous, so the calling thread waits here until Get_Outta_Here_Real runs. That
             ' never returns, because End stops the process.
-            Me.Invoke(New Get_Outta_Here_Delegate(AddressOf GOH_Real))
+            Me.Invoke(New Get_Outta_Here_Delegate(AddressOf Get_Outta_Here_Real))
         Else
-            GOH_Real()
+            Get_Outta_Here_Real()
         End If
     End Sub
-    Private Sub GOH_Real()
+    Private Sub Get_Outta_Here_Real()
         Try
             ' Any error from Close is ignored, so End is always reached and the process
             ' terminates.
